@@ -1,0 +1,151 @@
+Imports System.Data.SqlClient
+Imports Mellaria.SAF.SAFParamsTypeLib
+Imports Mellaria.SAF.SAFSQLClient
+Imports Mellaria.SAF.SAFTypeLibNET
+Imports System.Runtime.InteropServices
+
+Partial Class SAFSQLConnect
+    Implements ISAFConnect
+
+#Region "Begin/ Commit/ Rollback Trans"
+    Public Overloads Function BeginTrans(Optional ByVal pTransactionIsolation As SAFTransactionType = SAFTransactionType.READ_COMMITTED) As Boolean
+        On Error Resume Next
+        ' Only the outermost call flushes the buffered SQL and sets the isolation level; nested
+        ' calls only raise the count.
+        If _nestedTransactionCount = 0 Then
+
+            SQLBufferCommit()
+
+            Select Case pTransactionIsolation
+
+                Case SAFTransactionType.REPEATABLE_READ
+
+                    ' REPEATABLE_READ becomes SNAPSHOT only when serializable transactions are on
+                    ' and the server is not SQL 2000; otherwise the session keeps its current
+                    ' level.
+                    If _useSerializableTransactions Then
+
+                        If Not _isSQL2000 Then
+                            '       snapshot
+                            SQLExecute("SET TRANSACTION ISOLATION LEVEL SNAPSHOT", "")
+                        End If
+                        '   else use READ_COMMITTED
+                    Else
+                        SQLExecute("SET TRANSACTION ISOLATION LEVEL READ COMMITTED", "")
+                    End If
+
+                Case SAFTransactionType.READ_COMMITTED
+                    SQLExecute("SET TRANSACTION ISOLATION LEVEL READ COMMITTED", "")
+
+                Case SAFTransactionType.SERIALIZABLE
+                    SQLExecute("SET TRANSACTION ISOLATION LEVEL SERIALIZABLE", "")
+
+                Case SAFTransactionType.READ_UNCOMMITTED
+                    SQLExecute("SET TRANSACTION ISOLATION LEVEL READ UNCOMMITTED", "")
+
+                Case SAFTransactionType.Trans_Snapshot
+                    SQLExecute("SET TRANSACTION ISOLATION LEVEL REPEATABLE READ", "")
+
+            End Select
+
+            Connection.beginTran(connStr)
+        End If
+
+        ' Errors are ignored above, so a nested call still counts a level; only the error with
+        ' this code leaves the count unchanged.
+        If Err.Number <> -2147168227 Then
+            _nestedTransactionCount += 1
+        End If
+        _rec = Nothing
+        Return True
+
+    End Function
+
+    Public Overloads Function CommitTrans(Optional ByVal flushOsCacheWrites As Boolean = False) As Boolean
+        ' The count drops before the test, so only the commit that brings it to zero flushes the
+        ' buffer, commits the connection and commits the enlisted objects.
+        If _nestedTransactionCount > 0 Then _nestedTransactionCount -= 1
+
+        On Error Resume Next
+        If _nestedTransactionCount = 0 Then
+
+            SQLBufferCommit()
+
+            Connection.commitTran()
+
+            For Each a As SAFSQLObjImpl In _rSetTransaction.Values
+                a.CommitTrans()
+            Next
+
+            _rSetTransaction.Clear()
+
+        End If
+
+        On Error GoTo errHandler
+
+        If _nestedTransactionCount = 0 Then
+            If _needRefresh IsNot Nothing Then   '   if requery disconnected objects
+                If _cachedLinks IsNot Nothing Then
+                    ' A failed requery on one cached object does not stop the others.
+                    On Error Resume Next
+                    For Each link As ISAFObject In _cachedLinks.Values
+                        If _needRefresh.ContainsKey(link.SAFType) Then
+                            Dim refresh As Boolean = _needRefresh.Item(link.SAFType)
+                            If refresh Then
+                                link.Requery(True, False, True)
+                            End If
+                        End If
+                    Next
+                End If
+                ' The stale marks are cleared so each outermost commit requeries them once.
+                _needRefresh = Nothing
+            End If
+
+
+        End If
+        ' Every commit, nested or not, resets the session to READ COMMITTED.
+        SQLExecute("SET TRANSACTION ISOLATION LEVEL READ COMMITTED", "")
+
+        Return True
+errHandler:
+        Select Case SAFObject_Err(DataConn, "CommitTrans", Erl())
+
+            Case ErrorResumeEnum.Resume
+                Resume
+
+            Case ErrorResumeEnum.ResumeNext
+                Resume Next
+
+            Case Else
+                Debugger.Break()
+                Return False
+
+        End Select
+
+    End Function
+
+    Public Function Rollback() As Boolean Implements ISAFConnect.Rollback
+        On Error Resume Next
+
+        If _nestedTransactionCount > 0 Then
+            ' Rollback drops the buffered SQL instead of sending it.
+            _sqlBuffer = ""
+            Connection.rollbackTran()
+
+            _nestedTransactionCount -= 1
+
+            For Each a As SAFSQLObjImpl In _rSetTransaction.Values
+                a.RollBack()
+            Next
+            _rSetTransaction.Clear()
+        End If
+
+        SQLExecute("SET TRANSACTION ISOLATION LEVEL READ COMMITTED", "")
+        Return True
+
+    End Function
+
+
+
+#End Region
+End Class
