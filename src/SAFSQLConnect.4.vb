@@ -8,7 +8,7 @@ Partial Class SAFSQLConnect
     Implements ISAFConnect
 
 #Region "Begin/ Commit/ Rollback Trans"
-    Public Overloads Function BeginTrans(Optional ByVal pTransactionIsolation As SAFTransactionType = SAFTransactionType.READ_COMMITTED) As Boolean
+    Public Overloads Function BeginTrans(Optional ByVal pTransactionIsolation As SAFTransactionType = SAFTransactionType.READ_COMMITTED) As Boolean Implements ISAFConnect.BeginTrans
         On Error Resume Next
         ' Only the outermost call flushes the buffered SQL and sets the isolation level; nested
         ' calls only raise the count.
@@ -61,7 +61,7 @@ Partial Class SAFSQLConnect
 
     End Function
 
-    Public Overloads Function CommitTrans(Optional ByVal flushOsCacheWrites As Boolean = False) As Boolean
+    Public Overloads Function CommitTrans(Optional ByVal flushOsCacheWrites As Boolean = False) As Boolean Implements ISAFConnect.CommitTrans
         ' The count drops before the test, so only the commit that brings it to zero flushes the
         ' buffer, commits the connection and commits the enlisted objects.
         If _nestedTransactionCount > 0 Then _nestedTransactionCount -= 1

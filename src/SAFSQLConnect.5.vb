@@ -12,7 +12,7 @@ Imports Mellaria.SAF.SAFSQLClient
 Imports Mellaria.SAF.ServFunctions.SAFServFunctions
 
 Partial Public Class SAFSQLConnect
-	Inherits ISAFConnect
+	Implements ISAFConnect
 	Public Function RepairDatabase() As Boolean
 		' Every failing statement is skipped and the next one runs, so a missing object, an
 		' existing role or a refused GRANT never stops the repair. The method returns True

@@ -1,7 +1,7 @@
 Option Compare Text
 
 Partial Public Class SAFSQLConnect
-    Inherits Mellaria.SAF.SAFTypeLibNET.ISAFConnect
+    Implements Mellaria.SAF.SAFTypeLibNET.ISAFConnect
 
     'Class variables
 

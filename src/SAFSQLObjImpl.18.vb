@@ -15,8 +15,6 @@ Partial Public Class SAFSQLObjImpl
 
     Private Shared x As Boolean
 
-    Public Shared Property LogOpenObjects As Boolean
-
     ''___________________________________________________
     Private Shared Function InAggrStr(pString As String, Optional pStart As Integer = 1) As Integer
 

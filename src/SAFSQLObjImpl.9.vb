@@ -8,9 +8,9 @@ Imports Mellaria.SAF.SAFSQLClient
 Imports SAFServFunctions = Mellaria.SAF.ServFunctions.SAFServFunctions
 
 Partial Public Class SAFSQLObjImpl
-    Inherits SAFTypeLibNET.ISAFObject
+    Implements SAFTypeLibNET.ISAFObject
 
-    Public Overloads Function Execute(ByVal pName As String, Optional ByRef pParams As ISAFParams = Nothing, Optional ByVal pID As Integer = 0) As Object
+    Public Overloads Function Execute(ByVal pName As String, Optional ByRef pParams As ISAFParams = Nothing, Optional ByVal pID As Integer = 0) As Object Implements SAFTypeLibNET.ISAFObject.Execute
 
         Dim c As Integer
         Dim d As Integer
@@ -88,7 +88,7 @@ Partial Public Class SAFSQLObjImpl
                         UseQuickRead = True
                     End If
                 End If
-                If Not _fieldInitDone Then _fields = Fields
+                If Not _fieldInitDone Then _fields = Me.Fields
                 fieldList = SAFServFunctions.ParamsValue(pParams, "FieldList")
                 c = -1
                 c = If(_fieldsColl Is Nothing, -1, UBound(_fieldsColl))
@@ -393,7 +393,7 @@ SKIP_INDEXES:
                 On Error Resume Next
                 fldname = Convert.ToString(SAFServFunctions.ParamsValue(pParams, "Field"))
                 If InStr(1, fldname, ".", vbBinaryCompare) > 0 AndAlso InStr(1, fldname, ".", vbBinaryCompare) = InStrRev(fldname, ".", , vbBinaryCompare) Then
-                    If Not _fieldInitDone Then _fields = Fields
+                    If Not _fieldInitDone Then _fields = Me.Fields
                     fld = _fields.Item(Left(fldname, InStr(1, fldname, ".", vbBinaryCompare) - 1))
                     If fld.LinkAttributes = SAFTypeLibNET.SAFFieldLinkAttributeEnum.safFLALinkedFile _
                      OrElse fld.LinkAttributes = SAFTypeLibNET.SAFFieldLinkAttributeEnum.safFLAFile Then

@@ -139,7 +139,7 @@ Partial Public Class SAFSQLObjImpl
         Close()
     End Sub
 
-    Public Shadows Function Init() As Boolean
+    Public Shadows Function Init() As Boolean Implements ISAFObject.Init
         On Error GoTo Err_Init
         _isValid = True
         ' An empty query makes Init return False before any filter is built or the recordset is

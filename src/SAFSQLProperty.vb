@@ -25,7 +25,7 @@ Public Class SAFSQLProperty
 
     Private _parentName As String = ""
 
-    Public Property ParentName As String
+    Public Property ParentName As String Implements ISAFProperty.ParentName
         Get
             Return _parentName
         End Get
@@ -45,10 +45,10 @@ Public Class SAFSQLProperty
     End Property
 
     ''' <summary>
-    ''' FType implements ISAFProperty.Type and is DataTypeUDF until set.
+    ''' FType is DataTypeUDF until set.
     ''' </summary>
     Private _type As SAFDataType = SAFDataType.DataTypeUDF
-    Public Property FType As SAFDataType Implements ISAFProperty.Type
+    Public Property FType As SAFDataType Implements ISAFProperty.FType
         Get
             Return _type
         End Get
