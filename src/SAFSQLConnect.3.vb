@@ -405,6 +405,10 @@ ExclusiveOpenRetry:
 
 			Case "CreateStoredProcs"
 				On Error Resume Next
+				SQLExecute(SProc_Log(), "")
+				SQLExecute(SAF_DCurBalance(), "")
+				SQLExecute(SAF_DCurPosBalance(), "")
+				SQLExecute(SAF_DCurDRStockReserve(), "")
 				SQLExecute("GRANT EXECUTE ON SAF_Log TO SAFUser", "")
 
 				vloRecordSet = NewRecordset("SELECT Table_Name, Table_Schema, View_Definition FROM INFORMATION_SCHEMA.VIEWS WHERE Table_Name Not Like 'sys%'", 0, "")

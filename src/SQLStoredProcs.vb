@@ -11,7 +11,7 @@ Module SQLStoredProcs
 
 #Region "DB Stored Procedures"
 
-    Private Function SProc_Log() As String
+    Public Function SProc_Log() As String
         Dim lSQL As String
         lSQL = ""
 
