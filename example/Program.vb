@@ -8,13 +8,7 @@ Public Module Program
         Dim host As New Host()
         Dim conn = host.Conn
 
-        Console.WriteLine("create database " & db & ": " & conn.CreateDatabase("", db))
-        Dim p = host.newISAFParams()
-        SAFServFunctions.ParamsValue(p, "FileName") = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SAFSchema.sql")
-        conn.Execute("ExecuteSQLScript", p)
-        conn.Execute("CreateStoredProcs", Nothing)
-        conn.ExecuteSQL("INSERT INTO SAFUser (Name) VALUES (SUSER_SNAME())", SQLExecuteEnum.saBatchExecute)
-
+        Console.WriteLine("create database " & db & ": " & NewDatabase(host, db))
         Console.WriteLine("open: " & conn.SAFInit("(local)\" & db))
         Console.WriteLine("user: " & conn.SAFUser.Name & " (ID " & conn.UserID & ")")
         Console.WriteLine("server: " & CStr(conn.Execute("DBVersion", Nothing)))
@@ -25,6 +19,18 @@ Public Module Program
         Loop
         Console.WriteLine("close: " & conn.SAFClose())
         Return 0
+    End Function
+
+    ''' <summary>Creates the database db with the framework's tables and procedures, and makes the
+    ''' machine's user (integrated security) its first user.</summary>
+    Public Function NewDatabase(host As Host, db As String) As Boolean
+        Dim conn = host.Conn
+        If Not conn.CreateDatabase("", db) Then Return False
+        Dim p = host.newISAFParams()
+        SAFServFunctions.ParamsValue(p, "FileName") = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SAFSchema.sql")
+        conn.Execute("ExecuteSQLScript", p)
+        conn.Execute("CreateStoredProcs", Nothing)
+        Return conn.ExecuteSQL("INSERT INTO SAFUser (Name) VALUES (SUSER_SNAME())", SQLExecuteEnum.saBatchExecute)
     End Function
 
 End Module

@@ -58,6 +58,12 @@ Namespace Mellaria.SAF.SAFSQLClient
             Return i
         End Function
 
+        ' The next token that is not space from i on; an empty token past the end.
+        Public Function At(ts As List(Of Tok), i As Integer) As Tok
+            i = Skip(ts, i)
+            Return If(i < ts.Count, ts(i), New Tok("w"c, ""))
+        End Function
+
         Public Function Words(ts As List(Of Tok)) As List(Of Tok)
             Return ts.Where(Function(t) t.K <> "w"c).ToList()
         End Function
@@ -101,6 +107,7 @@ Namespace Mellaria.SAF.SAFSQLClient
             Dim nx = Skip(ts, p + 1)
             Dim nextT = If(nx < ts.Count, ts(nx), New Tok("w"c, ""))
             If (first = "GRANT" OrElse first = "REVOKE" OrElse first = "DENY") AndAlso Not seenTo Then Return True
+            If first = "WITH" AndAlso Not seenSel Then Return True
             If (first = "CREATE" OrElse first = "ALTER") AndAlso prev IsNot Nothing AndAlso prev.Is_("ON") Then Return True
             Select Case t.T.ToUpperInvariant()
                 Case "SELECT"
@@ -199,7 +206,7 @@ Namespace Mellaria.SAF.SAFSQLClient
                 If nm.Count = 2 AndAlso nm(0).Equals("dbo", StringComparison.OrdinalIgnoreCase) Then nm.RemoveAt(0)
                 Dim sysName = String.Join(".", nm).ToLowerInvariant()
                 Dim prevT = r.LastOrDefault(Function(x) x.K <> "w"c)
-                If SysViews.Has(sysName) AndAlso (nm.Count > 1 OrElse j >= ts.Count OrElse ts(Skip(ts, j)).T <> "(") AndAlso Not (prevT IsNot Nothing AndAlso prevT.T = ".") Then
+                If SysViews.Has(sysName) AndAlso (nm.Count > 1 OrElse At(ts, j).T <> "(") AndAlso Not (prevT IsNot Nothing AndAlso prevT.T = ".") Then
                     r.Add(New Tok("q"c, Q(SysViews.Build(S, sysName))))
                 Else
                     For k = 0 To nm.Count - 1
@@ -260,6 +267,8 @@ Namespace Mellaria.SAF.SAFSQLClient
                     If rep IsNot Nothing AndAlso rep <> "IFNULL" AndAlso rep <> "LENGTH" AndAlso rep <> "SUBSTR" Then
                         r.Add(New Tok("n"c, rep)) : i = p : Continue While
                     End If
+                ElseIf t.T = "+" AndAlso (At(ts, i + 1).K = "s"c OrElse r.LastOrDefault(Function(x) x.K <> "w"c)?.K = "s"c) Then
+                    rep = "||"
                 ElseIf t.Is_("SYSTEM_USER") Then
                     rep = Lit(S.Login)
                 ElseIf t.Is_("CURRENT_USER") Then
@@ -290,14 +299,15 @@ Namespace Mellaria.SAF.SAFSQLClient
                 If pv < 0 OrElse Not ts(pv).Is_("SELECT", "DISTINCT") Then Continue For
                 Dim p = Skip(ts, i + 1)
                 Dim n As String
+                If p >= ts.Count Then Continue For
                 If ts(p).T = "(" Then
                     n = Args(ts, p)(0)
                 Else
                     n = ts(p).T : p += 1
                 End If
-                Dim pct = Skip(ts, p) < ts.Count AndAlso ts(Skip(ts, p)).Is_("PERCENT")
+                Dim pct = At(ts, p).Is_("PERCENT")
                 If pct Then p = Skip(ts, p) + 1
-                If Skip(ts, p) < ts.Count AndAlso ts(Skip(ts, p)).Is_("WITH") AndAlso ts(Skip(ts, Skip(ts, p) + 1)).Is_("TIES") Then p = Skip(ts, Skip(ts, p) + 1) + 1
+                If At(ts, p).Is_("WITH") AndAlso At(ts, Skip(ts, p) + 1).Is_("TIES") Then p = Skip(ts, Skip(ts, p) + 1) + 1
                 ts.RemoveRange(i, p - i)
                 Dim depth = 0, e = i
                 While e < ts.Count
