@@ -41,6 +41,9 @@ Namespace Mellaria.SAF.SAFSQLClient
         Public Shared Sub DropLogin(name As String)
             If Server.Rows(M, "SELECT 1 FROM sys$logins WHERE name=@p0", name).Count = 0 Then Server.Fail("Cannot drop the login '" & name & "', because it does not exist or you do not have permission.")
             Server.Exec(M, "DELETE FROM sys$logins WHERE name=@p0; DELETE FROM sys$srvroles WHERE member=@p0", name)
+            For Each k In Server.Sessions.Where(Function(x) x.Value.Login.Equals(name, StringComparison.OrdinalIgnoreCase)).Select(Function(x) x.Key).ToList()
+                Server.Sessions.Remove(k)
+            Next
         End Sub
 
         Public Shared Sub SetPassword(name As String, pwd As String, old As String)

@@ -269,6 +269,10 @@ Namespace Mellaria.SAF.SAFSQLClient
                     End If
                 ElseIf t.T = "+" AndAlso (At(ts, i + 1).K = "s"c OrElse r.LastOrDefault(Function(x) x.K <> "w"c)?.K = "s"c) Then
                     rep = "||"
+                ElseIf t.T = "{" AndAlso At(ts, i + 1).Is_("d", "t", "ts") AndAlso At(ts, Skip(ts, i + 1) + 1).K = "s"c Then
+                    ' ODBC escapes { d '..' } / { ts '..' } are their literal
+                    Dim p = Skip(ts, Skip(ts, i + 1) + 1)
+                    r.Add(ts(p)) : i = Skip(ts, p + 1) + 1 : Continue While
                 ElseIf t.Is_("SYSTEM_USER") Then
                     rep = Lit(S.Login)
                 ElseIf t.Is_("CURRENT_USER") Then
