@@ -467,9 +467,7 @@ L0:
             If Len(userName) = 0 Then
                 Return _userID
             Else
-                ' A lookup by name also replaces the stored ID of the connected user.
-                _userID = SQLGetInt("SELECT ID FROM SAFUser WHERE Name='" & SqlText(Trim(UCase(userName))) & "'")
-                Return _userID
+                Return SQLGetInt("SELECT ID FROM SAFUser WHERE Name='" & SqlText(Trim(UCase(userName))) & "'")
             End If
         End Get
     End Property
