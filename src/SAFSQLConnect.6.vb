@@ -798,9 +798,10 @@ errH:
                     End If
                 End If
             End If
-            SQLExecute(_sqlBuffer, "")
+            Dim batch As String = _sqlBuffer
+            _sqlBuffer = ""
+            SQLExecute(batch, "")
         End If
-        _sqlBuffer = ""
     End Sub
 
     Private Function Notify(Optional ByVal msg As String = "") As Boolean
