@@ -579,7 +579,7 @@ ExclusiveOpenRetry:
 				Execute = vloDocData
 
 			Case "Update_DCurPosBalance"
-				Execute("Update_DCurPosBalance", Nothing)
+				Execute("Update_DCurBalance", Nothing)
 
 			Case "Update_DCurBalance"
 				Dim rebalanceParams As ISAFParams = _parent.newISAFParams
