@@ -92,6 +92,13 @@ Namespace Mellaria.SAF.SAFSQLClient
             Dim w = Words(st)
             If w.Count = 0 Then Return
             Dim k = w(0).T.ToUpperInvariant(), k2 = If(w.Count > 1, w(1).T.ToUpperInvariant(), "")
+            If (k = "SET" OrElse k = "SELECT") AndAlso w.Count > 2 AndAlso w(1).K = "v"c AndAlso w(2).T = "=" Then
+                ' SET|SELECT @v = expr [FROM ..]: the procedure's parameter (or a new variable) takes the value
+                Dim v = Scalar("SELECT " & Rw.Run(st.Skip(st.IndexOf(w(2)) + 1).ToList()))
+                Dim prm = P.FirstOrDefault(Function(x) ("@" & x.Name.TrimStart("@"c)).Equals(w(1).T, StringComparison.OrdinalIgnoreCase))
+                If prm Is Nothing Then P.Add(New Parameter(w(1).T, v)) Else prm.Value = v
+                Return
+            End If
             Select Case k
                 Case "SELECT", "INSERT", "DELETE", "WITH"
                     Sql(Rw.Run(st))
@@ -185,14 +192,14 @@ Namespace Mellaria.SAF.SAFSQLClient
             Return r
         End Function
 
-        Public Sub Call_(name As String, args As List(Of KeyValuePair(Of String, Object)))
-            If SysProcs.Has(name) Then R.AddRange(SysProcs.Run(S, name, args.Select(Function(a) a.Value).ToList())) : Return
+        ' Runs a procedure; its parameters with their values afterwards (Nothing when not run).
+        Public Function Call_(name As String, args As List(Of KeyValuePair(Of String, Object))) As List(Of Parameter)
+            If SysProcs.Has(name) Then R.AddRange(SysProcs.Run(S, name, args.Select(Function(a) a.Value).ToList())) : Return Nothing
             Dim defs = ProcDef(S, name)
             Dim body = CStr(Server.Rows(S.Conn, "SELECT body FROM sys$modules WHERE name=@p0", name)(0)(0))
             Dim bt = Lex(body)
             For i = 0 To bt.Count - 1
-                If bt(i).Is_("DECLARE", "WHILE", "IF", "GOTO", "CURSOR", "FETCH", "EXEC", "EXECUTE", "RAISERROR", "THROW", "TRY", "WAITFOR") OrElse
-                   (bt(i).K = "v"c AndAlso bt.Skip(i + 1).FirstOrDefault(Function(x) x.K <> "w"c)?.T = "=" AndAlso bt.Take(i).LastOrDefault(Function(x) x.K <> "w"c)?.Is_("SET", "SELECT")) Then Return
+                If bt(i).Is_("DECLARE", "WHILE", "IF", "GOTO", "CURSOR", "FETCH", "EXEC", "EXECUTE", "RAISERROR", "THROW", "TRY", "WAITFOR") Then Return Nothing
             Next
             Dim ps As New List(Of Parameter)
             For k = 0 To defs.Count - 1
@@ -210,7 +217,8 @@ Namespace Mellaria.SAF.SAFSQLClient
                 ps.Add(New Parameter(d(0), v))
             Next
             R.AddRange(New Executor(S, ps).Batch(body))
-        End Sub
+            Return ps
+        End Function
 
         ' Parameters of a stored procedure: {name, type, default, output "1"/"0"}.
         Public Shared Function ProcDef(s As Session, name As String) As List(Of String())
@@ -287,6 +295,9 @@ Namespace Mellaria.SAF.SAFSQLClient
                         found = Exists(name, what.ToLowerInvariant())
                         If found Then
                             Sql("DROP " & what & " " & Q(name))
+                            For Each fk In SysViews.Fks(S.Conn).Where(Function(x) CStr(x(1)).Equals(name, StringComparison.OrdinalIgnoreCase))
+                                Sql("DROP TRIGGER " & Q("fk$" & CStr(fk(0))))
+                            Next
                             Server.Exec(S.Conn, "DELETE FROM sys$modules WHERE name=@p0 OR tbl=@p0; DELETE FROM sys$perms WHERE obj=@p0", name)
                         End If
                     Case "PROC", "PROCEDURE", "TRIGGER", "FUNCTION"
@@ -443,16 +454,27 @@ Namespace Mellaria.SAF.SAFSQLClient
             Dim tbl = NameAt(w, j).Last()
             Dim e = w.FindIndex(j, Function(t) t.T = ")")
             Dim cols = String.Join(" ", w.Skip(j + 1).Take(e - j - 1).Select(Function(t) If(t.K = "q"c, Q(t.Name), t.T)))
-            Sql("CREATE " & If(w.Take(x).Any(Function(t) t.Is_("UNIQUE")), "UNIQUE ", "") & "INDEX " & Q(tbl & "$" & w(x + 1).Name) & " ON " & Q(tbl) & " (" & cols & ")")
+            Sql("CREATE " & If(w.Take(x).Any(Function(t) t.Is_("UNIQUE")), "UNIQUE ", "") & "INDEX " & Q(tbl & "$" & w(x + 1).Name) & If(w.Take(x).Any(Function(t) t.Is_("CLUSTERED")), " /*clustered*/", "") & " ON " & Q(tbl) & " (" & cols & ")")
         End Sub
 
         Private Sub AlterTable(w As List(Of Tok), j As Integer, tbl As String)
+            If j < w.Count AndAlso w(j).Is_("WITH") Then j += 2
             If j >= w.Count Then Return
             If w(j).Is_("ADD") Then
                 Dim ts = w.Skip(j + 1).ToList()
+                Dim f = ts.FindIndex(Function(t) t.Is_("FOREIGN"))
+                If f >= 0 Then
+                    ' FOREIGN KEY (c) REFERENCES r (k): a trigger "fk$name" on r that cascades deletes; WITH CHECK tests the rows first
+                    Dim name = If(ts(0).Is_("CONSTRAINT"), ts(1).Name, "FK_" & tbl), c = ts(f + 3).Name, rf = ts(f + 6).Name, rc = ts(f + 8).Name
+                    If Not w(j - 1).Is_("NOCHECK") AndAlso Scalar("SELECT 1 FROM " & Q(tbl) & " WHERE " & Q(c) & " IS NOT NULL AND " & Q(c) & " NOT IN (SELECT " & Q(rc) & " FROM " & Q(rf) & ") LIMIT 1") IsNot Nothing Then
+                        Server.Fail("The ALTER TABLE statement conflicted with the FOREIGN KEY constraint """ & name & """. The conflict occurred in database """ & S.Db & """, table ""dbo." & rf & """, column '" & rc & "'.")
+                    End If
+                    Sql("CREATE TRIGGER " & Q("fk$" & name) & " AFTER DELETE ON " & Q(rf) & " BEGIN DELETE FROM " & Q(tbl) & " WHERE " & Q(c) & " = old." & Q(rc) & "; END")
+                    Return
+                End If
                 If ts(0).Is_("CONSTRAINT", "PRIMARY", "UNIQUE") Then
                     Dim m = Regex.Match(String.Join(" ", ts.Select(Function(t) t.T)), "^(?:CONSTRAINT\s+(\S+)\s+)?(?:PRIMARY\s+KEY|UNIQUE)[^(]*\(([^)]*)\)", RegexOptions.IgnoreCase)
-                    If m.Success Then Sql("CREATE UNIQUE INDEX " & Q(tbl & "$" & If(m.Groups(1).Success, m.Groups(1).Value.Trim(""""c), "PK_" & tbl)) & " ON " & Q(tbl) & " (" & m.Groups(2).Value & ")")
+                    If m.Success Then Sql("CREATE UNIQUE INDEX " & Q(tbl & "$" & If(m.Groups(1).Success, m.Groups(1).Value.Trim(""""c), "PK_" & tbl)) & " /*key*/ ON " & Q(tbl) & " (" & m.Groups(2).Value & ")")
                     Return
                 End If
                 If ts(0).Is_("COLUMN") Then ts.RemoveAt(0)
@@ -466,6 +488,7 @@ Namespace Mellaria.SAF.SAFSQLClient
             ElseIf w(j).Is_("DROP") AndAlso j + 2 < w.Count Then
                 If w(j + 1).Is_("CONSTRAINT") Then
                     Sql("DROP INDEX IF EXISTS " & Q(tbl & "$" & w(j + 2).Name))
+                    Sql("DROP TRIGGER IF EXISTS " & Q("fk$" & w(j + 2).Name))
                 ElseIf w(j + 1).Is_("COLUMN") Then
                     Sql("ALTER TABLE " & Q(tbl) & " DROP COLUMN " & Q(w(j + 2).Name))
                 End If

@@ -48,6 +48,10 @@ Namespace Mellaria.SAF.SAFSQLClient
         Private Shared _spid As Integer = 50
         Friend Shared ReadOnly Sync As New Object
 
+        Shared Sub New()
+            SqliteFunction.RegisterFunction(GetType(ConvertFunction))
+        End Sub
+
         Public Shared ReadOnly Property Folder As String
             Get
                 Dim f = Environment.GetEnvironmentVariable("SAFSQL_DATA")
@@ -305,7 +309,10 @@ Namespace Mellaria.SAF.SAFSQLClient
             SyncLock Sync
                 Dim s = Open(connStr)
                 Dim args = ps.Select(Function(p) New KeyValuePair(Of String, Object)(p.Name, p.Value)).ToList()
-                Call New Executor(s, Nothing).Call_(proc, args)
+                Dim outs = New Executor(s, Nothing).Call_(proc, args)
+                For Each p In ps.Where(Function(x) outs IsNot Nothing AndAlso x.Direction <> DirectionEnum.seInput)
+                    p.Value = outs.First(Function(o) o.Name.Equals(p.Name, StringComparison.OrdinalIgnoreCase)).Value
+                Next
             End SyncLock
         End Sub
     End Class

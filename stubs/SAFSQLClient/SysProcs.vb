@@ -176,9 +176,34 @@ Namespace Mellaria.SAF.SAFSQLClient
                     Next
                     For Each u In Server.Rows(c, "SELECT name FROM pragma_index_list(@p0) WHERE ""unique"" = 1 AND origin <> 'pk'", t)
                         Dim n = CStr(u(0))
-                        rows.Add(New Object() {"UNIQUE (non-clustered)", If(n.Contains("$"), n.Substring(n.IndexOf("$"c) + 1), n), "(n/a)", "(n/a)", "(n/a)", "(n/a)", String.Join(", ", Server.Rows(c, "SELECT name FROM pragma_index_info(@p0)", n).Select(Function(x) x(0)))})
+                        rows.Add(New Object() {"UNIQUE (non-clustered)", SysViews.IxName(n), "(n/a)", "(n/a)", "(n/a)", "(n/a)", String.Join(", ", Server.Rows(c, "SELECT name FROM pragma_index_info(@p0)", n).Select(Function(x) x(0)))})
                     Next
-                    If rows.Count > 0 Then r.Add(New ResultSet("constraint_type,constraint_name,delete_action,update_action,status_enabled,status_for_replication,constraint_keys", rows))
+                    Dim fks = SysViews.Fks(c)
+                    rows.AddRange(fks.Where(Function(f) CStr(f(1)).Equals(t, StringComparison.OrdinalIgnoreCase)).Select(Function(f) New Object() {"FOREIGN KEY", f(0), "Cascade", "No Action", "Enabled", "Is_Not_For_Replication", f(2)}))
+                    Dim refs = fks.Where(Function(f) CStr(f(3)).Equals(t, StringComparison.OrdinalIgnoreCase)).Select(Function(f) New Object() {s.Db & ".dbo." & CStr(f(1)) & ": " & CStr(f(0))}).ToList()
+                    If rows.Count > 0 OrElse refs.Count > 0 Then r.Add(New ResultSet("constraint_type,constraint_name,delete_action,update_action,status_enabled,status_for_replication,constraint_keys", rows))
+                    If refs.Count > 0 Then r.Add(New ResultSet("Table is referenced by foreign key", refs))
+                Case "sp_helpindex"
+                    Dim t = arg(0).Split("."c).Last()
+                    Dim ix = Server.Rows(c, "SELECT l.name, l.""unique"", IFNULL(m.sql, '') FROM pragma_index_list(@p0) l LEFT JOIN sqlite_master m ON m.name = l.name WHERE l.origin <> 'pk'", t)
+                    Dim cl = ix.Any(Function(x) CStr(x(2)).Contains("/*clustered*/"))
+                    Dim pk = Server.Rows(c, "SELECT name FROM pragma_table_info(@p0) WHERE pk > 0 ORDER BY pk", t).Select(Function(x) CStr(x(0))).ToList()
+                    Dim rows As New List(Of Object())
+                    If pk.Count > 0 Then rows.Add(New Object() {"PK_" & t, If(cl, "nonclustered", "clustered") & ", unique, primary key located on PRIMARY", String.Join(", ", pk)})
+                    For Each x In ix
+                        Dim keys = Server.Rows(c, "SELECT name, ""desc"" FROM pragma_index_xinfo(@p0) WHERE key = 1", x(0)).Select(Function(k) CStr(k(0)) & If(CInt(k(1)) = 1, "(-)", ""))
+                        rows.Add(New Object() {SysViews.IxName(x(0)), If(CStr(x(2)).Contains("/*clustered*/"), "clustered", "nonclustered") & If(CInt(x(1)) = 1, ", unique" & If(CStr(x(2)).Contains("/*key*/"), ", unique key", ""), "") & " located on PRIMARY", String.Join(", ", keys)})
+                    Next
+                    r.Add(New ResultSet("index_name,index_description,index_keys", rows))
+                Case "sp_helptrigger"
+                    r.Add(New ResultSet("trigger_name,trigger_owner,isupdate int,isdelete int,isinsert int,isafter int,isinsteadof int,trigger_schema", Server.Rows(c, "SELECT name, def FROM sys$modules WHERE type='TR' AND tbl=@p0", arg(0).Split("."c).Last()).Select(Function(x)
+                        Dim h = Regex.Match(CStr(x(1)), "\bON\b[\s\S]*?\bAS\b", RegexOptions.IgnoreCase).Value.ToUpperInvariant()
+                        Return New Object() {x(0), "dbo", If(h.Contains("UPDATE"), 1, 0), If(h.Contains("DELETE"), 1, 0), If(h.Contains("INSERT"), 1, 0), If(h.Contains("INSTEAD"), 0, 1), If(h.Contains("INSTEAD"), 1, 0), "dbo"}
+                    End Function)))
+                Case "sp_helptext"
+                    Dim d = Server.Rows(c, "SELECT def FROM sys$modules WHERE name=@p0", arg(0).Split("."c).Last())
+                    If d.Count = 0 Then Server.Fail("The object '" & arg(0) & "' does not exist in database '" & s.Db & "' or is invalid for this operation.")
+                    r.Add(New ResultSet("Text", Regex.Matches(CStr(d(0)(0)), "[^\n]*\n|[^\n]+").Cast(Of Match)().Select(Function(m) New Object() {m.Value})))
                 Case "sp_helprotect"
                     Dim o = If(arg(0), "").Split("."c).Last()
                     Dim rows = Server.Rows(c, "SELECT CASE WHEN obj='' THEN '.' ELSE 'dbo' END, CASE WHEN obj='' THEN '.' ELSE obj END, grantee, 'dbo', CASE state WHEN 'D' THEN 'Deny' WHEN 'W' THEN 'Grant_WGO' ELSE 'Grant' END, action, CASE WHEN obj='' THEN '.' ELSE '(All+New)' END FROM sys$perms " &
@@ -209,7 +234,9 @@ Namespace Mellaria.SAF.SAFSQLClient
                     If If(arg(2), "").Equals("COLUMN", StringComparison.OrdinalIgnoreCase) Then
                         Server.Exec(c, "ALTER TABLE " & Q(parts(parts.Length - 2)) & " RENAME COLUMN " & Q(parts.Last()) & " TO " & Q(arg(1)))
                     Else
-                        Server.Exec(c, "ALTER TABLE " & Q(parts.Last()) & " RENAME TO " & Q(arg(1)))
+                        ' views and other code keep naming the old table, as on SQL Server
+                        Server.Exec(c, "PRAGMA legacy_alter_table=ON; ALTER TABLE " & Q(parts.Last()) & " RENAME TO " & Q(arg(1)) & "; PRAGMA legacy_alter_table=OFF")
+                        Server.Exec(c, "UPDATE sys$perms SET obj=@p1 WHERE obj=@p0; UPDATE sys$modules SET tbl=@p1 WHERE tbl=@p0", parts.Last(), arg(1))
                     End If
                 Case Else
                     ' sp_dboption, sp_changedbowner, sp_change_users_login, xp_instance_regwrite, ...: accepted, no effect
@@ -231,6 +258,8 @@ Namespace Mellaria.SAF.SAFSQLClient
             {"information_schema.views", "TABLE_CATALOG,TABLE_SCHEMA,TABLE_NAME,VIEW_DEFINITION,CHECK_OPTION,IS_UPDATABLE"},
             {"information_schema.columns", "TABLE_CATALOG,TABLE_SCHEMA,TABLE_NAME,COLUMN_NAME,ORDINAL_POSITION int,COLUMN_DEFAULT,IS_NULLABLE,DATA_TYPE,CHARACTER_MAXIMUM_LENGTH int,CHARACTER_OCTET_LENGTH int,NUMERIC_PRECISION int,NUMERIC_SCALE int,COLLATION_NAME"},
             {"sysobjects", "name,id int,xtype,type,uid int,parent_obj int,crdate datetime"},
+            {"information_schema.table_constraints", "CONSTRAINT_CATALOG,CONSTRAINT_SCHEMA,CONSTRAINT_NAME,TABLE_CATALOG,TABLE_SCHEMA,TABLE_NAME,CONSTRAINT_TYPE"},
+            {"information_schema.view_table_usage", "VIEW_CATALOG,VIEW_SCHEMA,VIEW_NAME,TABLE_CATALOG,TABLE_SCHEMA,TABLE_NAME"},
             {"sys.sysobjects", ""}, {"syscomments", "id int,colid int,text"}, {"sys.syscomments", ""}}
 
         Public Shared Function Has(name As String) As Boolean
@@ -245,6 +274,20 @@ Namespace Mellaria.SAF.SAFSQLClient
             name = name.Split("."c).Last().Trim("["c, "]"c)
             Dim n = Server.Rows(s.Conn, "SELECT 1 FROM sqlite_master WHERE name=@p0 COLLATE NOCASE AND type IN ('table','view') UNION ALL SELECT 1 FROM sys$modules WHERE name=@p0", name).Count
             Return If(n = 0, Nothing, CObj(Oid(name)))
+        End Function
+
+        ' An index "table$name" under its SQL Server name.
+        Public Shared Function IxName(n As Object) As String
+            Dim t = CStr(n)
+            Return If(t.Contains("$"), t.Substring(t.IndexOf("$"c) + 1), t)
+        End Function
+
+        ' Foreign keys, kept as SQLite triggers "fk$name" that cascade deletes: {name, table, column, referenced table, referenced column}.
+        Public Shared Function Fks(c As SqliteConnection) As List(Of Object())
+            Return Server.Rows(c, "SELECT name, tbl_name, sql FROM sqlite_master WHERE type='trigger' AND name LIKE 'fk$%'").Select(Function(x)
+                Dim m = Regex.Match(CStr(x(2)), "DELETE FROM ""(.*?)"" WHERE ""(.*?)"" = old\.""(.*?)""")
+                Return New Object() {CStr(x(0)).Substring(3), m.Groups(1).Value, m.Groups(2).Value, x(1), m.Groups(3).Value}
+            End Function).ToList()
         End Function
 
         ' A SQLite column default in SQL Server's form: ((0)), ('x'), (getdate()).
@@ -309,6 +352,21 @@ Namespace Mellaria.SAF.SAFSQLClient
                     Next
                     For Each t In Tables(c).Where(Function(x) CStr(x(1)) = "table")
                         If Server.Rows(c, "SELECT 1 FROM pragma_table_info(@p0) WHERE pk > 0", t(0)).Count > 0 Then rows.Add(New Object() {"PK_" & CStr(t(0)), Oid("PK_" & CStr(t(0))), "PK", "K", 1, Oid(CStr(t(0))), DBNull.Value})
+                    Next
+                Case "information_schema.table_constraints"
+                    For Each t In Tables(c).Where(Function(x) CStr(x(1)) = "table")
+                        If Server.Rows(c, "SELECT 1 FROM pragma_table_info(@p0) WHERE pk > 0", t(0)).Count > 0 Then rows.Add(New Object() {s.Db, "dbo", "PK_" & CStr(t(0)), s.Db, "dbo", t(0), "PRIMARY KEY"})
+                        For Each u In Server.Rows(c, "SELECT name FROM sqlite_master WHERE type='index' AND tbl_name=@p0 AND sql LIKE '%/*key*/%'", t(0))
+                            rows.Add(New Object() {s.Db, "dbo", IxName(u(0)), s.Db, "dbo", t(0), "UNIQUE"})
+                        Next
+                    Next
+                    rows.AddRange(Fks(c).Select(Function(f) New Object() {s.Db, "dbo", f(0), s.Db, "dbo", f(1), "FOREIGN KEY"}))
+                Case "information_schema.view_table_usage"
+                    Dim tbls = Tables(c).Select(Function(x) CStr(x(0))).ToList()
+                    For Each v In Server.Rows(c, "SELECT name, def FROM sys$modules WHERE type='V'")
+                        For Each t In tbls.Where(Function(x) Not x.Equals(CStr(v(0)), StringComparison.OrdinalIgnoreCase) AndAlso Lex(CStr(v(1))).Any(Function(k) (k.K = "i"c OrElse k.K = "q"c) AndAlso k.Name.Equals(x, StringComparison.OrdinalIgnoreCase)))
+                            rows.Add(New Object() {s.Db, "dbo", v(0), s.Db, "dbo", t})
+                        Next
                     Next
                 Case "syscomments"
                     For Each o In Server.Rows(c, "SELECT name, def FROM sys$modules")

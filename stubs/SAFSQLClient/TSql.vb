@@ -160,6 +160,23 @@ Namespace Mellaria.SAF.SAFSQLClient
         End Function
     End Module
 
+    ' CONVERT(type, value[, style]) on SQLite: a date as the stand-in keeps dates, a date as text in the style's format.
+    <SqliteFunction(Name:="convert", Arguments:=-1, FuncType:=FunctionType.Scalar)>
+    Friend Class ConvertFunction
+        Inherits SqliteFunction
+        Private Shared ReadOnly Styles As New Dictionary(Of Integer, String) From {{101, "MM/dd/yyyy"}, {103, "dd/MM/yyyy"}, {104, "dd.MM.yyyy"}, {112, "yyyyMMdd"}, {120, "yyyy-MM-dd HH:mm:ss"}}
+
+        Public Overrides Function Invoke(a() As Object) As Object
+            Dim inv = Globalization.CultureInfo.InvariantCulture, t = CStr(a(0)), s = Convert.ToString(a(1), inv), d As Date
+            If IsDBNull(a(1)) OrElse Not Date.TryParse(s, inv, Globalization.DateTimeStyles.None, d) Then Return a(1)
+            If Engine.Kind(t) = "d" Then Return d.ToString("yyyy-MM-dd HH:mm:ss.fff", inv)
+            If Engine.Kind(t) <> "t" OrElse a.Length < 3 OrElse Not Styles.ContainsKey(CInt(a(2))) Then Return a(1)
+            s = d.ToString(Styles(CInt(a(2))), inv)
+            Dim n = Regex.Match(t, "\((\d+)\)")
+            Return If(n.Success, s.Substring(0, Math.Min(s.Length, CInt(n.Groups(1).Value))), s)
+        End Function
+    End Class
+
     ' T-SQL to SQLite for one statement. Each rule is a small step over the tokens; add new forms here.
     Friend Class Rewriter
         Private ReadOnly S As Session
@@ -261,6 +278,18 @@ Namespace Mellaria.SAF.SAFSQLClient
                             a = Args(ts, p) : rep = If(Server.IsSrvRoleMember(If(a.Count > 1, a(1), S.Login), a(0)), "1", "0")
                         Case "IS_MEMBER", "IS_ROLEMEMBER"
                             a = Args(ts, p) : rep = If(S.Sys OrElse Server.IsRoleMember(S, a(0), If(a.Count > 1, a(1), S.User)), "1", "0")
+                        Case "CONVERT"
+                            ' (convert('type', x[, style])): SQLite's function below; parenthesised to serve as a DEFAULT
+                            Dim e = p, depth = 0, comma = -1
+                            Do
+                                If ts(e).T = "(" Then depth += 1
+                                If ts(e).T = ")" Then depth -= 1
+                                If depth = 1 AndAlso ts(e).T = "," AndAlso comma < 0 Then comma = e
+                                e += 1
+                            Loop Until depth = 0
+                            r.AddRange({New Tok("o"c, "("), New Tok("i"c, "convert"), New Tok("o"c, "(")}) : r.Add(New Tok("s"c, Lit(Text(ts.GetRange(p + 1, comma - p - 1)))))
+                            r.AddRange(Functions(ts.GetRange(comma, e - comma))) : r.Add(New Tok("o"c, ")"))
+                            i = e : Continue While
                         Case "SERVERPROPERTY"
                             a = Args(ts, p) : rep = Lit(If(a(0).Equals("Edition", StringComparison.OrdinalIgnoreCase), "Developer Edition (64-bit)", If(a(0).StartsWith("Product", StringComparison.OrdinalIgnoreCase), "13.0.1601.5", Nothing)))
                     End Select
