@@ -9,6 +9,10 @@ Public Class TableDef
     Public IsRegister As Boolean
     ''' <summary>The tables and fields that link to this table: (n, 0) table, (n, 1) field.</summary>
     Public Links As Object(,)
+    ''' <summary>Indexes: name and columns ("Code, Date DESC"); U_ names are unique.</summary>
+    Public Indexes As New Dictionary(Of String, String)
+    ''' <summary>The table that holds the rows when it is not the type's own name, and the query the type's view shows.</summary>
+    Public RealTable, InheritQuery As String
 End Class
 
 Public Class Host
@@ -98,6 +102,8 @@ Public Class HostObject
         If host.Tables.TryGetValue(safType, def) AndAlso def.Fields IsNot Nothing Then
             Impl.Attributes(ISAFObjectAttributeEnum.sysIsafobjectAttributeFields) = def.Fields
         End If
+        If def?.RealTable <> "" Then Impl.Attributes(ISAFObjectAttributeEnum.sysIsafobjectAttributeRealTableName) = def.RealTable
+        If def?.InheritQuery <> "" Then Impl.Attributes(ISAFObjectAttributeEnum.sysIsafobjectAttributeInheritQuery) = def.InheritQuery
         If safType <> "ISAFObject" Then Impl.Query = "SELECT * FROM " & safType
     End Sub
 
@@ -115,6 +121,20 @@ Public Class HostObject
                 Case ISAFObjectAttributeEnum.sysIsafobjectAttributeLinks
                     Dim def As TableDef = Nothing
                     Return If(_host.Tables.TryGetValue(_type, def), def.Links, Nothing)
+                Case ISAFObjectAttributeEnum.safOAViewDefinitionIndex
+                    Dim def As TableDef = Nothing
+                    If Not _host.Tables.TryGetValue(_type, def) OrElse def.Indexes.Count = 0 Then Return Nothing
+                    Dim p = _host.newISAFParams()
+                    For Each ix In def.Indexes
+                        Dim cols = ix.Value.Split(","c)
+                        For i = 1 To cols.Length
+                            Dim c = cols(i - 1).Trim().Split(" "c)
+                            SAFServFunctions.ParamsValue(p, ix.Key, "Field_" & i) = c(0)
+                            If c.Length > 1 Then SAFServFunctions.ParamsValue(p, ix.Key, "Field_" & i & "_desc") = True
+                        Next
+                        If ix.Key.StartsWith("U_") Then SAFServFunctions.ParamsValue(p, ix.Key, "Unique") = True
+                    Next
+                    Return p
             End Select
             Return Impl.Attributes(pIndex)
         End Get
