@@ -278,8 +278,8 @@ Public Class SAFSQLField
                             Return ""
                     End Select
             End Select
-            ' Attributes not handled above read as "".
-            Return ""
+            ' Attributes not handled above read as Nothing (False as a flag, "" as text).
+            Return Nothing
         End Get
         Set(ByVal value As Object)
             ' Attributes missing from this Select, including the derived ones, are ignored on
@@ -462,13 +462,13 @@ lerror:
         ' Doubling "]" keeps a name such as a]b valid as [a]]b].
         returnValue = "[" & Replace(_name, "]", "]]") & "] " & CStr(Attributes(ISAFFieldAttributeEnum.SAFFieldDatabaseType))
 
-        ' Date, string and non-max Array defaults are quoted, with embedded single quotes doubled.
+        ' Date (but "date()", today), string and non-max Array defaults are quoted, with embedded single quotes doubled.
         ' Other types insert the default text unquoted, so it must already be a valid SQL
         ' expression.
         If Len(_defaultValue) > 0 Then
             If _fType = SAFDataType.SAFDT_Date Then
                 If _defaultValue = "date()" Then
-                    returnValue = returnValue & " DEFAULT 'convert(datetime,convert(char(10),getdate(),101))' NULL"
+                    returnValue = returnValue & " DEFAULT convert(datetime,convert(char(10),getdate(),101)) NULL"
                 Else
                     returnValue = returnValue & " DEFAULT '" & Replace(_defaultValue, "'", "''") & "' NULL"
                 End If

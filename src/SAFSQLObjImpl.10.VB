@@ -253,7 +253,7 @@ Partial Public Class SAFSQLObjImpl
             SQLExecute("EXEC sp_rename '" + _realTableName + "', '" + l_CurTableName + "'")
 
             l_TableCreated = True
-            MakeTable(pFields, True, False, False) ' The new (empty) table.
+            MakeTable(_fields, True, False, False) ' The new (empty) table.
 
             l_rsNewFields = NewRecordset("SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.COLUMNS WHERE Table_Name = '" + UCase(_realTableName) + "'", 0)
 
@@ -324,9 +324,9 @@ Partial Public Class SAFSQLObjImpl
                     Do While Not .EOF
                         If l_rsTemp.StrField("Grantee") <> "SAFUser" Then
                             If Trim(l_rsTemp.StrField("ProtectType")) = "GRANT_WGO" Then
-                                SQLExecute("GRANT " & l_rsTemp.StrField("Action") & " ON " & _tableName & " TO " & l_rsTemp.StrField("Grantee") & " WITH GRANT OPTION")
+                                SQLExecute("GRANT " & l_rsTemp.StrField("Action") & " ON " & _realTableName & " TO " & l_rsTemp.StrField("Grantee") & " WITH GRANT OPTION")
                             Else
-                                SQLExecute(l_rsTemp.StrField("ProtectType") & " " & l_rsTemp.StrField("Action") & " ON " & _tableName & " TO " & l_rsTemp.StrField("Grantee"))
+                                SQLExecute(l_rsTemp.StrField("ProtectType") & " " & l_rsTemp.StrField("Action") & " ON " & _realTableName & " TO " & l_rsTemp.StrField("Grantee"))
                             End If
                         End If
                         .MoveNext()
@@ -386,7 +386,7 @@ g_trytable:
             l_TableCreated = False
         End If
         If l_StrucChange OrElse l_NewIndexDefined Then
-            MakeTable(pFields, False, True, False) ' The Index and View on the new (empty) table is created without FILL so that no data is recieved from Parameter server
+            MakeTable(_fields, False, True, False) ' The Index and View on the new (empty) table is created without FILL so that no data is recieved from Parameter server
 
             _safConnect.Execute("ResetFieldInfo", Nothing)
 

@@ -157,6 +157,7 @@ Partial Public Class SAFSQLObjImpl
                         If _useReferentialIntegrity AndAlso .LinkObject <> _realTableName Then
                             ' This pair gets neither a constraint nor trigger code.
                             If _realTableName <> "DDStoreDRow" OrElse .LinkObject <> "DRStockReserveRel" Then
+                                Err.Clear()
                                 SQLExecute("ALTER TABLE " & .LinkObject & " WITH CHECK ADD CONSTRAINT DEL_" & .LinkObject & "_" & .LinkProperty.Name & " FOREIGN KEY (" & .LinkProperty.Name & ") REFERENCES " & _realTableName & " (" & .LinkProperty.Value & ") ON DELETE CASCADE ON UPDATE CASCADE NOT FOR REPLICATION")
                                 If Err.Number Then GoTo DeleteTrigger
                             End If

@@ -310,7 +310,8 @@ NO_LOOKUP_TABLE:
                 On Error GoTo SKIP_INDEXES
                 If _indexInfo Is Nothing Then
                     _indexInfo = _safConnect.Parent.newISAFParams()
-                    If Trim(Convert.ToString(SAFServFunctions.ParamsValue(_indexInfo, "Clustered"))) = "" Then
+                End If
+                If Trim(Convert.ToString(SAFServFunctions.ParamsValue(_indexInfo, "Clustered"))) = "" Then
                         If Left(_realTableName, 2) = "L_" Then
                             SAFServFunctions.ParamsValue(_indexInfo, "Clustered") = "IDREF"
                         Else
@@ -324,7 +325,6 @@ NO_LOOKUP_TABLE:
                             SAFServFunctions.ParamsValue(_indexInfo, "Primary") = "ID"
                         End If
                     End If
-                End If
                 rec = NewRecordset("exec sp_helpindex N'" & Replace(_realTableName, "'", "''") & "'", 0)
                 Do While Not rec.EOF
                     If Not Left(rec.StrField("Index_Name"), 4) = "_WA_" Then
