@@ -168,7 +168,7 @@ Namespace Mellaria.SAF.SAFSQLClient
 
         Public Overrides Function Invoke(a() As Object) As Object
             Dim inv = Globalization.CultureInfo.InvariantCulture, t = CStr(a(0)), s = Convert.ToString(a(1), inv), d As Date
-            If IsDBNull(a(1)) OrElse Not Date.TryParse(s, inv, Globalization.DateTimeStyles.None, d) Then Return a(1)
+            If Not TypeOf a(1) Is String OrElse Not Date.TryParse(s, inv, Globalization.DateTimeStyles.None, d) Then Return a(1)
             If Engine.Kind(t) = "d" Then Return d.ToString("yyyy-MM-dd HH:mm:ss.fff", inv)
             If Engine.Kind(t) <> "t" OrElse a.Length < 3 OrElse Not Styles.ContainsKey(CInt(a(2))) Then Return a(1)
             s = d.ToString(Styles(CInt(a(2))), inv)
