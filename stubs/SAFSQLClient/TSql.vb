@@ -239,7 +239,7 @@ Namespace Mellaria.SAF.SAFSQLClient
                         Case "@@TRANCOUNT" : rep = If(Server.InTran, "1", "0")
                         Case "@@ERROR" : rep = "0"
                     End Select
-                ElseIf t.K = "i"c AndAlso call_ Then
+                ElseIf t.K = "i"c AndAlso call_ AndAlso Not t.Is_("WITH") Then
                     Dim p = nx
                     Dim a As List(Of String)
                     Select Case t.T.ToUpperInvariant()
@@ -248,6 +248,7 @@ Namespace Mellaria.SAF.SAFSQLClient
                         Case "SUBSTRING" : rep = "SUBSTR"
                         Case "GETDATE", "CURRENT_TIMESTAMP", "SYSDATETIME" : Args(ts, p) : rep = "(" & Now & ")"
                         Case "SCOPE_IDENTITY" : Args(ts, p) : rep = "last_insert_rowid()"
+                        Case "OPTION" : Args(ts, p) : If Skip(ts, p) = ts.Count Then rep = ""
                         Case "NEWID" : Args(ts, p) : rep = "(lower(hex(randomblob(16))))"
                         Case "SUSER_SNAME", "SUSER_NAME", "ORIGINAL_LOGIN" : Args(ts, p) : rep = Lit(S.Login)
                         Case "USER_NAME" : Args(ts, p) : rep = Lit(S.User)
