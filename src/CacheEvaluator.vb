@@ -314,7 +314,6 @@ Friend Class CacheEvaluator
                                 If c = cEndPar Then
                                     If Mid(sExpression, i + 1, 1) = ChrW(cEndPar) Then
                                         i = i + 1
-                                        scrap = scrap & ChrW(c)
                                     Else
                                         Exit Do
                                     End If
@@ -362,6 +361,7 @@ Friend Class CacheEvaluator
                             If i > Len(sExpression) Then
                                 _errMsg = "Invalid date constant"
                                 Err.Raise(1)
+                                Exit Do
                             End If
                             If c = 35 Then
                                 Exit Do
@@ -422,7 +422,8 @@ Friend Class CacheEvaluator
                                 End If
                             Else
                                 Select Case tk.ObjType
-                                    Case EvalObjEnum.evopNULL, EvalObjEnum.evopTrue, EvalObjEnum.evopFalse
+                                    Case EvalObjEnum.evopNULL, EvalObjEnum.evopTrue, EvalObjEnum.evopFalse, EvalObjEnum.evopToday
+                                        If tk.ObjType = EvalObjEnum.evopToday Then tk = New EvalToken(EvalObjEnum.evopDate, DateTime.Today) : i += 1
                                         _parseResult.Add(tk)
                                         st = StateEnum.StateOperand
                                     Case EvalObjEnum.evopInClause
@@ -997,7 +998,7 @@ L0:
                     Return EvalObjEnum.evopExclamation
                 End If
             Case AscW("F"c), AscW("f"c)
-                If Mid(expr, pos, 5) = "FALSE" Then
+                If Mid(expr, pos, 5) = "FALSE" AndAlso Not IsSymbolChar(AscW(Mid(expr, pos + 5, 1) & " ")) Then
                     pos = pos + 4
                     Return EvalObjEnum.evopFalse
                 End If
@@ -1065,7 +1066,7 @@ L0:
                     Return EvalObjEnum.evopMid
                 End If
             Case AscW("N"c), AscW("n"c)
-                If Mid(expr, pos, 4) = "NULL" Then
+                If Mid(expr, pos, 4) = "NULL" AndAlso Not IsSymbolChar(AscW(Mid(expr, pos + 4, 1) & " ")) Then
                     pos = pos + 3
                     Return EvalObjEnum.evopNULL
                 End If
@@ -1101,7 +1102,7 @@ L0:
                     Return EvalObjEnum.evopSumFunc
                 End If
             Case AscW("T"c), AscW("t"c)
-                If Mid(expr, pos, 4) = "TRUE" Then
+                If Mid(expr, pos, 4) = "TRUE" AndAlso Not IsSymbolChar(AscW(Mid(expr, pos + 4, 1) & " ")) Then
                     pos = pos + 3
                     Return EvalObjEnum.evopTrue
                 End If

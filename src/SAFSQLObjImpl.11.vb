@@ -97,7 +97,7 @@ Partial Public Class SAFSQLObjImpl
         ' Only a bare single-table read gets ID order. Left(sQuery, 15) is exactly "SELECT ID FROM
         ' ". Option Compare Text makes these prefix tests case-insensitive.
         If UseQuickRead AndAlso Not InStr(sQuery, " ORDER BY ", CompareMethod.Text) > 0 AndAlso Left(sQuery, 15) = "SELECT ID FROM " Then
-            sQuery = sQuery & " ORDER BY ID"
+            sQuery = Replace(sQuery & " ORDER BY ID", " OPTION (FAST 50) ORDER BY ID", " ORDER BY ID OPTION (FAST 50)")
         End If
 
         _activeQuery = sQuery

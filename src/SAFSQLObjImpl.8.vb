@@ -133,7 +133,7 @@ nextspot:
 48:         End If
 49:     End If
 
-50:     If _useSequentialFind AndAlso pDirection = SAFFindDirectionEnum.Last OrElse pDirection = SAFFindDirectionEnum.Previous Then
+50:     If _useSequentialFind AndAlso (pDirection = SAFFindDirectionEnum.Last OrElse pDirection = SAFFindDirectionEnum.Previous) Then
 51:         If Not _order = "" Then
 52:             aOrderSplit = Split(_order, ",", -1, vbBinaryCompare)
 53:             For x = 0 To UBound(aOrderSplit)
@@ -247,7 +247,7 @@ nextspot:
 145:            Return False
 146:        End If
 
-147:        If _useSequentialFind AndAlso pDirection = SAFFindDirectionEnum.Next OrElse pDirection = SAFFindDirectionEnum.Previous Then
+147:        If _useSequentialFind AndAlso (pDirection = SAFFindDirectionEnum.Next OrElse pDirection = SAFFindDirectionEnum.Previous) Then
 148:            Do
 149:                If pDirection = SAFFindDirectionEnum.Next Then
 150:                    _rec.MoveNext()
@@ -408,7 +408,7 @@ errorhandler:
 47:             _joinRec = Nothing
 48:         End If
 
-49:         oCol = CType(_fields, SAFSQLFields)
+49:         oCol = CType(Fields, SAFSQLFields)
 50:         VC = oCol.Items()
 ' Restart point used after a field's sub-object has been dropped. The loop starts again from the
 ' first field.

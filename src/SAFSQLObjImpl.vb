@@ -267,7 +267,7 @@ Err_Init:
         If liFldCol = 0 OrElse lcRows = 0 Then Exit Function
         liIDCol = -1
         ReDim returnArray(lcRows - 1, liFldCol - 1)
-        If liFldCol > 1 Then
+        If liFldCol > llCalcIDs Then
             ' These arrays are sized for the worst case and shrunk with ReDim Preserve once the
             ' counts are known.
             ReDim lcJoinFld(liFldCol - 1), lcFld(liFldCol - 1), tmpFields(liFldCol - 1), tJoinRets(liFldCol - 1), tRets(liFldCol - 1), tmpFieldsPos(liFldCol - 1)
@@ -397,7 +397,7 @@ Err_Init:
 
                     .MoveNext()
                 Next
-            ElseIf pIncludeBookmarks OrElse liIDCol <> -1 Then
+            ElseIf pIncludeBookmarks OrElse liIDCol <> -1 OrElse liTmpFieldsCount > 0 Then
                 .Bookmark = liStart
                 For liCtr = 0 To lcRows - 1
                     If .EOF Then Exit For
