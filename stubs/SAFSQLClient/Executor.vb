@@ -110,6 +110,7 @@ Namespace Mellaria.SAF.SAFSQLClient
                     Perm(Words(Rw.Names(st)))
                 Case "TRUNCATE"
                     Sql("DELETE FROM " & Rw.Run(st.Skip(st.IndexOf(w(2))).ToList()))
+                    Reseed(NameAt(w, 2).Last(), 0)
                 Case "BEGIN"
                     Server.BeginTran(S)
                 Case "COMMIT"
@@ -120,10 +121,18 @@ Namespace Mellaria.SAF.SAFSQLClient
                     _stop = True
                 Case "SET"
                     If w.Count > 1 AndAlso w(1).K = "v"c Then Unsupported(st)
-                Case "PRINT", "DBCC", "KILL", "RECONFIGURE", "CHECKPOINT", "USE"
+                Case "DBCC"
+                    Dim a = If(k2 = "CHECKIDENT", Args(st, st.IndexOf(w(1)) + 1), New List(Of String))
+                    If a.Count > 2 AndAlso a(1).Equals("RESEED", StringComparison.OrdinalIgnoreCase) Then Reseed(a(0).Split("."c).Last(), CInt(Val(a(2))))
+                Case "PRINT", "KILL", "RECONFIGURE", "CHECKPOINT", "USE"
                 Case Else
-                    Unsupported(st)
+                    If SysProcs.Has(k) Then Exec_(Lex("EXEC ").Concat(st).ToList()) Else Unsupported(st)
             End Select
+        End Sub
+
+        ' The next IDENTITY value of tbl becomes seq + 1.
+        Private Sub Reseed(tbl As String, seq As Object)
+            If Exists("sqlite_sequence", "table") Then Server.Exec(S.Conn, "UPDATE sqlite_sequence SET seq=@p1 WHERE name=@p0 COLLATE NOCASE", tbl, seq)
         End Sub
 
         Private Shared Sub Unsupported(st As List(Of Tok))

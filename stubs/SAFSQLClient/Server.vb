@@ -48,6 +48,10 @@ Namespace Mellaria.SAF.SAFSQLClient
         Private Shared _spid As Integer = 50
         Friend Shared ReadOnly Sync As New Object
 
+        Shared Sub New()
+            SqliteFunction.RegisterFunction(GetType(IsNumericFn))
+        End Sub
+
         Public Shared ReadOnly Property Folder As String
             Get
                 Dim f = Environment.GetEnvironmentVariable("SAFSQL_DATA")

@@ -179,6 +179,16 @@ Namespace Mellaria.SAF.SAFSQLClient
                         rows.Add(New Object() {"UNIQUE (non-clustered)", If(n.Contains("$"), n.Substring(n.IndexOf("$"c) + 1), n), "(n/a)", "(n/a)", "(n/a)", "(n/a)", String.Join(", ", Server.Rows(c, "SELECT name FROM pragma_index_info(@p0)", n).Select(Function(x) x(0)))})
                     Next
                     If rows.Count > 0 Then r.Add(New ResultSet("constraint_type,constraint_name,delete_action,update_action,status_enabled,status_for_replication,constraint_keys", rows))
+                Case "sp_helpindex"
+                    Dim t = arg(0).Split("."c).Last()
+                    Dim rows = Server.Rows(c, "SELECT 'PK_' || @p0, 'clustered, unique, primary key located on PRIMARY', group_concat(name, ', ') FROM pragma_table_info(@p0) WHERE pk > 0 HAVING COUNT(*) > 0", t)
+                    For Each u In Server.Rows(c, "SELECT name, ""unique"" FROM pragma_index_list(@p0) WHERE origin <> 'pk'", t)
+                        Dim n = CStr(u(0))
+                        rows.Add(New Object() {n.Substring(n.IndexOf("$"c) + 1), If(CInt(u(1)) = 1, "nonclustered, unique located on PRIMARY", "nonclustered located on PRIMARY"), String.Join(", ", Server.Rows(c, "SELECT name FROM pragma_index_info(@p0)", n).Select(Function(x) x(0)))})
+                    Next
+                    If rows.Count > 0 Then r.Add(New ResultSet("index_name,index_description,index_keys", rows))
+                Case "sp_helptrigger"
+                    r.Add(New ResultSet("trigger_name,trigger_owner", Server.Rows(c, "SELECT name, 'dbo' FROM sys$modules WHERE type='TR' AND tbl=@p0", arg(0).Split("."c).Last())))
                 Case "sp_helprotect"
                     Dim o = If(arg(0), "").Split("."c).Last()
                     Dim rows = Server.Rows(c, "SELECT CASE WHEN obj='' THEN '.' ELSE 'dbo' END, CASE WHEN obj='' THEN '.' ELSE obj END, grantee, 'dbo', CASE state WHEN 'D' THEN 'Deny' WHEN 'W' THEN 'Grant_WGO' ELSE 'Grant' END, action, CASE WHEN obj='' THEN '.' ELSE '(All+New)' END FROM sys$perms " &
@@ -213,7 +223,7 @@ Namespace Mellaria.SAF.SAFSQLClient
                     End If
                 Case Else
                     ' sp_dboption, sp_changedbowner, sp_change_users_login, xp_instance_regwrite, ...: accepted, no effect
-                    If Not (name.StartsWith("xp_", StringComparison.OrdinalIgnoreCase) OrElse {"sp_dboption", "sp_changedbowner", "sp_change_users_login", "sp_updatestats", "sp_recompile", "sp_refreshview"}.Contains(name.ToLowerInvariant())) Then
+                    If Not (name.StartsWith("xp_", StringComparison.OrdinalIgnoreCase) OrElse {"sp_dboption", "sp_changedbowner", "sp_change_users_login", "sp_updatestats", "sp_recompile", "sp_refreshview", "sp_tableoption"}.Contains(name.ToLowerInvariant())) Then
                         Server.Fail("Could not find stored procedure '" & name & "'.")
                     End If
             End Select

@@ -160,6 +160,16 @@ Namespace Mellaria.SAF.SAFSQLClient
         End Function
     End Module
 
+    ' ISNUMERIC(x): 1 when x reads as a number.
+    <SqliteFunction(Name:="ISNUMERIC", Arguments:=1, FuncType:=FunctionType.Scalar)>
+    Friend Class IsNumericFn
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            Dim d As Double
+            Return If(Double.TryParse(Convert.ToString(args(0), Globalization.CultureInfo.InvariantCulture), Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, d), 1, 0)
+        End Function
+    End Class
+
     ' T-SQL to SQLite for one statement. Each rule is a small step over the tokens; add new forms here.
     Friend Class Rewriter
         Private ReadOnly S As Session
@@ -239,7 +249,7 @@ Namespace Mellaria.SAF.SAFSQLClient
                         Case "@@TRANCOUNT" : rep = If(Server.InTran, "1", "0")
                         Case "@@ERROR" : rep = "0"
                     End Select
-                ElseIf t.K = "i"c AndAlso call_ Then
+                ElseIf t.K = "i"c AndAlso call_ AndAlso Not t.Is_("WITH") Then
                     Dim p = nx
                     Dim a As List(Of String)
                     Select Case t.T.ToUpperInvariant()
@@ -412,7 +422,11 @@ Namespace Mellaria.SAF.SAFSQLClient
                 items.Remove(own)
                 Return head & If(items.Count = 0, "", " FROM " & String.Join(", ", items.Select(Function(it) Text(it)))) & If(where = "", "", " WHERE " & where)
             End If
-            Return head & " WHERE " & tgt.T & ".rowid IN (SELECT " & tgt.T & ".rowid FROM " & Text(from) & ")"
+            ' SET reads another alias o of the join: o becomes a subquery of the join that carries the target's rowid
+            Dim st = ts.Skip(si + 1).Take(fi - si - 1).ToList()
+            Dim o = st.Where(Function(t, j) (t.K = "i"c OrElse t.K = "q"c) AndAlso At(st, j + 1).T = "." AndAlso Not t.Name.Equals(tgt.Name, StringComparison.OrdinalIgnoreCase)).FirstOrDefault()
+            If o Is Nothing Then Return head & " WHERE " & tgt.T & ".rowid IN (SELECT " & tgt.T & ".rowid FROM " & Text(from) & ")"
+            Return head & " FROM (SELECT " & tgt.T & ".rowid AS ""rid$"", " & o.T & ".* FROM " & Text(from) & ") AS " & o.T & " WHERE " & o.T & ".""rid$"" = " & tgt.T & ".rowid"
         End Function
     End Class
 
