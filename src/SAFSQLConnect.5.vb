@@ -349,6 +349,7 @@ Partial Public Class SAFSQLConnect
 					' This finds user options of type ID for this register whose numeric value
 					' names no row in the register table. A value of 0 or a non-numeric value is
 					' left alone.
+					Err.Clear()
 					oRS = NewRecordset("SELECT * FROM SAFUserOption WHERE ID In (SELECT B.ID FROM SAFOptionList A, SAFUserOption B WHERE A.TableName='" & TableInfo1.Name & "' AND A.Type='ID' AND A.Category=B.Category AND A.Name=B.Name AND IsNumeric(B.OptValue) <> 0 AND Cast(IsNull(B.OptValue, 0) AS money) <> 0 AND Not Exists (SELECT * FROM " & TableInfo1.Name & " X WHERE CAST(B.OptValue AS money)=X.ID))", 0, "")
 					' Err.Number is nonzero when the query failed, for example when the register
 					' table does not exist. The cleanup for that table is then skipped.
@@ -381,9 +382,9 @@ Partial Public Class SAFSQLConnect
 								If .LinkProperty.Name = "IDREF" Then
 									' IDREF links are checked against the L_ table of the linked
 									' object.
-									ExecuteSQL("UPDATE A SET A." & .LinkProperty.Value & " = NULL  from " & Convert.ToString(oSAFObject.Attributes(ISAFObjectAttributeEnum.soaSQLTables)) & " A LEFT JOIN L_" & .LinkObject & " X ON A." & .LinkProperty.Value & "=X.IDREF  WHERE A." & .LinkProperty.Value & " IS NOT NULL AND X.IDREF IS NULL", 0)
+									ExecuteSQL("UPDATE A SET A." & .LinkProperty.Value & " = NULL  from " & TableInfo1.Name & " A LEFT JOIN L_" & .LinkObject & " X ON A." & .LinkProperty.Value & "=X.IDREF  WHERE A." & .LinkProperty.Value & " IS NOT NULL AND X.IDREF IS NULL", 0)
 								Else
-									ExecuteSQL("UPDATE A  SET A." & .LinkProperty.Value & " = NULL  from " & Convert.ToString(oSAFObject.Attributes(ISAFObjectAttributeEnum.soaSQLTables)) & " A LEFT JOIN " & .LinkObject & " X ON A." & .LinkProperty.Value & "=X." & .LinkProperty.Name & " WHERE A." & .LinkProperty.Value & " IS NOT NULL AND X." & .LinkProperty.Name & " IS NULL", 0)
+									ExecuteSQL("UPDATE A  SET A." & .LinkProperty.Value & " = NULL  from " & TableInfo1.Name & " A LEFT JOIN " & .LinkObject & " X ON A." & .LinkProperty.Value & "=X." & .LinkProperty.Name & " WHERE A." & .LinkProperty.Value & " IS NOT NULL AND X." & .LinkProperty.Name & " IS NULL", 0)
 								End If
 							End If
 						End If
