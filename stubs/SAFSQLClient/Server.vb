@@ -50,6 +50,7 @@ Namespace Mellaria.SAF.SAFSQLClient
 
         Shared Sub New()
             SqliteFunction.RegisterFunction(GetType(ConvertFunction))
+            SqliteFunction.RegisterFunction(GetType(IsNumericFn))
         End Sub
 
         Public Shared ReadOnly Property Folder As String

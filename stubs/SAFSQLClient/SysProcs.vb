@@ -240,7 +240,7 @@ Namespace Mellaria.SAF.SAFSQLClient
                     End If
                 Case Else
                     ' sp_dboption, sp_changedbowner, sp_change_users_login, xp_instance_regwrite, ...: accepted, no effect
-                    If Not (name.StartsWith("xp_", StringComparison.OrdinalIgnoreCase) OrElse {"sp_dboption", "sp_changedbowner", "sp_change_users_login", "sp_updatestats", "sp_recompile", "sp_refreshview"}.Contains(name.ToLowerInvariant())) Then
+                    If Not (name.StartsWith("xp_", StringComparison.OrdinalIgnoreCase) OrElse {"sp_dboption", "sp_changedbowner", "sp_change_users_login", "sp_updatestats", "sp_recompile", "sp_refreshview", "sp_tableoption"}.Contains(name.ToLowerInvariant())) Then
                         Server.Fail("Could not find stored procedure '" & name & "'.")
                     End If
             End Select
