@@ -7,8 +7,11 @@ Public Class TableDef
     Public Fields As ISAFFields
     Public IsDocument As Boolean
     Public IsRegister As Boolean
-    ''' <summary>The tables and fields that link to this table: (n, 0) table, (n, 1) field.</summary>
+    ''' <summary>The tables and fields that link to this table: (n, 0) table, (n, 1) field, (n, 2)
+    ''' True where a link keeps the record from being deleted.</summary>
     Public Links As Object(,)
+    ''' <summary>The indexes the host defines for the table (index name, then Field_1, ...).</summary>
+    Public Indexes As ISAFParams
 End Class
 
 Public Class Host
@@ -98,6 +101,8 @@ Public Class HostObject
         If host.Tables.TryGetValue(safType, def) AndAlso def.Fields IsNot Nothing Then
             Impl.Attributes(ISAFObjectAttributeEnum.sysIsafobjectAttributeFields) = def.Fields
         End If
+        ' A document's own fields are in its L_ table; its GDocument row is the document.
+        If def IsNot Nothing AndAlso def.IsDocument Then Impl.Attributes(ISAFObjectAttributeEnum.sysIsafobjectAttributeRealTableName) = "L_" & safType
         If safType <> "ISAFObject" Then Impl.Query = "SELECT * FROM " & safType
     End Sub
 
@@ -109,12 +114,15 @@ Public Class HostObject
 
     Public Property Attributes(pIndex As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
         Get
+            Dim def As TableDef = Nothing
+            _host.Tables.TryGetValue(_type, def)
             Select Case pIndex
                 Case ISAFObjectAttributeEnum.saoAttrParentChild
                     Return False
                 Case ISAFObjectAttributeEnum.sysIsafobjectAttributeLinks
-                    Dim def As TableDef = Nothing
-                    Return If(_host.Tables.TryGetValue(_type, def), def.Links, Nothing)
+                    Return def?.Links
+                Case ISAFObjectAttributeEnum.safOAViewDefinitionIndex
+                    Return def?.Indexes
             End Select
             Return Impl.Attributes(pIndex)
         End Get

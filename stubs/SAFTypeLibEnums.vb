@@ -81,10 +81,12 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         Open = 4 : Close = 5 : lgaInform = 6
     End Enum
 
-    ' The SAFField* names are the ones SAFSQLField.Attributes handles. Other spellings share their values.
+    ' The SAFField* names are the ones SAFSQLField.Attributes handles. Other spellings share their values:
+    ' Field set turns 0 into NULL in ID fields that are links (SAF_ADVO3) and looks up register codes for
+    ' numeric fields (SAF_NUMERIC, which SAFSQLField answers from FType as IsFixedLength).
     Public Enum ISAFFieldAttributeEnum
         SAFFieldIsVariable = 1 : SAFFieldIsAutoIncr = 2 : SAFFieldIsSystem = 3
-        SAFFieldIsLink = 4 : fiaLink = 4
+        SAFFieldIsLink = 4 : fiaLink = 4 : SAF_ADVO3 = 4
         SAFFieldIsData = 5 : fialtStored = 5
         SAFFieldIsInheritance = 6
         SAFFieldIsInherited = 7 : fiaCalc = 7 : ISAFFAGDocument = 7 : SAFFieldAttributeYLinkChatDoc = 7
@@ -97,12 +99,12 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SAFFieldNoUpdate = 17 : sfaDontUpdate = 17
         SAFFieldIsFilestream = 18 : SAF_FIELD_ROWGUIDCOL = 18
         SAFFieldIsRowGUIDCol = 19 : SAF_FIELD_ROWGUID = 19
-        SAFFieldIsMaxBLOB = 20 : SAFFieldTemporaryWrite = 21 : SAFFieldIsFixedLength = 22
+        SAFFieldIsMaxBLOB = 20 : SAFFieldTemporaryWrite = 21 : SAFFieldIsFixedLength = 22 : SAF_NUMERIC = 22
         SAFFieldAllowsZeroLength = 23 : e_AttributeIsString = 23
         SAFFieldIsDateTime = 24 : e_AttributeIsDateTime = 24
         SAFFieldDatabaseType = 25 : fialtType = 25 : SAF_FIELD_FROMCHANGESTRUCTURE = 25 : SafFALinkType = 25
         fialtNativeType = 40 : e_AttributeIsNested = 41 : SAF_FIELD_USER = 42 : SAF_FIELD_COMPUTED = 43
-        SAF_DEFAULT = 44 : SAF_RELFIELD = 45 : SAF_NUMERIC = 46 : SAF_ADVO3 = 47 : SAF_FILE_LOCKED = 48
+        SAF_DEFAULT = 44 : SAF_RELFIELD = 45 : SAF_FILE_LOCKED = 48
         IsGFolderField = 49 : SAFFieldAttribute_NoERDiagram = 50
     End Enum
 
@@ -112,6 +114,8 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         IncludeHiddenFields = 2
     End Enum
 
+    ' A linked object gets its LinkQuery ("ID=<?>") as SAFObjectAttributeQuery and reads it as its init filter;
+    ' its LinkOrder (SAFObjectAttributeOrder) as its query order.
     Public Enum ISAFObjectAttributeEnum
         sysIsafobjectAttributeFields = 1 : sysIsafobjectAttributeMdlSet = 2 : sysIsafobjectAttributeAllowAllWrites = 3
         sysIsafobjectAttributeRecordsetType = 4 : sysIsafobjectAttributeDeleteAll = 5 : sysIsafobjectAttributeCheckLinks = 6
@@ -119,12 +123,12 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         sysIsafobjectAttributeNestedUpdate = 10 : sysIsafobjectAttributeAddEnabled = 11 : sysIsafobjectAttributeDeleteEnabled = 12
         sysIsafobjectAttributeUpdateEnabled = 13 : SysIsafobjectTable = 14 : sysIsafobjectAttributeRealTableName = 15
         sysIsafobjectAttributeInheritQuery = 16 : sysIsafobjectAttributeForceLinkRequery = 17 : sysIsafobjectAttributeForceRecordRequery = 18
-        sysIsafobjectAttributeFilter_Init = 19 : SAFObjectAttributeWhere = 19
+        sysIsafobjectAttributeFilter_Init = 19 : SAFObjectAttributeWhere = 19 : SAFObjectAttributeQuery = 19
         sysIsafobjectAttributeArchiveFilter = 20 : sysIsafobjectAttributeIsValid = 21 : SYSISafobjectErrorDescription = 22
-        sysIsafobjectAttributeQueryOrder = 23 : sysIsafobjectAttributeReferencingField = 24 : sysIsafobjectAttributeAbsolutePosition = 25
+        sysIsafobjectAttributeQueryOrder = 23 : SAFObjectAttributeOrder = 23 : sysIsafobjectAttributeReferencingField = 24 : sysIsafobjectAttributeAbsolutePosition = 25
         sysIsafobjectAttributeLinks = 26 : ISAFOBJECTATTR_LINKS = 26
-        saoAttrParentChild = 27 : SAFObjectAttributeFilter = 28 : SAFObjectAttributeQuery = 29 : SAFObjectAttributeSQL = 30
-        SAFObjectAttributeOrder = 31 : SAFAttribute_IDRefName = 32 : soaSQLTables = 33 : safOAMultilang = 34 : safOAViewDefinitionIndex = 35
+        saoAttrParentChild = 27 : SAFObjectAttributeFilter = 28 : SAFObjectAttributeSQL = 30
+        SAFAttribute_IDRefName = 32 : soaSQLTables = 33 : safOAMultilang = 34 : safOAViewDefinitionIndex = 35
     End Enum
 
     ' SAFSQLConnect.Attributes also answers the bare numbers -2..-6 and -23..-25, so named members avoid them,

@@ -12,7 +12,7 @@ Namespace Mellaria.SAF.SAFSQLClient
 
         Public Sub New(s As Session, ps As List(Of Parameter))
             Me.S = s
-            P = If(ps, New List(Of Parameter))
+            P = If(ps Is Nothing, New List(Of Parameter), New List(Of Parameter)(ps))
             Rw = New Rewriter(s)
         End Sub
 
@@ -95,6 +95,7 @@ Namespace Mellaria.SAF.SAFSQLClient
             Select Case k
                 Case "SELECT", "INSERT", "DELETE", "WITH"
                     Sql(Rw.Run(st))
+                    If k = "INSERT" Then Rw.Inserted = True
                 Case "UPDATE"
                     If k2 <> "STATISTICS" Then Sql(Rw.Run(st))
                 Case "EXEC", "EXECUTE"
@@ -118,8 +119,15 @@ Namespace Mellaria.SAF.SAFSQLClient
                     Server.EndTran(False)
                 Case "RETURN"
                     _stop = True
+                Case "DECLARE"
+                    P.Add(New Parameter(w(1).T, DBNull.Value))
                 Case "SET"
-                    If w.Count > 1 AndAlso w(1).K = "v"c Then Unsupported(st)
+                    Dim x = If(w.Count > 2 AndAlso w(2).T = "=", P.FindLast(Function(q) ("@" & q.Name.TrimStart("@"c)).Equals(w(1).T, StringComparison.OrdinalIgnoreCase)), Nothing)
+                    If x IsNot Nothing Then
+                        x.Value = Scalar("SELECT " & Rw.Run(st.Skip(st.IndexOf(w(2)) + 1).ToList()))
+                    ElseIf w.Count > 1 AndAlso w(1).K = "v"c Then
+                        Unsupported(st)
+                    End If
                 Case "PRINT", "DBCC", "KILL", "RECONFIGURE", "CHECKPOINT", "USE"
                 Case Else
                     Unsupported(st)

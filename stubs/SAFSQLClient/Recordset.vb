@@ -55,6 +55,7 @@ Namespace Mellaria.SAF.SAFSQLClient
         Private ReadOnly _all As New List(Of Row)
         Private _view As New List(Of Row)
         Private _pos As Integer
+        Private _before As Integer
         Private _filter As String = ""
         Private _closed As Boolean
 
@@ -301,18 +302,26 @@ Namespace Mellaria.SAF.SAFSQLClient
         End Function
 
         Public Sub AddNew() Implements IRecordset.AddNew
+            _before = _pos
             Dim r As New Row With {.Bm = If(_all.Count = 0, 1, _all.Max(Function(x) x.Bm) + 1), .V = Enumerable.Repeat(CObj(DBNull.Value), _cols.Count).ToArray(), .Added = True}
             _all.Add(r) : _view.Add(r)
             _pos = _view.Count - 1
         End Sub
 
+        ' An added row stays "added" until Update; CancelUpdate drops it and goes back to the row
+        ' that was current before AddNew.
         Public Sub Update() Implements IRecordset.Update
-            Cur.Old = Nothing
+            Dim r = Cur
+            r.Old = Nothing : r.Added = False
         End Sub
 
         Public Sub CancelUpdate() Implements IRecordset.CancelUpdate
             Dim r = Cur
-            If r.Old IsNot Nothing Then r.V = r.Old : r.Old = Nothing
+            If r.Added Then
+                _all.Remove(r) : _view.RemoveAt(_pos) : _pos = Math.Min(_before, _view.Count)
+            ElseIf r.Old IsNot Nothing Then
+                r.V = r.Old : r.Old = Nothing
+            End If
         End Sub
 
         Public Sub Delete() Implements IRecordset.Delete

@@ -179,6 +179,15 @@ Namespace Mellaria.SAF.SAFSQLClient
                         rows.Add(New Object() {"UNIQUE (non-clustered)", If(n.Contains("$"), n.Substring(n.IndexOf("$"c) + 1), n), "(n/a)", "(n/a)", "(n/a)", "(n/a)", String.Join(", ", Server.Rows(c, "SELECT name FROM pragma_index_info(@p0)", n).Select(Function(x) x(0)))})
                     Next
                     If rows.Count > 0 Then r.Add(New ResultSet("constraint_type,constraint_name,delete_action,update_action,status_enabled,status_for_replication,constraint_keys", rows))
+                Case "sp_helpindex"
+                    Dim t = arg(0).Split("."c).Last()
+                    Dim rows = Server.Rows(c, "SELECT 'PK_' || @p0, 'clustered, unique, primary key located on PRIMARY', group_concat(name, ', ') FROM (SELECT name FROM pragma_table_info(@p0) WHERE pk > 0 ORDER BY pk) HAVING COUNT(*) > 0", t)
+                    For Each x In Server.Rows(c, "SELECT name, ""unique"" FROM pragma_index_list(@p0) WHERE origin <> 'pk'", t)
+                        Dim n = CStr(x(0))
+                        rows.Add(New Object() {n.Substring(n.IndexOf("$"c) + 1), If(CInt(x(1)) = 1, "nonclustered, unique located on PRIMARY", "nonclustered located on PRIMARY"),
+                                 String.Join(", ", Server.Rows(c, "SELECT name || CASE WHEN ""desc"" THEN '(-)' ELSE '' END FROM pragma_index_xinfo(@p0) WHERE key = 1", n).Select(Function(k) k(0)))})
+                    Next
+                    If rows.Count > 0 Then r.Add(New ResultSet("index_name,index_description,index_keys", rows))
                 Case "sp_helprotect"
                     Dim o = If(arg(0), "").Split("."c).Last()
                     Dim rows = Server.Rows(c, "SELECT CASE WHEN obj='' THEN '.' ELSE 'dbo' END, CASE WHEN obj='' THEN '.' ELSE obj END, grantee, 'dbo', CASE state WHEN 'D' THEN 'Deny' WHEN 'W' THEN 'Grant_WGO' ELSE 'Grant' END, action, CASE WHEN obj='' THEN '.' ELSE '(All+New)' END FROM sys$perms " &

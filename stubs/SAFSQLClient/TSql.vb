@@ -163,6 +163,8 @@ Namespace Mellaria.SAF.SAFSQLClient
     ' T-SQL to SQLite for one statement. Each rule is a small step over the tokens; add new forms here.
     Friend Class Rewriter
         Private ReadOnly S As Session
+        ' SCOPE_IDENTITY() is the last identity inserted in this batch, NULL before any INSERT.
+        Public Inserted As Boolean
         Public Sub New(s As Session)
             Me.S = s
         End Sub
@@ -239,7 +241,7 @@ Namespace Mellaria.SAF.SAFSQLClient
                         Case "@@TRANCOUNT" : rep = If(Server.InTran, "1", "0")
                         Case "@@ERROR" : rep = "0"
                     End Select
-                ElseIf t.K = "i"c AndAlso call_ Then
+                ElseIf t.K = "i"c AndAlso call_ AndAlso Not t.Is_("WITH") Then
                     Dim p = nx
                     Dim a As List(Of String)
                     Select Case t.T.ToUpperInvariant()
@@ -247,7 +249,7 @@ Namespace Mellaria.SAF.SAFSQLClient
                         Case "LEN", "DATALENGTH" : rep = "LENGTH"
                         Case "SUBSTRING" : rep = "SUBSTR"
                         Case "GETDATE", "CURRENT_TIMESTAMP", "SYSDATETIME" : Args(ts, p) : rep = "(" & Now & ")"
-                        Case "SCOPE_IDENTITY" : Args(ts, p) : rep = "last_insert_rowid()"
+                        Case "SCOPE_IDENTITY" : Args(ts, p) : rep = If(Inserted, "last_insert_rowid()", "NULL")
                         Case "NEWID" : Args(ts, p) : rep = "(lower(hex(randomblob(16))))"
                         Case "SUSER_SNAME", "SUSER_NAME", "ORIGINAL_LOGIN" : Args(ts, p) : rep = Lit(S.Login)
                         Case "USER_NAME" : Args(ts, p) : rep = Lit(S.User)
