@@ -278,8 +278,9 @@ Public Class SAFSQLField
                             Return ""
                     End Select
             End Select
-            ' Attributes not handled above read as "".
-            Return ""
+            ' Attributes not handled above read as Nothing, which CBool takes as False and
+            ' Convert.ToString as "".
+            Return Nothing
         End Get
         Set(ByVal value As Object)
             ' Attributes missing from this Select, including the derived ones, are ignored on

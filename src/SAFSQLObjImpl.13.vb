@@ -30,7 +30,8 @@ Partial Public Class SAFSQLObjImpl
                 End If
             Case SAFDataType.enFLongMemo, SAFDataType.enFPict, SAFDataType.enFHClip
                 pa.Type = TypeEnum.adVarBinary
-                ' Here value must be a byte array, and the parameter size is its length.
+                ' An empty value ("", Nothing, DBNull) becomes an empty byte array.
+                If Convert.ToString(value) = "" Then value = New Byte() {}
                 pa.Size = CType(value, Byte()).Length
                 pa.Value = value
             Case SAFDataType.enFBoolean, SAFDataType.enFSet

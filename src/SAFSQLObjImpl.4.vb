@@ -297,13 +297,14 @@ SAFObjErr:
             Dim tmpAr() As String
 
             _query = value
-            ' _tableName is taken from the query only for the plain four-token form. For
-            ' example, "SELECT * FROM Customers" splits into four parts (UBound 3) and gives
-            ' Customers. A WHERE clause or a doubled space leaves _tableName unchanged.
+            ' _tableName and _realTableName are taken from the query only for the plain four-token
+            ' form. For example, "SELECT * FROM Customers" splits into four parts (UBound 3) and
+            ' gives Customers. A WHERE clause or a doubled space leaves them unchanged.
             If _safType = "ISAFObject" AndAlso Left(_query, 14) = "SELECT * FROM " Then
                 tmpAr = Split(_query, " ", , CompareMethod.Text)
                 If UBound(tmpAr) = 3 Then
                     _tableName = tmpAr(3)
+                    _realTableName = _tableName
                 End If
             End If
         End Set
@@ -325,11 +326,19 @@ SAFObjErr:
     End Sub
 
     ''' <summary>
-    ''' The getter returns Nothing for every index. Reference values other than strings and
-    ''' arrays go to the first branch, which accepts only Fields and ignores any other index.
+    ''' The getter answers the attributes callers read back, Nothing for the others. Reference
+    ''' values other than strings and arrays go to the first branch of the setter, which accepts
+    ''' only Fields and ignores any other index.
     ''' </summary>
     Public Property Attributes(ByVal pIndex As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
         Get
+            Select Case pIndex
+                Case ISAFObjectAttributeEnum.SYSISafobjectErrorDescription : Return _errorDescription
+                Case ISAFObjectAttributeEnum.SysIsafobjectTable : Return _tableName
+                Case ISAFObjectAttributeEnum.sysIsafobjectAttributeRealTableName : Return _realTableName
+                Case ISAFObjectAttributeEnum.sysIsafobjectAttributeInheritQuery : Return _inheritQuery
+            End Select
+            Return Nothing
         End Get
         Set(ByVal pValue As Object)
 

@@ -84,7 +84,7 @@ Partial Public Class SAFSQLObjImpl
                 sfieldnames = ""
                 sfieldnamos = ""
                 Dim fi As ISAFField
-                For Each fi In _fields
+                For Each fi In Fields
                     If fi.IndexType = IndexTypeEnum.e_FieldIndex Then
                         sfieldnames = sfieldnames & fi.Name & ","
                         If CBool(fi.Attributes(ISAFFieldAttributeEnum.e_AttributeIsDateTime)) Then

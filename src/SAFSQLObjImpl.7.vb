@@ -162,7 +162,7 @@ errcatch:
 78:       CloseRecordset(r)
 
         ' VALIDATE LISTA DE TAREFAS
-79:       If Not CheckRegisterUsage(GetID(), "BQListRow", "BBookingRow") Then
+79:       If CheckRegisterUsage(GetID(), "BQListRow", "BBookingRow") Then
 80:         Err.Clear()
 81:         Err.Source = "SAFServer"
 82:         Err.Description = ErrMessage(SAFServerErrorEnum.SAFSRV_CANNOT_DELETE_LINKED_RECORD) & _safConnect.Parent.Translate(_safType, SAFLanguageEnum.SAFLanguage_Server, SAFLanguageEnum.SAFLanguage_Client) & _safConnect.Parent.Translate("Mes_DeleteBQList", SAFLanguageEnum.SAFLanguage_Server, SAFLanguageEnum.SAFLanguage_Client)
@@ -171,7 +171,7 @@ errcatch:
 85:       End If
 
         ' VALIDATE STATEMENT BUDGET FIELD
-86:       If Not CheckRegisterUsage(GetID(), "BQStatmCondition", "BBookingRow") Then
+86:       If CheckRegisterUsage(GetID(), "BQStatmCondition", "BBookingRow") Then
 87:         Err.Clear()
 88:         Err.Source = "SAFServer"
 89:         Err.Description = ErrMessage(SAFServerErrorEnum.SAFSRV_CANNOT_DELETE_LINKED_RECORD) & _safConnect.Parent.Translate(_safType, SAFLanguageEnum.SAFLanguage_Server, SAFLanguageEnum.SAFLanguage_Client) & _safConnect.Parent.Translate("Mes_DeleteBQStatement", SAFLanguageEnum.SAFLanguage_Server, SAFLanguageEnum.SAFLanguage_Client)
@@ -180,14 +180,14 @@ errcatch:
 92:       End If
 
         ' VALIDATE LISTA DE REGISTOS
-93:       If Not CheckRegisterUsage(GetID(), "WQListRow", "WDocumentRow") Then
+93:       If CheckRegisterUsage(GetID(), "WQListRow", "WDocumentRow") Then
 94:         Err.Clear()
 95:         Err.Source = "SAFServer"
 96:         Err.Description = ErrMessage(SAFServerErrorEnum.SAFSRV_CANNOT_DELETE_LINKED_RECORD) & _safConnect.Parent.Translate(_safType, SAFLanguageEnum.SAFLanguage_Server, SAFLanguageEnum.SAFLanguage_Client) & _safConnect.Parent.Translate("Mes_DeleteWQList", SAFLanguageEnum.SAFLanguage_Server, SAFLanguageEnum.SAFLanguage_Client)
 97:         Err.Raise(SAFServerErrorEnum.SAFSRV_CANNOT_DELETE_LINKED_RECORD)
 98:         Return False
 99:       End If
-100:      If Not CheckRegisterUsage(GetID(), "WQListRow2", "WDocumentRow") Then
+100:      If CheckRegisterUsage(GetID(), "WQListRow2", "WDocumentRow") Then
 101:        Err.Clear()
 102:        Err.Source = "SAFServer"
 103:        Err.Description = ErrMessage(SAFServerErrorEnum.SAFSRV_CANNOT_DELETE_LINKED_RECORD) & _safConnect.Parent.Translate(_safType, SAFLanguageEnum.SAFLanguage_Server, SAFLanguageEnum.SAFLanguage_Client) & _safConnect.Parent.Translate("Mes_DeleteWQList", SAFLanguageEnum.SAFLanguage_Server, SAFLanguageEnum.SAFLanguage_Client)
@@ -196,7 +196,7 @@ errcatch:
 106:      End If
 
         ' VALIDATE LISTA CONDICAO DO EXTRATO
-107:      If Not CheckRegisterUsage(GetID(), "WQStatmCondition", "WDocumentRow") Then
+107:      If CheckRegisterUsage(GetID(), "WQStatmCondition", "WDocumentRow") Then
 108:        Err.Clear()
 109:        Err.Source = "SAFServer"
 110:        Err.Description = ErrMessage(SAFServerErrorEnum.SAFSRV_CANNOT_DELETE_LINKED_RECORD) & _safConnect.Parent.Translate(_safType, SAFLanguageEnum.SAFLanguage_Server, SAFLanguageEnum.SAFLanguage_Client) & _safConnect.Parent.Translate("Mes_DeleteWQStatement", SAFLanguageEnum.SAFLanguage_Server, SAFLanguageEnum.SAFLanguage_Client)

@@ -404,8 +404,7 @@ SKIP_INDEXES:
                              (TypeName(val_Renamed) = "Byte()" AndAlso fldname = "SAFFILE.FILEDATA" AndAlso CType(val_Renamed, Byte()).Length = 0) _
                              OrElse ((fldname = "SAFFile.Name" OrElse fldname = "SAFFile.FILEPATH" OrElse fldname = "SAFFile.FILENAME") AndAlso Convert.ToString(val_Renamed) = "")
                             ) Then
-                                SQLExecute("INSERT INTO SAFFile DEFAULT VALUES;")
-                                rec = NewRecordset("SELECT scope_identity() AS ID", 0)
+                                rec = NewRecordset("INSERT INTO SAFFile DEFAULT VALUES;SELECT scope_identity() AS ID", 0)
                                 If rec.EOF Then
                                     CloseRecordset(rec)
                                     Return Nothing
