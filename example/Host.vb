@@ -7,10 +7,11 @@ Public Class TableDef
     Public Fields As ISAFFields
     Public IsDocument As Boolean
     Public IsRegister As Boolean
-    ''' <summary>The tables and fields that link to this table: (n, 0) table, (n, 1) field.</summary>
+    ''' <summary>The tables and fields that link to this table: (n, 0) table, (n, 1) field, (n, 2)
+    ''' True where a link keeps the record from being deleted.</summary>
     Public Links As Object(,)
-    ''' <summary>Indexes: name and columns ("Code, Date DESC"); U_ names are unique.</summary>
-    Public Indexes As New Dictionary(Of String, String)
+    ''' <summary>The indexes the host defines for the table (index name, then Field_1, ...).</summary>
+    Public Indexes As ISAFParams
     ''' <summary>The table that holds the rows when it is not the type's own name, and the query the type's view shows.</summary>
     Public RealTable, InheritQuery As String
 End Class
@@ -102,6 +103,8 @@ Public Class HostObject
         If host.Tables.TryGetValue(safType, def) AndAlso def.Fields IsNot Nothing Then
             Impl.Attributes(ISAFObjectAttributeEnum.sysIsafobjectAttributeFields) = def.Fields
         End If
+        ' A document's own fields are in its L_ table; its GDocument row is the document.
+        If def IsNot Nothing AndAlso def.IsDocument Then Impl.Attributes(ISAFObjectAttributeEnum.sysIsafobjectAttributeRealTableName) = "L_" & safType
         If def?.RealTable <> "" Then Impl.Attributes(ISAFObjectAttributeEnum.sysIsafobjectAttributeRealTableName) = def.RealTable
         If def?.InheritQuery <> "" Then Impl.Attributes(ISAFObjectAttributeEnum.sysIsafobjectAttributeInheritQuery) = def.InheritQuery
         If safType <> "ISAFObject" Then Impl.Query = "SELECT * FROM " & safType
@@ -115,26 +118,15 @@ Public Class HostObject
 
     Public Property Attributes(pIndex As ISAFObjectAttributeEnum) As Object Implements ISAFObject.Attributes
         Get
+            Dim def As TableDef = Nothing
+            _host.Tables.TryGetValue(_type, def)
             Select Case pIndex
                 Case ISAFObjectAttributeEnum.saoAttrParentChild
                     Return False
                 Case ISAFObjectAttributeEnum.sysIsafobjectAttributeLinks
-                    Dim def As TableDef = Nothing
-                    Return If(_host.Tables.TryGetValue(_type, def), def.Links, Nothing)
+                    Return def?.Links
                 Case ISAFObjectAttributeEnum.safOAViewDefinitionIndex
-                    Dim def As TableDef = Nothing
-                    If Not _host.Tables.TryGetValue(_type, def) OrElse def.Indexes.Count = 0 Then Return Nothing
-                    Dim p = _host.newISAFParams()
-                    For Each ix In def.Indexes
-                        Dim cols = ix.Value.Split(","c)
-                        For i = 1 To cols.Length
-                            Dim c = cols(i - 1).Trim().Split(" "c)
-                            SAFServFunctions.ParamsValue(p, ix.Key, "Field_" & i) = c(0)
-                            If c.Length > 1 Then SAFServFunctions.ParamsValue(p, ix.Key, "Field_" & i & "_desc") = True
-                        Next
-                        If ix.Key.StartsWith("U_") Then SAFServFunctions.ParamsValue(p, ix.Key, "Unique") = True
-                    Next
-                    Return p
+                    Return def?.Indexes
             End Select
             Return Impl.Attributes(pIndex)
         End Get
