@@ -2,20 +2,6 @@
 ' translation, server facts; then the rules they rest on.
 Public Class ConnectionTests
 
-    Private Shared Function P(h As Host, ParamArray kv() As Object) As ISAFParams
-        Dim x = h.newISAFParams()
-        For i = 0 To kv.Length - 1 Step 2
-            SAFServFunctions.ParamsValue(x, CStr(kv(i)).Split("/"c)) = kv(i + 1)
-        Next
-        Return x
-    End Function
-
-    Private Shared Sub Sql(h As Host, ParamArray statements() As String)
-        For Each s In statements
-            h.Conn.ExecuteSQL(s, SQLExecuteEnum.saBatchExecute)
-        Next
-    End Sub
-
     Private Shared Function OpenAnn(db As String, admin As Host) As Host
         Assert.True(admin.Conn.SAFUser.Add("ann", "secret"))
         Return TestDb.Open(db, "ann", "secret")
@@ -69,12 +55,12 @@ Public Class ConnectionTests
     <Fact>
     Public Sub LockLockInfoAndUnLock()
         Dim h = TestDb.Open(TestDb.Create())
-        Assert.True(CBool(h.Conn.Execute("Lock", P(h, "SAFType", "GDocument", "ID/1", 5, "LockType", "Edit"))))
-        Dim info = P(h, "SAFType", "GDocument")
+        Assert.True(CBool(h.Conn.Execute("Lock", Params(h, "SAFType", "GDocument", "ID/1", 5, "LockType", "Edit"))))
+        Dim info = Params(h, "SAFType", "GDocument")
         Assert.True(CBool(h.Conn.Execute("LockInfo", info)))
         Assert.Equal("5|Edit|" & h.Conn.UserID, String.Join("|", SAFServFunctions.ParamsValue(info, "ID", "1"), info("LockType"), info("IDSAFUSER")))
-        Assert.True(CBool(h.Conn.Execute("UnLock", P(h, "SAFType", "GDocument", "ID/1", 5))))
-        Assert.False(CBool(h.Conn.Execute("LockInfo", P(h, "SAFType", "GDocument"))))
+        Assert.True(CBool(h.Conn.Execute("UnLock", Params(h, "SAFType", "GDocument", "ID/1", 5))))
+        Assert.False(CBool(h.Conn.Execute("LockInfo", Params(h, "SAFType", "GDocument"))))
     End Sub
 
     <Fact>
@@ -140,10 +126,10 @@ Public Class ConnectionTests
         Assert.Equal(0, c.Execute("MaxSize", Nothing))
         Dim kb = New IO.FileInfo(IO.Path.Combine(Environment.GetEnvironmentVariable("SAFSQL_DATA"), db & ".db")).Length \ 1024
         Assert.Equal(Of Object)(Math.Round(kb / 1024), c.Execute("ActualSize", Nothing))
-        Assert.Equal(True, c.Execute("Database_Exists", P(h, "DataPath", "(local)\", "DataName", db)))
-        Assert.Null(c.Execute("Database_Exists", P(h, "DataName", "NoSuchDatabase")))
-        Assert.Equal(True, c.Execute("FieldExists", P(h, "TableName", "SAFLocks", "FieldName", "RecID")))
-        Assert.Equal(False, c.Execute("FieldExists", P(h, "TableName", "SAFLocks", "FieldName", "Nope")))
+        Assert.Equal(True, c.Execute("Database_Exists", Params(h, "DataPath", "(local)\", "DataName", db)))
+        Assert.Null(c.Execute("Database_Exists", Params(h, "DataName", "NoSuchDatabase")))
+        Assert.Equal(True, c.Execute("FieldExists", Params(h, "TableName", "SAFLocks", "FieldName", "RecID")))
+        Assert.Equal(False, c.Execute("FieldExists", Params(h, "TableName", "SAFLocks", "FieldName", "Nope")))
         Assert.Equal("Default", c.Execute("BalanceMode", Nothing))
         Sql(h, "CREATE TABLE DCurBalanceStore (ID int)")
         Assert.Equal("Trigger", c.Execute("BalanceMode", Nothing))
@@ -198,7 +184,7 @@ Public Class ConnectionTests
         Assert.Equal(15, h.Conn.GetAccess(uid, "DOCUMENT", "Invoice", 8, 15))
         Assert.Equal(1, h.Conn.GetAccess(uid, "DOCUMENT", "Order", 0, 65537))
         ' Delete on WDPayOut only for a member of SAFPalk (or an admin), asked by the user himself.
-        h.Conn.Execute("FixSAFPalk", P(h, "IDSAFUser", annID))
+        h.Conn.Execute("FixSAFPalk", Params(h, "IDSAFUser", annID))
         Assert.Equal(7, ann.Conn.GetAccess(annID, "DOCUMENT", "WDPayOut", 0, 15))
         Assert.Equal(15, ann.Conn.GetAccess(uid, "DOCUMENT", "WDPayOut", 0, 15))
         Assert.Equal(15, h.Conn.GetAccess(uid, "DOCUMENT", "WDPayOut", 0, 15))
@@ -226,16 +212,16 @@ Public Class ConnectionTests
         Dim db = TestDb.Create()
         Dim h = TestDb.Open(db)
         Dim ann = OpenAnn(db, h)
-        Assert.True(CBool(h.Conn.Execute("Lock", P(h, "SAFType", "GDocument", "ID/1", 5, "LockType", "Edit"))))
-        Dim refused = P(ann, "SAFType", "GDocument", "ID/1", 5, "LockType", "View")
+        Assert.True(CBool(h.Conn.Execute("Lock", Params(h, "SAFType", "GDocument", "ID/1", 5, "LockType", "Edit"))))
+        Dim refused = Params(ann, "SAFType", "GDocument", "ID/1", 5, "LockType", "View")
         Assert.False(CBool(ann.Conn.Execute("Lock", refused)))
         Assert.Equal(h.Conn.UserID & "|Edit", refused("IDSAFUSER") & "|" & refused("LockType"))
         Assert.IsType(Of Date)(refused("TS"))
-        Assert.False(CBool(h.Conn.Execute("Lock", P(h, "SAFType", "GDocument", "ID/1", 5))))
-        Assert.True(CBool(ann.Conn.Execute("Lock", P(ann, "SAFType", "GDocument", "ID/1", 6))))
-        Assert.True(CBool(ann.Conn.Execute("UnLock", P(ann, "SAFType", "UnlockAll", "IDSAFUSER", h.Conn.UserID))))
-        Assert.True(CBool(ann.Conn.Execute("Lock", P(ann, "SAFType", "GDocument", "ID/1", 5))))
-        Assert.False(CBool(h.Conn.Execute("Lock", P(h, "SAFType", "GDocument", "ID/1", 6))))
+        Assert.False(CBool(h.Conn.Execute("Lock", Params(h, "SAFType", "GDocument", "ID/1", 5))))
+        Assert.True(CBool(ann.Conn.Execute("Lock", Params(ann, "SAFType", "GDocument", "ID/1", 6))))
+        Assert.True(CBool(ann.Conn.Execute("UnLock", Params(ann, "SAFType", "UnlockAll", "IDSAFUSER", h.Conn.UserID))))
+        Assert.True(CBool(ann.Conn.Execute("Lock", Params(ann, "SAFType", "GDocument", "ID/1", 5))))
+        Assert.False(CBool(h.Conn.Execute("Lock", Params(h, "SAFType", "GDocument", "ID/1", 6))))
     End Sub
 
     <Fact>
@@ -245,13 +231,13 @@ Public Class ConnectionTests
         h.Tables("GDocument") = New TableDef With {.IsDocument = True}
         Sql(h, "INSERT INTO GDocument (SourceDocNo, DocDate) VALUES ('A-1', '2024-03-05')")
         Dim doc = h.InitObject("SELECT * FROM GDocument", "", "", "", SAFRecordSetType.DBCustomRS)
-        c.Execute("BeginLog", P(h, "SAFType", "GDocument"))
+        c.Execute("BeginLog", Params(h, "SAFType", "GDocument"))
         Assert.True(c.WriteLog(LogActionEnum.saLogModify, "GDocument", 0, "Date changed"))
         Assert.True(c.WriteLog(LogActionEnum.saLogAdd, "gdocument", 0, "Created"))
         Assert.True(c.WriteLog(LogActionEnum.saLogModify, "GDocRow", 3, "Row 3"))
         Assert.True(c.WriteLog(LogActionEnum.saLogModify, "GDocument", 0, ", again"))
-        c.Execute("CommitLog", P(h, "DocData", doc, "Description", "by hand"))
-        c.Execute("BeginLog", P(h, "SAFType", "GDocument"))
+        c.Execute("CommitLog", Params(h, "DocData", doc, "Description", "by hand"))
+        c.Execute("BeginLog", Params(h, "SAFType", "GDocument"))
         Assert.True(c.WriteLog(LogActionEnum.saLogDelete, "GDocument", 1, "Deleted"))
         c.Execute("RollbackLog", Nothing)
         Assert.Equal({"1|GDOCUMENT|1|Date changed, again" & vbCrLf & "Created" & vbCrLf & "Row 3" & vbCrLf & "by hand|A-1|" & Convert.ToString(#2024-03-05#)},

@@ -21,20 +21,6 @@ Public Class EditTests
         Return New TableDef With {.Fields = c}
     End Function
 
-    Private Shared Sub Sql(h As Host, ParamArray statements() As String)
-        For Each s In statements
-            Assert.True(h.Conn.ExecuteSQL(s, SQLExecuteEnum.saBatchExecute))
-        Next
-    End Sub
-
-    Private Shared Function P(h As Host, ParamArray kv() As Object) As ISAFParams
-        Dim x = h.newISAFParams()
-        For i = 0 To kv.Length - 1 Step 2
-            SAFServFunctions.ParamsValue(x, CStr(kv(i)).Split("/"c)) = kv(i + 1)
-        Next
-        Return x
-    End Function
-
     ''' <summary>A database with the tables Item, Grp (groups Item links to) and Ord (orders of items),
     ''' known to the host.</summary>
     Private Shared Function Db() As Host
@@ -76,7 +62,7 @@ Public Class EditTests
     End Function
 
     Private Shared Function Log(h As Host, action As Action) As String
-        h.Conn.Execute("BeginLog", P(h, "SAFType", "Item"))
+        h.Conn.Execute("BeginLog", Params(h, "SAFType", "Item"))
         action()
         h.Conn.Execute("CommitLog", h.newISAFParams())
         Return String.Join("|", TestDb.Rows(h, "SELECT Description FROM SAFLog WHERE SAFType = 'ITEM'", "Description"))
@@ -206,21 +192,21 @@ Public Class EditTests
     <Fact>
     Public Sub GetLinkValueReadsTheLinkedFieldForAnotherID()
         Dim h = Db()
-        Assert.Equal("Group 2", Items(h, "A").Execute("GetLinkValue", P(h, "Index", "Grp.Name", "ID", 2)))
+        Assert.Equal("Group 2", Items(h, "A").Execute("GetLinkValue", Params(h, "Index", "Grp.Name", "ID", 2)))
     End Sub
 
     <Fact>
     Public Sub LinkedTableNameAndLinkedFieldTypeFollowTheLink()
         Dim h = Db()
         Dim o = Items(h, "A")
-        Assert.Equal("Grp", o.Execute("LinkedTableName", P(h, "Field", "Grp.Name")))
-        Assert.Equal(SAFDataType.SAF_TEXT, o.Execute("LinkedFieldType", P(h, "Field", "Grp.Name")))
+        Assert.Equal("Grp", o.Execute("LinkedTableName", Params(h, "Field", "Grp.Name")))
+        Assert.Equal(SAFDataType.SAF_TEXT, o.Execute("LinkedFieldType", Params(h, "Field", "Grp.Name")))
     End Sub
 
     <Fact>
     Public Sub GetLinkedTableHandsOnTheLinkedObject()
         Dim h = Db()
-        Dim q = P(h, "FieldName", "Grp")
+        Dim q = Params(h, "FieldName", "Grp")
         Assert.Null(Items(h, "A").Execute("GetLinkedTable", q))
         Assert.Equal("G1", CType(q("LinkedTable"), ISAFObject)("Code"))
     End Sub
@@ -228,7 +214,7 @@ Public Class EditTests
     <Fact>
     Public Sub LastLinkIDGivesTheLinkColumnAndTable()
         Dim h = Db()
-        Dim q = P(h, "Field", "Grp.Name")
+        Dim q = Params(h, "Field", "Grp.Name")
         Assert.Equal("IDGrp", Items(h, "A").Execute("LastLinkID", q))
         Assert.Equal("Grp", q("LastLinkTable"))
     End Sub
@@ -238,7 +224,7 @@ Public Class EditTests
         Dim h = Db()
         Items(h, "A")
         Dim o = Open(h, "Item")
-        o.Execute("PrepareFields", P(h, "FieldList", New Object() {"Code", "Name"}))
+        o.Execute("PrepareFields", Params(h, "FieldList", New Object() {"Code", "Name"}))
         Assert.Same(h.Tables("Item").Fields, o.Execute("GetFields"))
         Assert.Equal("Item deleted" & vbCrLf & "CODE: A" & vbCrLf & "NAME: Name A" & vbCrLf, Log(h, Sub() o.Delete()))
     End Sub
@@ -248,17 +234,17 @@ Public Class EditTests
         Dim h = Db()
         Dim o = Items(h, "A", "B")
         Sql(h, "UPDATE Item SET IDGrp = 2 WHERE Code = 'B'")
-        Dim q = P(h, "SelectQuery", "Grp.Name")
+        Dim q = Params(h, "SelectQuery", "Grp.Name")
         Assert.Equal("B.NAME", o.Execute("ParseFields", q))
         Assert.Equal("Item A,Grp B|A.IDGrp=B.ID", q("From") & "|" & q("Where"))
-        Dim s = CStr(o.Execute("GetFilterSelect", P(h, "Filter", "Grp.Code = 'G2'")))
+        Dim s = CStr(o.Execute("GetFilterSelect", Params(h, "Filter", "Grp.Code = 'G2'")))
         Assert.Equal({"2"}, TestDb.Rows(h, s, "ID"))
     End Sub
 
     <Fact>
     Public Sub FillIndexInfoComparesTheHostsIndexesWithTheDatabase()
         Dim h = Db()
-        Dim ix = P(h, "Clustered", "ID", "Primary", "ID", "I_Item_Code/Field_1", "Code")
+        Dim ix = Params(h, "Clustered", "ID", "Primary", "ID", "I_Item_Code/Field_1", "Code")
         h.Tables("Item").Indexes = ix
         Open(h, "Item").Execute("FillIndexInfo")
         Assert.Equal("True|True|True|True", String.Join("|", ix("ClusteredOK"), ix("PrimaryOK"), SAFServFunctions.ParamsValue(ix, "PK_Item", "InDatabaseOnly"), ix("NewIndexDefined")))
@@ -268,8 +254,8 @@ Public Class EditTests
     Public Sub WriteFieldStoresAFileInSAFFileAndLinksIt()
         Dim h = Db()
         Dim o = Items(h, "A")
-        o.Execute("WriteField", P(h, "Field", "SAFFile.Name", "Value", "a.txt"))
-        o.Execute("WriteField", P(h, "Field", "SAFFile.FILEDATA", "Value", New Byte() {1, 2, 3}))
+        o.Execute("WriteField", Params(h, "Field", "SAFFile.Name", "Value", "a.txt"))
+        o.Execute("WriteField", Params(h, "Field", "SAFFile.FILEDATA", "Value", New Byte() {1, 2, 3}))
         Assert.True(o.Update())
         Assert.Equal({"1|a.txt|3"}, TestDb.Rows(h, "SELECT ID, Name, LEN(FILEDATA) AS L FROM SAFFile", "ID", "Name", "L"))
         Assert.Equal({"1"}, TestDb.Rows(h, "SELECT * FROM Item", "IDSAFFile"))

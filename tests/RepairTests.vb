@@ -1,10 +1,6 @@
 ' Creating a database, exclusive open and RepairDatabase through the example host.
 Public Class RepairTests
 
-    Private Shared Sub Sql(h As Host, sql As String)
-        Assert.True(h.Conn.ExecuteSQL(sql, SQLExecuteEnum.saBatchExecute))
-    End Sub
-
     Private Shared Function Repair(h As Host, Optional cb As Callback = Nothing) As Boolean
         Dim p = h.newISAFParams()
         SAFServFunctions.ParamsValue(p, "CallBack") = If(cb, New Callback())

@@ -39,6 +39,22 @@ Public NotInheritable Class TestDb
         Return (0, "")
     End Function
 
+    ''' <summary>Runs each statement at once on h's database; each must succeed.</summary>
+    Public Shared Sub Sql(h As Host, ParamArray statements() As String)
+        For Each s In statements
+            Assert.True(h.Conn.ExecuteSQL(s, SQLExecuteEnum.saBatchExecute), s)
+        Next
+    End Sub
+
+    ''' <summary>Params from key/value pairs; a key "A/B" is the path A, B.</summary>
+    Public Shared Function Params(h As Host, ParamArray kv() As Object) As ISAFParams
+        Dim x = h.newISAFParams()
+        For i = 0 To kv.Length - 1 Step 2
+            SAFServFunctions.ParamsValue(x, CStr(kv(i)).Split("/"c)) = kv(i + 1)
+        Next
+        Return x
+    End Function
+
     ''' <summary>The rows of a query, each as the text of the fields joined by "|".</summary>
     Public Shared Function Rows(h As Host, sql As String, ParamArray fields() As String) As List(Of String)
         Dim o = h.InitObject(sql, "", "", "", SAFRecordSetType.DBCustomRS)

@@ -19,10 +19,6 @@ Public Class UserTests
         Return name & Guid.NewGuid().ToString("N").Substring(0, 6)
     End Function
 
-    Private Shared Sub Sql(h As Host, sql As String)
-        Assert.True(h.Conn.ExecuteSQL(sql, SQLExecuteEnum.saBatchExecute))
-    End Sub
-
     <Fact>
     Public Sub AddedUserOpensTheDatabaseAndDeletedUserCannot()
         Dim a = NewName("ann")
