@@ -3,11 +3,7 @@
 Public Class UserTests
 
     Private Shared Function Run(h As Host, cmd As String, ParamArray kv() As Object) As Object
-        Dim p = h.newISAFParams()
-        For i = 0 To kv.Length - 1 Step 2
-            SAFServFunctions.ParamsValue(p, CStr(kv(i))) = kv(i + 1)
-        Next
-        Return h.Conn.SAFUser.Execute(cmd, p)
+        Return h.Conn.SAFUser.Execute(cmd, Params(h, kv))
     End Function
 
     Private Shared Function Refused(db As String, user As String, password As String) As Boolean
