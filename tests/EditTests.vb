@@ -79,6 +79,11 @@ Public Class EditTests
         Assert.Equal(1, o.Count)
         Assert.Equal("Changed", o("Name"))
         Assert.Equal({"1|A|Changed"}, TestDb.Rows(h, "SELECT * FROM Item", "ID", "Code", "Name"))
+        Sql(h, "CREATE UNIQUE INDEX UX_Item_Code ON Item (Code)")
+        Assert.True(o.AddNew())
+        o("Code") = "A"
+        Assert.False(o.Update())
+        Assert.Equal("Field value must be unique", o.Attributes(ISAFObjectAttributeEnum.SYSISafobjectErrorDescription))
     End Sub
 
     <Fact>
@@ -313,6 +318,10 @@ Public Class EditTests
         o("IDSAFFile") = 0
         Assert.True(o.Update())
         Assert.Equal({"From params|0"}, TestDb.Rows(h, "SELECT * FROM Item", "Name", "IDSAFFile"))
+        o("Price") = "heavy"
+        Dim e = TestDb.ErrorOf(Sub() o.Update())
+        Assert.Equal(13, e.Number)
+        Assert.EndsWith("Failed to convert parameter value from a String to a Double.", e.Text)
     End Sub
 
     <Fact>

@@ -170,7 +170,8 @@ Public Class RecordTests
         AssertFilters(h, "Amount > 15 AND Active = 1 => C3", "Amount < 15 OR Code = 'C3' => C1,C3", "NOT Amount > 15 => C1", "Amount <> 20 => C1,C3",
                       "Name LIKE 'A*' => C1", "Name LIKE '?ob' => C2", "U_Note IS NULL => C2", "U_Note IS NOT NULL => C1,C3", "Code IN ('C1', 'C3') => C1,C3",
                       "Born > #2000-01-01# => C1,C3", "Born < #01/01/2000# => C2", "Active = TRUE => C1,C3", "Active = FALSE => C2",
-                      "Name = 'O''Neil' => C3", "NullCount = 2 => C1,C3", "Born > NOW() => ")
+                      "Name = 'O''Neil' => C3", "NullCount = 2 => C1,C3", "Born > NOW() => ",
+                      "YEAR(Born) = 1990 => C2", "MONTH(Born) = 12 => C3")
         Dim o = Cust(h)
         Assert.True(Threading.Tasks.Task.Run(Sub() o.Filter = "Born > #2005-01-01").Wait(20000))
         Assert.Equal("C3", Rows(o, "Code"))

@@ -149,7 +149,8 @@ Public Class UserTests
     <Fact>
     Public Sub TableAccessRevokesOrDeniesPerTableAndReadsTheDenialsBack()
         Dim a = NewName("ann")
-        Dim admin = TestDb.Open(TestDb.Create())
+        Dim db = TestDb.Create()
+        Dim admin = TestDb.Open(db)
         Dim u = admin.Conn.SAFUser
         u.Add(a, "secret")
         Dim all = u.TableAccess(a, "SAFLog")
@@ -158,11 +159,14 @@ Public Class UserTests
         u.TableAccess(a, "SAFLog") = readOnly_
         Assert.Equal(all And Not (AccessTypeEnum.AccessTypeUpdate Or AccessTypeEnum.AccessTypeDelete Or AccessTypeEnum.AccessTypeInsert), u.TableAccess(a, "SAFLog"))
         Assert.Equal({"Deny|Delete", "Deny|Insert", "Deny|Update"}, TestDb.Rows(admin, "exec sp_helprotect 'SAFLog', '" & a & "'", "ProtectType", "Action").OrderBy(Function(x) x))
+        Dim own = TestDb.Open(db, a, "secret").Conn
+        Assert.Contains("The UPDATE permission was denied on the object 'SAFLog'", TestDb.ErrorOf(Sub() own.ExecuteSQL("UPDATE SAFLog SET Action = 0", SQLExecuteEnum.saBatchExecute)).Text)
         Assert.Equal(all, u.TableAccess(a, "SAFUser"))
         u.TableAccess(a, "SAFLog") = AccessTypeEnum.AccessTypeUpdate
         Assert.Equal(AccessTypeEnum.AccessTypeUpdate, u.TableAccess(a, "SAFLog") And AccessTypeEnum.AccessTypePartialSpecial)
         u.TableAccess(a, "SAFLog") = AccessTypeEnum.AccessTypePartialSpecial
         Assert.Equal(all, u.TableAccess(a, "SAFLog"))
+        Assert.True(own.ExecuteSQL("UPDATE SAFLog SET Action = 0", SQLExecuteEnum.saBatchExecute))
     End Sub
 
     <Fact>

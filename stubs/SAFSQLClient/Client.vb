@@ -133,6 +133,25 @@ Namespace Mellaria.SAF.SAFSQLClient
             Me.Name = name
             Me.Value = value
         End Sub
+
+        ' The value as the client sends it: converted to the parameter's Type, or the conversion's error.
+        Friend Function Typed() As Object
+            Dim t As Type = Nothing
+            Select Case Type
+                Case TypeEnum.adInteger : t = GetType(Integer)
+                Case TypeEnum.adTinyInt : t = GetType(Byte)
+                Case TypeEnum.adDouble : t = GetType(Double)
+                Case TypeEnum.adCurrency, TypeEnum.adNumeric : t = GetType(Decimal)
+                Case TypeEnum.adDate, TypeEnum.adDBTimeStamp : t = GetType(Date)
+                Case TypeEnum.adVarWChar, TypeEnum.adLongVarWChar, TypeEnum.AnsiString : t = GetType(String)
+            End Select
+            If t Is Nothing OrElse Value Is Nothing OrElse IsDBNull(Value) OrElse t.IsInstanceOfType(Value) Then Return Value
+            Try
+                Return Convert.ChangeType(Value, t)
+            Catch e As Exception
+                Throw New InvalidCastException("Failed to convert parameter value from a " & Value.GetType().Name & " to a " & t.Name & ".", e)
+            End Try
+        End Function
     End Class
 
     ' A stored procedure call (procName) or, with procName "", parameterised ad-hoc SQL (ExecuteSQL).

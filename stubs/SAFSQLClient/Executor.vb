@@ -8,6 +8,8 @@ Namespace Mellaria.SAF.SAFSQLClient
         Private ReadOnly R As New List(Of ResultSet)
         Private ReadOnly Rw As Rewriter
         Private _stop As Boolean
+        ' Set for a procedure's own statements: SQL Server checks no permission on what the procedure's owner owns.
+        Public Chained As Boolean
         Private Shared ReadOnly Inv As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
 
         Public Sub New(s As Session, ps As List(Of Parameter))
@@ -67,7 +69,7 @@ Namespace Mellaria.SAF.SAFSQLClient
                 For Each prm In P
                     Dim n = prm.Name.ToLowerInvariant()
                     If Not n.StartsWith("@") Then n = "@" & n
-                    If Not cm.Parameters.Contains(n) AndAlso Regex.IsMatch(text, Regex.Escape(n) & "(?![\w#$])") Then cm.Parameters.AddWithValue(n, Server.Bind(prm.Value))
+                    If Not cm.Parameters.Contains(n) AndAlso Regex.IsMatch(text, Regex.Escape(n) & "(?![\w#$])") Then cm.Parameters.AddWithValue(n, Server.Bind(prm.Typed()))
                 Next
                 Try
                     Using rd = cm.ExecuteReader()
@@ -77,7 +79,7 @@ Namespace Mellaria.SAF.SAFSQLClient
                         Return rs
                     End Using
                 Catch e As SqliteException
-                    Throw Server.Translate(e)
+                    Throw Server.Translate(e, S.Conn)
                 End Try
             End Using
         End Function
@@ -101,10 +103,11 @@ Namespace Mellaria.SAF.SAFSQLClient
             End If
             Select Case k
                 Case "SELECT", "INSERT", "DELETE", "WITH"
+                    Allowed(w, If(k = "WITH", "SELECT", k))
                     Sql(Rw.Run(st))
                     If k = "INSERT" Then Rw.Inserted = True
                 Case "UPDATE"
-                    If k2 <> "STATISTICS" Then Sql(Rw.Run(st))
+                    If k2 <> "STATISTICS" Then Allowed(w, k) : Sql(Rw.Run(st))
                 Case "EXEC", "EXECUTE"
                     Exec_(st)
                 Case "CREATE", "ALTER", "DROP"
@@ -138,6 +141,29 @@ Namespace Mellaria.SAF.SAFSQLClient
                 Case Else
                     If SysProcs.Has(k) Then Exec_(Lex("EXEC ").Concat(st).ToList()) Else Unsupported(st)
             End Select
+        End Sub
+
+        ' SQL Server's DENY: a user who is neither sysadmin nor the database owner is refused an action on a table
+        ' or view that is denied to the user, a role of the user or public; the statement's target takes its
+        ' verb, what it reads SELECT. A procedure's own statements are not checked (ownership chaining).
+        Private Sub Allowed(w As List(Of Tok), verb As String)
+            If S.User = "dbo" OrElse Chained Then Return
+            Dim objs As New List(Of KeyValuePair(Of String, String))
+            Dim target = If(verb <> "SELECT", If(w.Count > 2 AndAlso w(1).Is_("FROM", "INTO"), 2, 1), -1), from = False
+            For k = 1 To w.Count - 1
+                Dim x = w(k - 1)
+                If x.Is_("WHERE", "ON", "SET", "GROUP", "ORDER", "HAVING", "UNION", "SELECT", "VALUES") Then from = False
+                If x.Is_("FROM", "JOIN") Then from = True
+                If (k = target OrElse x.Is_("FROM", "JOIN", "INTO") OrElse (from AndAlso x.T = ",")) AndAlso (w(k).K = "i"c OrElse w(k).K = "q"c) Then
+                    Dim j = k
+                    objs.Add(New KeyValuePair(Of String, String)(NameAt(w, j).Last(), If(k = target, verb, "SELECT")))
+                End If
+            Next
+            For Each o In objs.Distinct()
+                If Server.Rows(S.Conn, "SELECT 1 FROM sys$perms WHERE obj=@p0 AND action=@p1 AND state='D' AND (grantee IN (@p2, 'public') OR grantee IN (SELECT role FROM sys$members WHERE member=@p2))", o.Key, o.Value, S.User).Count > 0 Then
+                    Server.Fail("The " & o.Value & " permission was denied on the object '" & o.Key & "', database '" & S.Db & "', schema 'dbo'.")
+                End If
+            Next
         End Sub
 
         ' The next IDENTITY value of tbl becomes seq + 1.
@@ -228,7 +254,7 @@ Namespace Mellaria.SAF.SAFSQLClient
                 End If
                 ps.Add(New Parameter(d(0), v))
             Next
-            R.AddRange(New Executor(S, ps).Batch(body))
+            R.AddRange(New Executor(S, ps) With {.Chained = True}.Batch(body))
             Return ps
         End Function
 
@@ -383,6 +409,13 @@ Namespace Mellaria.SAF.SAFSQLClient
                 Dim cols = ws.Skip(i + 1).Take(a - i - 1).ToList()
                 Dim colText = If(cols.Count > 0 AndAlso cols(0).T = "(", "(" & String.Join(", ", cols.Skip(1).TakeWhile(Function(x) x.T <> ")").Where(Function(x) x.T <> ",").Select(Function(x) Q(x.Name))) & ") ", "")
                 Sql("CREATE VIEW " & Q(name) & " " & colText & "AS " & Rw.Run(sel))
+                ' SQLite takes a view over what does not exist; SQL Server refuses it
+                Try
+                    Scalar("SELECT 1 FROM " & Q(name) & " LIMIT 0")
+                Catch
+                    Sql("DROP VIEW " & Q(name))
+                    Throw
+                End Try
             End If
             Server.Exec(S.Conn, "INSERT INTO sys$modules VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6)", name, code, tbl, Text(st), pars.ToString(), Text(body), Server.Stamp())
         End Sub
@@ -466,7 +499,15 @@ Namespace Mellaria.SAF.SAFSQLClient
             Dim tbl = NameAt(w, j).Last()
             Dim e = w.FindIndex(j, Function(t) t.T = ")")
             Dim cols = String.Join(" ", w.Skip(j + 1).Take(e - j - 1).Select(Function(t) If(t.K = "q"c, Q(t.Name), t.T)))
+            KeyColumns(tbl, w.Skip(j + 1).Take(e - j - 1).Where(Function(t) t.K = "q"c OrElse (t.K = "i"c AndAlso Not t.Is_("ASC", "DESC"))).Select(Function(t) t.Name))
             Sql("CREATE " & If(w.Take(x).Any(Function(t) t.Is_("UNIQUE")), "UNIQUE ", "") & "INDEX " & Q(tbl & "$" & w(x + 1).Name) & If(w.Take(x).Any(Function(t) t.Is_("CLUSTERED")), " /*clustered*/", "") & " ON " & Q(tbl) & " (" & cols & ")")
+        End Sub
+
+        ' SQL Server refuses a key on a column the table does not have (SQLite reads a quoted one as a string).
+        Private Sub KeyColumns(tbl As String, cols As IEnumerable(Of String))
+            For Each c In cols
+                If Server.Rows(S.Conn, "SELECT 1 FROM pragma_table_info(@p0) WHERE name=@p1 COLLATE NOCASE", tbl, c).Count = 0 Then Server.Fail("Column name '" & c & "' does not exist in the target table or view.")
+            Next
         End Sub
 
         Private Sub AlterTable(w As List(Of Tok), j As Integer, tbl As String)
@@ -486,6 +527,7 @@ Namespace Mellaria.SAF.SAFSQLClient
                 End If
                 If ts(0).Is_("CONSTRAINT", "PRIMARY", "UNIQUE") Then
                     Dim m = Regex.Match(String.Join(" ", ts.Select(Function(t) t.T)), "^(?:CONSTRAINT\s+(\S+)\s+)?(?:PRIMARY\s+KEY|UNIQUE)[^(]*\(([^)]*)\)", RegexOptions.IgnoreCase)
+                    If m.Success Then KeyColumns(tbl, m.Groups(2).Value.Split(","c).Select(Function(x) x.Trim().Split(" "c)(0).Trim(""""c)))
                     If m.Success Then Sql("CREATE UNIQUE INDEX " & Q(tbl & "$" & If(m.Groups(1).Success, m.Groups(1).Value.Trim(""""c), "PK_" & tbl)) & " /*key*/ ON " & Q(tbl) & " (" & m.Groups(2).Value & ")")
                     Return
                 End If

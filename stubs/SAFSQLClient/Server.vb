@@ -51,6 +51,7 @@ Namespace Mellaria.SAF.SAFSQLClient
         Shared Sub New()
             SqliteFunction.RegisterFunction(GetType(ConvertFunction))
             SqliteFunction.RegisterFunction(GetType(IsNumericFn))
+            SqliteFunction.RegisterFunction(GetType(TSqlFunction))
         End Sub
 
         Public Shared ReadOnly Property Folder As String
@@ -137,15 +138,19 @@ Namespace Mellaria.SAF.SAFSQLClient
             End Using
         End Sub
 
-        ' SQLite's messages in SQL Server's wording, where the project matches on them.
-        Public Shared Function Translate(e As Exception) As Exception
+        ' SQLite's messages in SQL Server's wording, where the project matches on them; a duplicate names the key of c's table.
+        Public Shared Function Translate(e As Exception, c As SqliteConnection) As Exception
             Dim m = e.Message.Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries).Last().Trim()
             Dim g = Regex.Match(m, "^(no such table|no such column|UNIQUE constraint failed|(?:table|index|view) (\S+) already exists|NOT NULL constraint failed): (.*)$")
             If Not g.Success Then Return New DataException(m, e)
             Dim x = g.Groups(3).Value
             Select Case g.Groups(1).Value.Split(" "c)(0)
-                Case "no" : m = If(m.Contains("table"), "Invalid object name '" & x & "'.", "Invalid column name '" & x.Split("."c).Last() & "'.")
-                Case "UNIQUE" : m = "Cannot insert duplicate key row in object 'dbo." & x.Split("."c)(0) & "' with unique index '" & x & "'."
+                Case "no" : m = If(m.Contains("table"), "Invalid object name '", "Invalid column name '") & x.Split("."c).Last() & "'."
+                Case "UNIQUE"
+                    Dim t = x.Split("."c)(0), cols = x.Split(","c).Select(Function(y) y.Trim().Split("."c).Last()).ToList()
+                    Dim k = SysViews.Keys(c, t).FirstOrDefault(Function(y) CType(y(2), List(Of String)).SequenceEqual(cols, StringComparer.OrdinalIgnoreCase))
+                    m = If(k Is Nothing OrElse CStr(k(1)) = "", "Cannot insert duplicate key row in object 'dbo." & t & "' with unique index '" & If(k Is Nothing, x, CStr(k(0))) & "'.",
+                           "Violation of " & If(CStr(k(1)) = "UNIQUE", "UNIQUE KEY", "PRIMARY KEY") & " constraint '" & CStr(k(0)) & "'. Cannot insert duplicate key in object 'dbo." & t & "'.")
                 Case "NOT" : m = "Cannot insert the value NULL into column '" & x.Split("."c).Last() & "', table 'dbo." & x.Split("."c)(0) & "'; column does not allow nulls. INSERT fails."
                 Case Else : m = "There is already an object named '" & g.Groups(2).Value.Trim(""""c) & "' in the database."
             End Select
@@ -309,7 +314,7 @@ Namespace Mellaria.SAF.SAFSQLClient
         Public Shared Sub ExecProc(connStr As String, proc As String, ps As List(Of Parameter))
             SyncLock Sync
                 Dim s = Open(connStr)
-                Dim args = ps.Select(Function(p) New KeyValuePair(Of String, Object)(p.Name, p.Value)).ToList()
+                Dim args = ps.Select(Function(p) New KeyValuePair(Of String, Object)(p.Name, p.Typed())).ToList()
                 Dim outs = New Executor(s, Nothing).Call_(proc, args)
                 For Each p In ps.Where(Function(x) outs IsNot Nothing AndAlso x.Direction <> DirectionEnum.seInput)
                     p.Value = outs.First(Function(o) o.Name.Equals(p.Name, StringComparison.OrdinalIgnoreCase)).Value

@@ -259,6 +259,7 @@ Namespace Mellaria.SAF.SAFSQLClient
             {"information_schema.columns", "TABLE_CATALOG,TABLE_SCHEMA,TABLE_NAME,COLUMN_NAME,ORDINAL_POSITION int,COLUMN_DEFAULT,IS_NULLABLE,DATA_TYPE,CHARACTER_MAXIMUM_LENGTH int,CHARACTER_OCTET_LENGTH int,NUMERIC_PRECISION int,NUMERIC_SCALE int,COLLATION_NAME"},
             {"sysobjects", "name,id int,xtype,type,uid int,parent_obj int,crdate datetime"},
             {"information_schema.table_constraints", "CONSTRAINT_CATALOG,CONSTRAINT_SCHEMA,CONSTRAINT_NAME,TABLE_CATALOG,TABLE_SCHEMA,TABLE_NAME,CONSTRAINT_TYPE"},
+            {"information_schema.constraint_column_usage", "TABLE_CATALOG,TABLE_SCHEMA,TABLE_NAME,COLUMN_NAME,CONSTRAINT_CATALOG,CONSTRAINT_SCHEMA,CONSTRAINT_NAME"},
             {"information_schema.view_table_usage", "VIEW_CATALOG,VIEW_SCHEMA,VIEW_NAME,TABLE_CATALOG,TABLE_SCHEMA,TABLE_NAME"},
             {"sys.sysobjects", ""}, {"syscomments", "id int,colid int,text"}, {"sys.syscomments", ""}}
 
@@ -288,6 +289,17 @@ Namespace Mellaria.SAF.SAFSQLClient
                 Dim m = Regex.Match(CStr(x(2)), "DELETE FROM ""(.*?)"" WHERE ""(.*?)"" = old\.""(.*?)""")
                 Return New Object() {CStr(x(0)).Substring(3), m.Groups(1).Value, m.Groups(2).Value, x(1), m.Groups(3).Value}
             End Function).ToList()
+        End Function
+
+        ' A table's keys and unique indexes: {name, "PRIMARY KEY", "UNIQUE" (a constraint) or "" (an index), columns}.
+        Public Shared Function Keys(c As SqliteConnection, t As Object) As List(Of Object())
+            Dim r As New List(Of Object())
+            Dim pk = Server.Rows(c, "SELECT name FROM pragma_table_info(@p0) WHERE pk > 0 ORDER BY pk", t).Select(Function(x) CStr(x(0))).ToList()
+            If pk.Count > 0 Then r.Add(New Object() {"PK_" & CStr(t), "PRIMARY KEY", pk})
+            For Each u In Server.Rows(c, "SELECT l.name, IFNULL(m.sql, '') FROM pragma_index_list(@p0) l LEFT JOIN sqlite_master m ON m.name = l.name WHERE l.""unique"" = 1 AND l.origin <> 'pk'", t)
+                r.Add(New Object() {IxName(u(0)), If(CStr(u(1)).Contains("/*key*/"), "UNIQUE", ""), Server.Rows(c, "SELECT name FROM pragma_index_info(@p0)", u(0)).Select(Function(x) CStr(x(0))).ToList()})
+            Next
+            Return r
         End Function
 
         ' A SQLite column default in SQL Server's form: ((0)), ('x'), (getdate()).
@@ -353,14 +365,17 @@ Namespace Mellaria.SAF.SAFSQLClient
                     For Each t In Tables(c).Where(Function(x) CStr(x(1)) = "table")
                         If Server.Rows(c, "SELECT 1 FROM pragma_table_info(@p0) WHERE pk > 0", t(0)).Count > 0 Then rows.Add(New Object() {"PK_" & CStr(t(0)), Oid("PK_" & CStr(t(0))), "PK", "K", 1, Oid(CStr(t(0))), DBNull.Value})
                     Next
-                Case "information_schema.table_constraints"
+                Case "information_schema.table_constraints", "information_schema.constraint_column_usage"
                     For Each t In Tables(c).Where(Function(x) CStr(x(1)) = "table")
-                        If Server.Rows(c, "SELECT 1 FROM pragma_table_info(@p0) WHERE pk > 0", t(0)).Count > 0 Then rows.Add(New Object() {s.Db, "dbo", "PK_" & CStr(t(0)), s.Db, "dbo", t(0), "PRIMARY KEY"})
-                        For Each u In Server.Rows(c, "SELECT name FROM sqlite_master WHERE type='index' AND tbl_name=@p0 AND sql LIKE '%/*key*/%'", t(0))
-                            rows.Add(New Object() {s.Db, "dbo", IxName(u(0)), s.Db, "dbo", t(0), "UNIQUE"})
+                        For Each k In Keys(c, t(0)).Where(Function(x) CStr(x(1)) <> "")
+                            If key.EndsWith("usage") Then
+                                rows.AddRange(CType(k(2), List(Of String)).Select(Function(col) New Object() {s.Db, "dbo", t(0), col, s.Db, "dbo", k(0)}))
+                            Else
+                                rows.Add(New Object() {s.Db, "dbo", k(0), s.Db, "dbo", t(0), k(1)})
+                            End If
                         Next
                     Next
-                    rows.AddRange(Fks(c).Select(Function(f) New Object() {s.Db, "dbo", f(0), s.Db, "dbo", f(1), "FOREIGN KEY"}))
+                    If key.EndsWith("constraints") Then rows.AddRange(Fks(c).Select(Function(f) New Object() {s.Db, "dbo", f(0), s.Db, "dbo", f(1), "FOREIGN KEY"}))
                 Case "information_schema.view_table_usage"
                     Dim tbls = Tables(c).Select(Function(x) CStr(x(0))).ToList()
                     For Each v In Server.Rows(c, "SELECT name, def FROM sys$modules WHERE type='V'")

@@ -168,12 +168,36 @@ Namespace Mellaria.SAF.SAFSQLClient
 
         Public Overrides Function Invoke(a() As Object) As Object
             Dim inv = Globalization.CultureInfo.InvariantCulture, t = CStr(a(0)), s = Convert.ToString(a(1), inv), d As Date
-            If Not TypeOf a(1) Is String OrElse Not Date.TryParse(s, inv, Globalization.DateTimeStyles.None, d) Then Return a(1)
+            If Not TypeOf a(1) Is String OrElse Not Date.TryParse(s, inv, Globalization.DateTimeStyles.None, d) Then Return If(Engine.Kind(t) = "t" AndAlso Not IsDBNull(a(1)), s, a(1))
             If Engine.Kind(t) = "d" Then Return d.ToString("yyyy-MM-dd HH:mm:ss.fff", inv)
             If Engine.Kind(t) <> "t" OrElse a.Length < 3 OrElse Not Styles.ContainsKey(CInt(a(2))) Then Return a(1)
             s = d.ToString(Styles(CInt(a(2))), inv)
             Dim n = Regex.Match(t, "\((\d+)\)")
             Return If(n.Success, s.Substring(0, Math.Min(s.Length, CInt(n.Groups(1).Value))), s)
+        End Function
+    End Class
+
+    ' T-SQL's DATEPART (YEAR, MONTH, DAY), DATEADD, LEFT and RIGHT on SQLite: tsql(name, date part, arguments);
+    ' a date as the stand-in keeps dates.
+    <SqliteFunction(Name:="tsql", Arguments:=-1, FuncType:=FunctionType.Scalar)>
+    Friend Class TSqlFunction
+        Inherits SqliteFunction
+        ' T-SQL's date parts under Visual Basic's interval names ("yyyy:year,yy,yyyy" gives three of them).
+        Private Shared ReadOnly Parts As Dictionary(Of String, String) = "yyyy:year,yy,yyyy q:quarter,qq,q m:month,mm,m y:dayofyear,dy,y d:day,dd,d ww:week,wk,ww w:weekday,dw,w h:hour,hh n:minute,mi,n s:second,ss,s".Split(" "c).
+            SelectMany(Function(g) g.Split(":"c)(1).Split(","c).Select(Function(n) New KeyValuePair(Of String, String)(n, g.Split(":"c)(0)))).ToDictionary(Function(x) x.Key, Function(x) x.Value, StringComparer.OrdinalIgnoreCase)
+
+        Public Overrides Function Invoke(a() As Object) As Object
+            Dim inv = Globalization.CultureInfo.InvariantCulture
+            If a.Skip(2).Any(Function(x) IsDBNull(x)) Then Return DBNull.Value
+            Dim s = Convert.ToString(a(2), inv)
+            Select Case CStr(a(0))
+                Case "LEFT", "RIGHT"
+                    Dim n = Math.Min(CInt(a(3)), s.Length)
+                    Return If(CStr(a(0)) = "LEFT", s.Substring(0, n), s.Substring(s.Length - n))
+                Case "DATEADD"
+                    Return DateAdd(Parts(CStr(a(1))), CDbl(a(2)), Date.Parse(Convert.ToString(a(3), inv), inv)).ToString("yyyy-MM-dd HH:mm:ss.fff", inv)
+            End Select
+            Return DatePart(Parts(CStr(a(1))), Date.Parse(s, inv))
         End Function
     End Class
 
@@ -303,6 +327,17 @@ Namespace Mellaria.SAF.SAFSQLClient
                             r.AddRange({New Tok("o"c, "("), New Tok("i"c, "convert"), New Tok("o"c, "(")}) : r.Add(New Tok("s"c, Lit(Text(ts.GetRange(p + 1, comma - p - 1)))))
                             r.AddRange(Functions(ts.GetRange(comma, e - comma))) : r.Add(New Tok("o"c, ")"))
                             i = e : Continue While
+                        Case "YEAR", "MONTH", "DAY", "DATEPART", "DATEADD", "LEFT", "RIGHT"
+                            ' the function tsql: YEAR(x) is tsql('DATEPART', 'YEAR', x), DATEADD(day, n, x) tsql('DATEADD', 'day', n, x)
+                            Dim fn = t.T.ToUpperInvariant(), part = fn
+                            p = nx + 1
+                            If fn.StartsWith("DATE") Then
+                                p = Skip(ts, p) : part = ts(p).Name : p = Skip(ts, p + 1) + 1
+                            ElseIf fn <> "LEFT" AndAlso fn <> "RIGHT" Then
+                                fn = "DATEPART"
+                            End If
+                            r.AddRange({New Tok("i"c, "tsql"), New Tok("o"c, "("), New Tok("s"c, Lit(fn)), New Tok("o"c, ","), New Tok("s"c, Lit(part)), New Tok("o"c, ",")})
+                            i = p : Continue While
                         Case "SERVERPROPERTY"
                             a = Args(ts, p) : rep = Lit(If(a(0).Equals("Edition", StringComparison.OrdinalIgnoreCase), "Developer Edition (64-bit)", If(a(0).StartsWith("Product", StringComparison.OrdinalIgnoreCase), "13.0.1601.5", Nothing)))
                     End Select
