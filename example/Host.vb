@@ -27,6 +27,13 @@ Public Class Host
     Public Sub New()
         Conn = New SAFSQLConnect()
         Conn.Parent = Me
+        ' The framework's own table of users (src/SAFSchema.sql), which its server knows.
+        Dim users As New SAFSQLFields()
+        For Each f In {New SAFSQLField With {.Name = "ID", .FType = SAFDataType.SAFDT_I4}, New SAFSQLField With {.Name = "Name", .FType = SAFDataType.SAFDT_MString, .Size = 128},
+                       New SAFSQLField With {.Name = "Granted", .FType = SAFDataType.SAFDT_I4}, New SAFSQLField With {.Name = "IsQVUser", .FType = SAFDataType.SAFDT_I4}}
+            users.Add(f)
+        Next
+        Tables("SAFUser") = New TableDef With {.Fields = users}
     End Sub
 
     Public ReadOnly Property StructureModificationDate As Date Implements ISAFServer.StructureModificationDate

@@ -351,7 +351,7 @@ SkipCheck:
 199:            End If
                 ' check if the value to assign is changed.
 200:            If CBool(fld.Attributes(ISAFFieldAttributeEnum.SAF_VERIFYVALUE)) Then
-201:                If _rec.BOF OrElse _rec.EOF Then
+201:                If _rec.BOF OrElse _rec.EOF OrElse _rec.IsAdded Then
 202:                    actvalue = Nothing
 203:                Else
 204:                    actvalue = Field(pIndex)

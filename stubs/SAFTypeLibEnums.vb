@@ -89,7 +89,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SAFFieldIsLink = 4 : fiaLink = 4 : SAF_ADVO3 = 4
         SAFFieldIsData = 5 : fialtStored = 5
         SAFFieldIsInheritance = 6
-        SAFFieldIsInherited = 7 : fiaCalc = 7 : ISAFFAGDocument = 7 : SAFFieldAttributeYLinkChatDoc = 7
+        SAFFieldIsInherited = 7 : fiaCalc = 7 : ISAFFAGDocument = 7 : SAFFieldAttributeYLinkChatDoc = 7 : IsGFolderField = 7
         SAFFieldIsVirtual = 8 : SAF_FIELD_CALCULATED = 8
         SAFFieldIsMultiType = 9 : SAFFieldCopyLinkField = 10 : SAFFieldCopyLinkID = 11
         SAFFieldIsReadOnly = 12 : SAF_WRITE_ENABLE = 12
@@ -105,7 +105,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         SAFFieldDatabaseType = 25 : fialtType = 25 : SAF_FIELD_FROMCHANGESTRUCTURE = 25 : SafFALinkType = 25
         fialtNativeType = 40 : e_AttributeIsNested = 41 : SAF_FIELD_USER = 42 : SAF_FIELD_COMPUTED = 43
         SAF_DEFAULT = 44 : SAF_RELFIELD = 45 : SAF_FILE_LOCKED = 48
-        IsGFolderField = 49 : SAFFieldAttribute_NoERDiagram = 50
+        SAFFieldAttribute_NoERDiagram = 50
     End Enum
 
     ' SAFSQLFields.Attributes handles only SAF_FIELDS_NO_FIELD_CHECK; the other "missing field gives Nothing" names share it.

@@ -61,11 +61,11 @@ Public Class EditTests
         Return o
     End Function
 
-    Private Shared Function Log(h As Host, action As Action) As String
-        h.Conn.Execute("BeginLog", Params(h, "SAFType", "Item"))
+    Private Shared Function Log(h As Host, action As Action, Optional type As String = "Item") As String
+        h.Conn.Execute("BeginLog", Params(h, "SAFType", type))
         action()
         h.Conn.Execute("CommitLog", h.newISAFParams())
-        Return String.Join("|", TestDb.Rows(h, "SELECT Description FROM SAFLog WHERE SAFType = 'ITEM'", "Description"))
+        Return String.Join("|", TestDb.Rows(h, "SELECT Description FROM SAFLog WHERE SAFType = '" & type & "'", "Description"))
     End Function
 
     ' ---- jobs ---------------------------------------------------------------------------------
@@ -100,20 +100,28 @@ Public Class EditTests
     End Sub
 
     <Fact>
-    Public Sub DocumentGetsItsGDocumentRowThenItsLRow()
+    Public Sub DocumentGetsItsGDocumentRowThenItsLRowAndReadsAndLogsBoth()
         Dim h = Db()
-        Sql(h, "CREATE TABLE L_Invoice (IDREF int PRIMARY KEY, Amount float NULL)")
-        Dim docNo = Fld("SourceDocNo", SAFDataType.SAF_TEXT, 50)
+        Sql(h, "CREATE TABLE L_Invoice (IDREF int PRIMARY KEY, Amount float NULL)",
+            "CREATE VIEW Invoice AS SELECT G.*, L.Amount FROM GDocument G JOIN L_Invoice L ON L.IDREF = G.ID")
+        Dim docNo = Fld("SourceDocNo", SAFDataType.SAF_TEXT, 50), docDate = Fld("DocDate", SAFDataType.SAF_DATE)
         docNo.Attributes(ISAFFieldAttributeEnum.ISAFFAGDocument) = True
-        h.Tables("Invoice") = Def(Fld("ID", SAFDataType.SAFDT_I4), Fld("Amount", SAFDataType.SAFDT_Double), docNo)
+        docDate.Attributes(ISAFFieldAttributeEnum.ISAFFAGDocument) = True
+        h.Tables("Invoice") = Def(Fld("ID", SAFDataType.SAFDT_I4), Fld("Amount", SAFDataType.SAFDT_Double), docNo, docDate)
         h.Tables("Invoice").IsDocument = True
         Sql(h, "INSERT INTO GDocument (SourceDocNo) VALUES ('OTHER')")
         Dim d = Open(h, "Invoice")
         Assert.True(d.AddNew())
-        d("Amount") = 12.5 : d("SourceDocNo") = "INV-1"
+        d("Amount") = 12.5 : d("SourceDocNo") = "INV-1" : d("DocDate") = #2024-03-05#
         Assert.True(d.Update())
         Assert.Equal({"1|OTHER", "2|INV-1"}, TestDb.Rows(h, "SELECT * FROM GDocument", "ID", "SourceDocNo"))
         Assert.Equal({"2|12.5"}, TestDb.Rows(h, "SELECT * FROM L_Invoice", "IDREF", "Amount"))
+        d = Open(h, "Invoice")
+        Assert.Equal("INV-1|" & #2024-03-05#, d("SourceDocNo") & "|" & d("DocDate"))
+        Assert.Equal("Invoice (SourceDocNo 'INV-2') updated:" & vbCrLf & "Amount: 12.5 -> 20" & vbCrLf & "SourceDocNo: INV-1 -> INV-2" & vbCrLf,
+                     Log(h, Sub()
+                                d("Amount") = 20 : d("SourceDocNo") = "INV-2" : d.Update()
+                            End Sub, "Invoice"))
     End Sub
 
     <Fact>
@@ -299,8 +307,9 @@ Public Class EditTests
     ' ---- rules --------------------------------------------------------------------------------
 
     <Fact>
-    Public Sub FieldSetCoercesValuesByFieldType()
+    Public Sub FieldSetCoercesValuesByFieldTypeAndWritesAWriteOnceFieldOnce()
         Dim h = Db()
+        h.Tables("Item").Fields("Code").Attributes(ISAFFieldAttributeEnum.SAF_VERIFYVALUE) = True
         Dim o = Open(h, "Item")
         Assert.True(o.AddNew())
         For Each c In {("0224-05-06", #2024-05-06#), ("0195-05-06", #1905-05-06#), ("1500-01-02 10:30", #1899-12-30 10:30#), ("1500-01-02", #1899-12-30#)}
@@ -318,6 +327,8 @@ Public Class EditTests
         o("IDSAFFile") = 0
         Assert.True(o.Update())
         Assert.Equal({"From params|0"}, TestDb.Rows(h, "SELECT * FROM Item", "Name", "IDSAFFile"))
+        o("Code") = "ABCDE"
+        Assert.Equal(CInt(SAFServerErrorEnum.SAF_ERR_VALUEJUSTMODIFIED), TestDb.ErrorOf(Sub() o("Code") = "OTHER").Number)
         o("Price") = "heavy"
         Dim e = TestDb.ErrorOf(Sub() o.Update())
         Assert.Equal(13, e.Number)

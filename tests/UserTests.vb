@@ -25,6 +25,7 @@ Public Class UserTests
         Dim ann = TestDb.Open(db, a, "secret")
         Assert.Equal(a, ann.Conn.SAFUser.Name)
         Assert.Equal(ann.Conn.UserID, u.UserID(a))
+        Assert.Equal(a, u.User(a)("Name"))
         Assert.Equal(admin.Conn.UserID, u.UserID())
         Assert.Equal({a & "|SAFUser"}, TestDb.Rows(admin, "exec sp_helprolemember 'SAFUser'", "MemberName", "DbRole"))
 
