@@ -169,15 +169,13 @@ Namespace Mellaria.SAF.SAFSQLClient
                     If Server.Rows(c, "SELECT 1 FROM sqlite_master WHERE type='table' AND name=@p0 COLLATE NOCASE", t).Count = 0 Then Server.Fail("The object '" & arg(0) & "' does not exist in database '" & s.Db & "' or is invalid for this operation.")
                     r.Add(New ResultSet("Object Name", {New Object() {t}}))
                     Dim rows As New List(Of Object())
-                    Dim pk = Server.Rows(c, "SELECT name FROM pragma_table_info(@p0) WHERE pk > 0 ORDER BY pk", t).Select(Function(x) CStr(x(0))).ToList()
-                    If pk.Count > 0 Then rows.Add(New Object() {"PRIMARY KEY (clustered)", "PK_" & t, "(n/a)", "(n/a)", "(n/a)", "(n/a)", String.Join(", ", pk)})
+                    Dim keys = SysViews.Keys(c, t)
+                    Dim key = Function(k As Object(), type As String) New Object() {type, k(0), "(n/a)", "(n/a)", "(n/a)", "(n/a)", String.Join(", ", CType(k(2), List(Of String)))}
+                    rows.AddRange(keys.Where(Function(k) CStr(k(1)) = "PRIMARY KEY").Select(Function(k) key(k, "PRIMARY KEY (clustered)")))
                     For Each d In Server.Rows(c, "SELECT name, dflt_value FROM pragma_table_info(@p0) WHERE dflt_value IS NOT NULL", t)
                         rows.Add(New Object() {"DEFAULT on column " & CStr(d(0)), "DF_" & t & "_" & CStr(d(0)), "(n/a)", "(n/a)", "(n/a)", "(n/a)", SysViews.Dflt(d(1))})
                     Next
-                    For Each u In Server.Rows(c, "SELECT name FROM pragma_index_list(@p0) WHERE ""unique"" = 1 AND origin <> 'pk'", t)
-                        Dim n = CStr(u(0))
-                        rows.Add(New Object() {"UNIQUE (non-clustered)", SysViews.IxName(n), "(n/a)", "(n/a)", "(n/a)", "(n/a)", String.Join(", ", Server.Rows(c, "SELECT name FROM pragma_index_info(@p0)", n).Select(Function(x) x(0)))})
-                    Next
+                    rows.AddRange(keys.Where(Function(k) CStr(k(1)) <> "PRIMARY KEY").Select(Function(k) key(k, "UNIQUE (non-clustered)")))
                     Dim fks = SysViews.Fks(c)
                     rows.AddRange(fks.Where(Function(f) CStr(f(1)).Equals(t, StringComparison.OrdinalIgnoreCase)).Select(Function(f) New Object() {"FOREIGN KEY", f(0), "Cascade", "No Action", "Enabled", "Is_Not_For_Replication", f(2)}))
                     Dim refs = fks.Where(Function(f) CStr(f(3)).Equals(t, StringComparison.OrdinalIgnoreCase)).Select(Function(f) New Object() {s.Db & ".dbo." & CStr(f(1)) & ": " & CStr(f(0))}).ToList()
