@@ -119,6 +119,7 @@ Public Class SAFSQLField
         End Get
         Set(ByVal value As SAFTypeLibNET.ISAFProperty)
             _linkProperty = value
+            _linkPropExists = True
         End Set
     End Property
 

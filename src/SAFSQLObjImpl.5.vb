@@ -223,7 +223,7 @@ Partial Public Class SAFSQLObjImpl
 
 127:                                            strLink = ""
 128:                                            If (Left(FieldName, 2) = "I_") Then
-129:                                                strLink = Convert.ToString(GetDictionaryItem(oIGD, "GDocument" & "#" & "#" & FieldName, ""))
+129:                                                strLink = Convert.ToString(GetDictionaryItem(oIGD, "GDocument#" & FieldName, ""))
 130:                                            End If
 131:                                            myField = New SAFSQLField
 132:                                            rsField = myField

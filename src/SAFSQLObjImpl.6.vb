@@ -158,7 +158,7 @@ Partial Public Class SAFSQLObjImpl
                     _safConnect.WriteLog(LogActionEnum.e_LogAdd, _safType, GetID, _tableName & " (GRArticle.Code '" & System.Convert.ToString(Me("GRArticle.Code")) & "') added" & LogFieldValues() & ControlChars.NewLine, System.Convert.ToString(Me("GRArticle.Code")), 0)
                 ElseIf _safType = "GRPriceListRel" Then
                     'quando è una tabella figlio inserisco il codice padre se c'è
-                    _safConnect.WriteLog(LogActionEnum.e_LogUpdate, _safType, GetID, _tableName & " (GRArticle.Code '" & System.Convert.ToString(Me("GRArticle.Code")) & "', GRPriceList.Code '" & System.Convert.ToString(Me("GRPriceList.Code")) & "') added" & LogFieldValues() & ControlChars.NewLine, System.Convert.ToString(Me("GRArticle.Code")), 0)
+                    _safConnect.WriteLog(LogActionEnum.e_LogAdd, _safType, GetID, _tableName & " (GRArticle.Code '" & System.Convert.ToString(Me("GRArticle.Code")) & "', GRPriceList.Code '" & System.Convert.ToString(Me("GRPriceList.Code")) & "') added" & LogFieldValues() & ControlChars.NewLine, System.Convert.ToString(Me("GRArticle.Code")), 0)
                 ElseIf _safType = "GRComment" Then
                     _safConnect.WriteLog(LogActionEnum.e_LogAdd, _safType, GetID, _tableName & " added" & LogFieldValues() & ControlChars.NewLine & _log, "", 0)
                 Else

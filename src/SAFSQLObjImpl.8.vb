@@ -137,6 +137,7 @@ nextspot:
 51:         If Not _order = "" Then
 52:             aOrderSplit = Split(_order, ",", -1, vbBinaryCompare)
 53:             For x = 0 To UBound(aOrderSplit)
+                    aOrderSplit(x) = Trim(aOrderSplit(x))
 54:                 If aOrderSplit(x) Like "* DESC*" Then
 55:                     aOrderSplit(x) = Left(aOrderSplit(x), InStr(1, aOrderSplit(x), " ", vbBinaryCompare) - 1)
 56:                 Else

@@ -159,7 +159,7 @@ Partial Public Class SAFSQLObjImpl
                     If Len(_initFilter) = 0 Then
                         _initFilter = userFilter
                     Else
-                        _initFilter = _initFilter & " AND (" & userFilter & ")"
+                        _initFilter = "(" & _initFilter & ") AND (" & userFilter & ")"
                     End If
                 End If
             End If

@@ -84,11 +84,15 @@ Public Class RecordTests
         Dim h = Fixture()
         Assert.Equal("Ann|x|Tartu|Estonia|12,Bob||Rome|Italy|100,O'Neil|y|||", Rows(Cust(h), "Name", "U_Note", "Town.Name", "Town.Country.Name", "Sum(Sales.Amount)"))
         Assert.False(h.NewObject("ISAFObject").Init())
+        Dim town As New SAFSQLField With {.Name = "Town", .FType = SAFDataType.ftLink, .LinkObject = "Town", .LinkProperty = New SAFSQLProperty With {.Name = "ID", .Value = "IDTown"}}
+        h.Tables("Cust") = Table(Fld("ID"), Fld("Code", SAFDataType.SAFDT_MString), Fld("IDTown"), town)
+        Assert.Equal("C1|Tartu,C2|Rome,C3|", Rows(Cust(h), "Code", "Town.Name"))
     End Sub
 
     <Fact>
     Public Sub FieldsComeFromTheHostTheCatalogAndTheResultSet()
-        Dim h = Fixture()
+        Dim h = Fixture("ALTER TABLE GDocument ADD I_Town int NULL; CREATE TABLE L_Doc (IDREF int PRIMARY KEY);" &
+                        "CREATE VIEW Doc AS SELECT G.* FROM GDocument G JOIN L_Doc L ON L.IDREF = G.ID; INSERT INTO SAFOption (Category, Name, OptValue) VALUES ('UserLinks', 'GDocument#I_Town', 'Town');")
         Dim o = Cust(h)
         Dim names = o.Fields.Cast(Of ISAFField)().Select(Function(f) f.Name).ToList()
         Assert.Equal({"ID", "Code", "Name", "Amount", "Born", "Active", "IDTown", "NullCount", "Town", "Sales", "U_Note", "I_Town", "Link_I_Town"}, names)
@@ -100,6 +104,12 @@ Public Class RecordTests
         Assert.Equal("Cust|I_Town=<?>", linked.LinkObject & "|" & linked.LinkQuery, ignoreCase:=True)
         Dim g = h.InitObject("SELECT ID, Name, Amount FROM Cust", "", "", "", SAFRecordSetType.DBCustomRS)
         Assert.Equal({"ID:" & SAFDataType.SAFDT_I4, "Name:" & SAFDataType.SAFDT_MString, "Amount:" & SAFDataType.SAFDT_Double}, g.Fields.Cast(Of ISAFField)().Select(Function(f) f.Name & ":" & f.FType))
+        h.Tables("Doc") = Table(Fld("ID"))
+        h.Tables("Doc").IsDocument = True
+        Dim doc = h.NewObject("Doc")
+        Assert.True(doc.Init())
+        Assert.True(CBool(doc.Fields("I_Town").Attributes(ISAFFieldAttributeEnum.fiaLink)))
+        Assert.Equal("Town", doc.Fields("Link_I_Town")?.LinkObject)
     End Sub
 
     <Fact>
@@ -185,7 +195,8 @@ Public Class RecordTests
 
     <Fact>
     Public Sub InitArchiveFilterAndQueryOrderCombineWithTheFilter()
-        Dim o = Fixture().NewObject("Cust")
+        Dim h = Fixture()
+        Dim o = h.NewObject("Cust")
         o.Attributes(ISAFObjectAttributeEnum.sysIsafobjectAttributeFilter_Init) = "Amount > 5"
         o.Attributes(ISAFObjectAttributeEnum.sysIsafobjectAttributeArchiveFilter) = "Amount < 25"
         o.Attributes(ISAFObjectAttributeEnum.sysIsafobjectAttributeQueryOrder) = "Name DESC"
@@ -196,6 +207,11 @@ Public Class RecordTests
         o.Attributes(ISAFObjectAttributeEnum.sysIsafobjectAttributeArchiveFilter) = ""
         Assert.Equal("C3,C1", Rows(o, "Code"))
         o.Attributes(ISAFObjectAttributeEnum.sysIsafobjectAttributeFilter_Init) = "Amount > 15"
+        Assert.Equal("C3", Rows(o, "Code"))
+        h.Conn.SAFUser.TableFilter(0, "Cust") = "Active = 1"
+        o = h.NewObject("Cust")
+        o.Attributes(ISAFObjectAttributeEnum.sysIsafobjectAttributeFilter_Init) = "Code = 'C2' OR Code = 'C3'"
+        Assert.True(o.Init())
         Assert.Equal("C3", Rows(o, "Code"))
     End Sub
 
@@ -223,6 +239,8 @@ Public Class RecordTests
             Assert.Equal("C1", o("Code"))
             Assert.True(o.Find("Town.Name = 'Rome'"))
             Assert.Equal("C2", o("Code"))
+            o.Order = "Active, Code DESC"
+            Assert.Equal("True C1", o.Find("Active = 1", SAFFindDirectionEnum.Last) & " " & Convert.ToString(o("Code")))
         Next
     End Sub
 
