@@ -64,8 +64,9 @@ Partial Public Class SAFSQLObjImpl
 
         On Error GoTo ErrorHandler
 
-        ' The templates are saved here and restored after the read. Substituted values, MakeFilter
-        ' output and MakeQuery rewrites therefore never carry over to the next open.
+        ' The templates are saved here and restored after the read, or in the handler when it
+        ' fails. Substituted values, MakeFilter output and MakeQuery rewrites therefore never
+        ' carry over to the next open.
         sTmpActive = _activeFilter
         sTmpOrder = _order
         sTmpQuery = _query
@@ -156,6 +157,13 @@ ErrorHandler:
         ' skipped or end the method, as the handler's answer decides.
         If Err.Number = 3705 Then
             Resume Next
+        End If
+        ' Once saved, the templates are put back before the handler decides, so a failed read
+        ' leaves no substituted or rewritten filter, order or query behind.
+        If Not sTmpQuery Is Nothing Then
+            _activeFilter = sTmpActive
+            _order = sTmpOrder
+            _query = sTmpQuery
         End If
         Dim eResumeCode As SAFSQLConnect.ErrorResumeEnum = _safSQLConn.SAFObject_Err(DataConn, _safType & " -> OpenRSet <" & sQuery & ">", Erl)
 		

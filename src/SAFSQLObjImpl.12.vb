@@ -221,7 +221,7 @@ Partial Public Class SAFSQLObjImpl
 
 134:            _order = tEnum.MakeExpression()
 
-135:            If Right(_order, 4) <> If(InnerTable = "", "A", InnerTable) & ".ID" AndAlso Right(_order, 9) <> If(InnerTable = "", "A", InnerTable) & ".ID desc" Then
+135:            If Not _order Like "*" & If(InnerTable = "", "A", InnerTable) & ".ID" AndAlso Not _order Like "*" & If(InnerTable = "", "A", InnerTable) & ".ID desc" Then
 136:                _order = _order & If(Len(_order) <> 0, ", ", "") & If(InnerTable = "", "A", InnerTable) & ".ID" & If(Right(_order, 5) = " desc", " desc", "")
 137:            End If
 

@@ -182,7 +182,8 @@ Partial Public Class SAFSQLObjImpl
 95:                                     If dictLinkTables.ContainsKey(Left(strExpr, nDot - 1)) Then
 96:                                         strCheck = Convert.ToString(dictLinkTables(Left(strExpr, nDot - 1)))
 97:                                         If InStr(strCheck, "[" & strTable & "]") <> 0 Then
-98:                                             strAlias = Mid(strCheck, InStr(InStr(strCheck, "[" & strTable & "]"), strCheck, "](") + 2, 1)
+98:                                             strAlias = Mid(strCheck, InStr(InStr(strCheck, "[" & strTable & "]"), strCheck, "](") + 2)
+                                            strAlias = Left(strAlias, InStr(strAlias, ")") - 1)
 99:                                             GoTo 167
 100:                                        Else
 101:                                            dictLinkTables.Remove(Left(strExpr, nDot - 1))
@@ -304,7 +305,9 @@ Partial Public Class SAFSQLObjImpl
 214:                        If Right(strExpr, 4) = "Date" Then
 215:                            pNextToken = pRes(nIndex + 1)
 216:                            If pNextToken.ObjType = EvalObjEnum.OpLike Then
-217:                                pToken.ObjVal = "CONVERT(nvarchar, " & Convert.ToString(pToken.ObjVal) & ", 104)"
+                                ' Only the column at the end is wrapped; a subquery's "IN (SELECT ... WHERE"
+                                ' text stays in front of it.
+217:                                pToken.ObjVal = Left(Convert.ToString(pToken.ObjVal), Len(Convert.ToString(pToken.ObjVal)) - Len(strAlias & pLetterSuffix & Mid(strExpr, nLastDot))) & "CONVERT(nvarchar, " & strAlias & pLetterSuffix & Mid(strExpr, nLastDot) & ", 104)"
 218:                            End If
 219:                        End If
                         On Error GoTo ErrorHandler
@@ -412,9 +415,11 @@ Partial Public Class SAFSQLObjImpl
 302:        End If
 303:        Exit Sub
 ' The context and the failing label are passed on, and the result decides how to continue. For any
-' other result the sub ends here. The trimming of pFrom and pWhere is then skipped, and
-' IgnoreMissingFields is not reset.
+' other result the sub ends here, and the trimming of pFrom and pWhere is then skipped.
+' IgnoreMissingFields, set at label 3, is reset first, so the parent's fields report missing names
+' again after the error.
 ErrorHandler:
+            If Erl() > 3 Then pParentObj.Fields.Attributes(ISAFFieldsAttributeEnum.IgnoreMissingFields) = False
 304:        Select Case _safSQLConn.SAFObject_Err(DataConn, _safType & " -> ParseExpression", Erl)
             ' Retries the failing statement, so this result must not be returned for an error
             ' that will occur again, or the loop never ends.

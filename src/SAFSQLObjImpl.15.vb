@@ -51,32 +51,6 @@ Partial Public Class SAFSQLObjImpl
 18:                 pAction = "Create_Table"
 19:             End If
 20:             CloseRecordset(recset)
-21:             If _realTableName = "WDocumentRow" Then
-                ' Errors are ignored here because CREATE ROLE fails once the role exists, and
-                ' this block runs on every Update_Table, even when the table is about to be
-                ' created.
-                On Error Resume Next
-22:                 SQLExecute("CREATE ROLE SAFPalk")
-23:                 SQLExecute("GRANT SELECT ON WDocumentRow TO SAFPalk")
-24:                 SQLExecute("GRANT DELETE ON WDocumentRow TO SAFPalk")
-25:                 SQLExecute("GRANT INSERT ON WDocumentRow TO SAFPalk")
-26:                 SQLExecute("GRANT UPDATE ON WDocumentRow TO SAFPalk")
-27:                 SQLExecute("GRANT REFERENCES ON WDocumentRow TO SAFPalk")
-28:                 SQLExecute("GRANT VIEW DEFINITION ON WDocumentRow TO SAFPalk WITH GRANT OPTION")
-29:                 SQLExecute("REVOKE SELECT ON WDocumentRow TO SAFUser")
-30:                 SQLExecute("REVOKE UPDATE ON WDocumentRow TO SAFUser")
-31:                 SQLExecute("REVOKE DELETE ON WDocumentRow TO SAFUser")
-32:                 SQLExecute("REVOKE INSERT ON WDocumentRow TO SAFUser")
-33:                 SQLExecute("REVOKE REFERENCES ON WDocumentRow TO SAFUser")
-34:                 SQLExecute("REVOKE VIEW DEFINITION ON WDocumentRow TO SAFUser WITH GRANT OPTION")
-
-35:                 SQLExecute("GRANT UPDATE ON WDocumentRow(ID, SYS_FLAGS, SORTNO, IDBRACCOUNT, IDDRSTORE, IDGAREGISTER1, IDGAREGISTER2, IDGAREGISTER3, IDGAREGISTER4, IDGAREGISTER5, IDGBREGISTER1, IDGBREGISTER2, IDGBREGISTER3, IDGBREGISTER4, IDGBREGISTER5, IDGRARTICLE, IDGRCOMPANY, IDGRDEPARTMENT, IDGRPROJECT, IDWDOCUMENT, IDWRFORMULA, IDWRINCOME, IDWROECD, IDWRPAYACCOUNT, IDWRPAYHOLDBACK, IDWRPERSONDISABILITY, IDWRPERSONVACATION, IDVDVOUCHERROW, IDEXPENSEACCOUNT, IDINTERIMACCOUNT, IDWORKER) TO SAFUser")
-36:                 SQLExecute("GRANT SELECT ON WDocumentRow(ID, SYS_FLAGS, SORTNO, IDBRACCOUNT, IDDRSTORE, IDGAREGISTER1, IDGAREGISTER2, IDGAREGISTER3, IDGAREGISTER4, IDGAREGISTER5, IDGBREGISTER1, IDGBREGISTER2, IDGBREGISTER3, IDGBREGISTER4, IDGBREGISTER5, IDGRARTICLE, IDGRCOMPANY, IDGRDEPARTMENT, IDGRPROJECT, IDWDOCUMENT, IDWRFORMULA, IDWRINCOME, IDWROECD, IDWRPAYACCOUNT, IDWRPAYHOLDBACK, IDWRPERSONDISABILITY, IDWRPERSONVACATION, IDVDVOUCHERROW, IDEXPENSEACCOUNT, IDINTERIMACCOUNT, IDWORKER) TO SAFUser")
-                ' The column-level SELECT and UPDATE grants come after the table-level
-                ' revokes, which would otherwise clear them. SAFUser sees only the listed
-                ' columns.
-                On Error GoTo Err_1
-37:             End If
 38:         End If
 39:         Select Case pAction
             Case "Update_Table" 'Aktualizovat tabulku
@@ -95,6 +69,32 @@ Partial Public Class SAFSQLObjImpl
 48:                 Execute("FillIndexInfo", Nothing, 0)
 49:                 MakeTable(_fields, False, True, False)
 50:         End Select
+21:         If _realTableName = "WDocumentRow" AndAlso Not recset Is Nothing Then
+            ' Errors are ignored here because CREATE ROLE fails once the role exists. This
+            ' block runs after every Update_Table (the one action that reads recset), once the
+            ' table exists, so that it follows the rights MakeTable grants a new or rebuilt table.
+            On Error Resume Next
+22:             SQLExecute("CREATE ROLE SAFPalk")
+23:             SQLExecute("GRANT SELECT ON WDocumentRow TO SAFPalk")
+24:             SQLExecute("GRANT DELETE ON WDocumentRow TO SAFPalk")
+25:             SQLExecute("GRANT INSERT ON WDocumentRow TO SAFPalk")
+26:             SQLExecute("GRANT UPDATE ON WDocumentRow TO SAFPalk")
+27:             SQLExecute("GRANT REFERENCES ON WDocumentRow TO SAFPalk")
+28:             SQLExecute("GRANT VIEW DEFINITION ON WDocumentRow TO SAFPalk WITH GRANT OPTION")
+29:             SQLExecute("REVOKE SELECT ON WDocumentRow TO SAFUser")
+30:             SQLExecute("REVOKE UPDATE ON WDocumentRow TO SAFUser")
+31:             SQLExecute("REVOKE DELETE ON WDocumentRow TO SAFUser")
+32:             SQLExecute("REVOKE INSERT ON WDocumentRow TO SAFUser")
+33:             SQLExecute("REVOKE REFERENCES ON WDocumentRow TO SAFUser")
+34:             SQLExecute("REVOKE VIEW DEFINITION ON WDocumentRow TO SAFUser WITH GRANT OPTION")
+
+35:             SQLExecute("GRANT UPDATE ON WDocumentRow(ID, SYS_FLAGS, SORTNO, IDBRACCOUNT, IDDRSTORE, IDGAREGISTER1, IDGAREGISTER2, IDGAREGISTER3, IDGAREGISTER4, IDGAREGISTER5, IDGBREGISTER1, IDGBREGISTER2, IDGBREGISTER3, IDGBREGISTER4, IDGBREGISTER5, IDGRARTICLE, IDGRCOMPANY, IDGRDEPARTMENT, IDGRPROJECT, IDWDOCUMENT, IDWRFORMULA, IDWRINCOME, IDWROECD, IDWRPAYACCOUNT, IDWRPAYHOLDBACK, IDWRPERSONDISABILITY, IDWRPERSONVACATION, IDVDVOUCHERROW, IDEXPENSEACCOUNT, IDINTERIMACCOUNT, IDWORKER) TO SAFUser")
+36:             SQLExecute("GRANT SELECT ON WDocumentRow(ID, SYS_FLAGS, SORTNO, IDBRACCOUNT, IDDRSTORE, IDGAREGISTER1, IDGAREGISTER2, IDGAREGISTER3, IDGAREGISTER4, IDGAREGISTER5, IDGBREGISTER1, IDGBREGISTER2, IDGBREGISTER3, IDGBREGISTER4, IDGBREGISTER5, IDGRARTICLE, IDGRCOMPANY, IDGRDEPARTMENT, IDGRPROJECT, IDWDOCUMENT, IDWRFORMULA, IDWRINCOME, IDWROECD, IDWRPAYACCOUNT, IDWRPAYHOLDBACK, IDWRPERSONDISABILITY, IDWRPERSONVACATION, IDVDVOUCHERROW, IDEXPENSEACCOUNT, IDINTERIMACCOUNT, IDWORKER) TO SAFUser")
+            ' The column-level SELECT and UPDATE grants come after the table-level
+            ' revokes, which would otherwise clear them. SAFUser sees only the listed
+            ' columns.
+            On Error GoTo Err_1
+37:         End If
 51:         Exit Sub
 ' The shared handler chooses: Resume reruns the failing label, ResumeNext skips it, anything else
 ' exits.

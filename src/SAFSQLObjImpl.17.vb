@@ -323,7 +323,10 @@ ErrHandler:
 
 		Return True
 FeedBackError:
-
+		' A name whose description failed leaves no empty slot and is kept as missing, so it is
+		' not added again at each lookup.
+		If Len(_fieldsColl(i).OrigName) = 0 Then ReDim Preserve _fieldsColl(i - 1)
+		_missingFields.Add(pIndex)
 		Return False
 	End Function
 

@@ -300,6 +300,9 @@ NO_LOOKUP_TABLE:
                 ' FOR NOW ONLY SEARCH INDEXES
                 parent = _parent
                 _indexInfo = parent.Attributes(SAFTypeLibNET.ISAFObjectAttributeEnum.safOAViewDefinitionIndex)
+                If _indexInfo Is Nothing Then
+                    _indexInfo = _safConnect.Parent.newISAFParams()
+                End If
                 For Each fld In _fields
                     If (Left(fld.Name, 2) = "U_" OrElse Left(fld.Name, 2) = "I_") AndAlso fld.IndexType = SAFTypeLibNET.IndexTypeEnum.safITIndexWithoutLink Then
                         If Not _indexInfo.Exists("I_" & _tableName & "_" & fld.Name) Then
@@ -308,9 +311,6 @@ NO_LOOKUP_TABLE:
                     End If
                 Next
                 On Error GoTo SKIP_INDEXES
-                If _indexInfo Is Nothing Then
-                    _indexInfo = _safConnect.Parent.newISAFParams()
-                End If
                 If Trim(Convert.ToString(SAFServFunctions.ParamsValue(_indexInfo, "Clustered"))) = "" Then
                         If Left(_realTableName, 2) = "L_" Then
                             SAFServFunctions.ParamsValue(_indexInfo, "Clustered") = "IDREF"

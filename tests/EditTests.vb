@@ -252,6 +252,16 @@ Public Class EditTests
         Assert.Equal("Item A,Grp B|A.IDGrp=B.ID", q("From") & "|" & q("Where"))
         Dim s = CStr(o.Execute("GetFilterSelect", Params(h, "Filter", "Grp.Code = 'G2'")))
         Assert.Equal({"2"}, TestDb.Rows(h, s, "ID"))
+        ' A date compared with LIKE at the end of a 1:N subquery path.
+        Dim orders = Fld("Orders", SAFDataType.SAF_OBJECT)
+        orders.LinkObject = "Ord" : orders.LinkAttributes = LinkAttributeEnum.laSharedID
+        orders.LinkProperty.Name = "IDItem" : orders.LinkProperty.Value = "ID"
+        h.Tables("Item").Fields.Add(orders)
+        h.Tables("Ord") = Def(Fld("ID", SAFDataType.SAFDT_I4), Fld("IDItem", SAFDataType.SAFDT_I4), Fld("OrdDate", SAFDataType.SAF_DATE))
+        Sql(h, "ALTER TABLE Ord ADD OrdDate datetime NULL", "INSERT INTO Ord (IDItem, OrdDate) VALUES (2, '2024-05-06 00:00:00.000')")
+        q = Params(h, "SelectQuery", "Filter(ID;Orders.OrdDate LIKE '06.05.*')", "LeftJoin", True, "Use1NSubQueries", True)
+        o.Execute("ParseFields", q)
+        Assert.Equal({"2"}, TestDb.Rows(h, "SELECT A.ID FROM " & CStr(q("From")) & " WHERE " & CStr(q("Where")), "ID"))
     End Sub
 
     <Fact>
