@@ -125,9 +125,11 @@ L1:
                 End If
             Case "IsSysAdmin"
                 If _sqlConn.IsSQLAzure Then
-                    ' On Azure SQL, any login listed in master's sys.sql_logins counts here.
-                    r = NewRecordset("SELECT name FROM sys.sql_logins WHERE name = '" & SqlText(userName) & "'", , "master")
+                    ' On Azure SQL, a login listed in master's sys.sql_logins counts here when it
+                    ' is a member of sysadmin.
+                    r = NewRecordset("SELECT name FROM sys.sql_logins WHERE name = '" & SqlText(userName) & "' AND IS_SRVROLEMEMBER('sysadmin', name) = 1", , "master")
                     Execute = Not r.EOF
+                    r.Close()
                 Else
                     Execute = IsSrvRoleMember("sysadmin", userName)
                 End If
@@ -177,7 +179,8 @@ L1:
                 If Trim(userName) = "sa" Then Return True
                 If _sqlConn.IsSQLAzure Then
                     r = NewRecordset("SELECT name FROM sys.sql_logins WHERE name = '" & SqlText(userName) & "'", , "master")
-                    Return Not r.EOF
+                    Execute = Not r.EOF
+                    r.Close()
                 Else
                     If _enabledUsers Is Nothing Then
                         ' The sp_helpuser result is cached; Enable, Disable, Delete and
@@ -186,7 +189,7 @@ L1:
                     End If
                     With _enabledUsers
                         .MoveFirst()
-                        .Find("LoginName = '" & userName & "'")
+                        .Find("LoginName = '" & SqlText(userName) & "'")
 
                         ' An error from MoveFirst or Find, such as on an empty list, is reported
                         ' as not enabled.
@@ -202,7 +205,8 @@ L1:
                 On Error Resume Next
                 If userName <> "sa" Then
                     ' A login is created only when master has none with this name; sa is never
-                    ' touched.
+                    ' touched. Its password is random: Info or ChangePassword gives the user one.
+                    Dim pass As String = Guid.NewGuid().ToString("N")
                     r = NewRecordset("SELECT Count(*) AS LoginCount FROM master..syslogins WHERE name = '" & SqlText(userName) & "'")
                     If CInt(r.FieldValue("LoginCount")) = 0 Then
                         If Not InStr(1, userName, "\", CompareMethod.Binary) = 0 Then
@@ -211,9 +215,9 @@ L1:
                             End If
                         Else
                             If _sqlConn.IsSQL2005 Then
-                                SQLExecute("CREATE LOGIN [" & SqlName(userName) & "] WITH PASSWORD = '" & SqlText(userName) & "', DEFAULT_DATABASE = [" & CStr(_safConnect.Attributes(ISAFConnectAttributeEnum.SAFConnectAttributeDataBase)) & "], DEFAULT_LANGUAGE = [us_english] , CHECK_EXPIRATION = OFF , CHECK_POLICY = OFF")
+                                SQLExecute("CREATE LOGIN [" & SqlName(userName) & "] WITH PASSWORD = '" & pass & "', DEFAULT_DATABASE = [" & CStr(_safConnect.Attributes(ISAFConnectAttributeEnum.SAFConnectAttributeDataBase)) & "], DEFAULT_LANGUAGE = [us_english] , CHECK_EXPIRATION = OFF , CHECK_POLICY = OFF")
                             Else
-                                SQLExecute("exec sp_addlogin '" & SqlText(userName) & "', '" & SqlText(userName) & "', '" & CStr(_safConnect.Attributes(ISAFConnectAttributeEnum.SAFConnectAttributeDataBase)) & "', 'us_english'")
+                                SQLExecute("exec sp_addlogin '" & SqlText(userName) & "', '" & pass & "', '" & CStr(_safConnect.Attributes(ISAFConnectAttributeEnum.SAFConnectAttributeDataBase)) & "', 'us_english'")
                             End If
                         End If
                     End If
@@ -221,7 +225,7 @@ L1:
                     r.Close()
                     ' Auto_Fix links the database user to the login of the same name; its last
                     ' argument is the password used if a login has to be created.
-                    SQLExecute("exec sp_change_users_login '" & "Auto_Fix" & "', '" & SqlText(userName) & "', NULL, '" & SqlText(userName) & "'")
+                    SQLExecute("exec sp_change_users_login '" & "Auto_Fix" & "', '" & SqlText(userName) & "', NULL, '" & pass & "'")
                 End If
 
                 ' The existing user and schema are dropped first so the CREATE statements below
@@ -246,8 +250,9 @@ L1:
                     End While
                 End With
                 r.Close()
-                ' The cache is released without Close, unlike ResetUserLists.
+                ' The cache is closed and released, as in ResetUserLists.
                 If Not _enabledUsers Is Nothing Then
+                    _enabledUsers.Close()
                     _enabledUsers = Nothing
                 End If
                 _safConnect.Execute("FixSAFPalk", pParams)
@@ -275,6 +280,7 @@ L1:
                 End If
 
                 If Not _enabledUsers Is Nothing Then
+                    _enabledUsers.Close()
                     _enabledUsers = Nothing
                 End If
 
@@ -289,7 +295,7 @@ L1:
                 End If
                 With _qvUsers
                     .MoveFirst()
-                    .Find("Name = '" & userName & "'")
+                    .Find("Name = '" & SqlText(userName) & "'")
                     If Err.Number Then
                         Return False
                     Else
@@ -492,7 +498,7 @@ L0:
             ' Without Azure SQL, membership comes from the role's member list, matched by
             ' MemberName.
             Dim r As IRecordset = NewRecordset("exec sp_helprolemember '" & role & "'")
-            If r.Find("MemberName = '" & username & "'") Then IsRoleMember = True
+            If r.Find("MemberName = '" & SqlText(username) & "'") Then IsRoleMember = True
             r.Close()
         End If
     End Function
@@ -506,7 +512,7 @@ L0:
             End If
         Else
             Dim r As IRecordset = NewRecordset("exec sp_helpsrvrolemember '" & role & "'")
-            If r.Find("MemberName = '" & username & "'") Then IsSrvRoleMember = True
+            If r.Find("MemberName = '" & SqlText(username) & "'") Then IsSrvRoleMember = True
             r.Close()
         End If
     End Function
@@ -602,6 +608,7 @@ L0:
             End If
         End If
         If Not _enabledUsers Is Nothing Then
+            _enabledUsers.Close()
             _enabledUsers = Nothing
         End If
         ' Errors are skipped throughout, so Delete always returns True.

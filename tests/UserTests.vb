@@ -121,7 +121,7 @@ Public Class UserTests
     End Sub
 
     <Fact>
-    Public Sub EnableMakesAMissingLoginWithTheUsersNameAsPassword()
+    Public Sub EnableMakesAMissingLoginWhosePasswordInfoSets()
         Dim e = NewName("eve")
         Dim db = TestDb.Create()
         Dim admin = TestDb.Open(db)
@@ -131,7 +131,9 @@ Public Class UserTests
         Run(admin, "Enable", "UserName", e)
         Assert.True(CBool(Run(admin, "IsEnabled", "UserName", e)))
         Assert.False(CBool(Run(admin, "IsAdmin", "UserName", e)))
-        Assert.Equal(e, TestDb.Open(db, e, e).Conn.SAFUser.Name)
+        Assert.True(Refused(db, e, e))
+        admin.Conn.SAFUser.Info(e) = "secret"
+        Assert.Equal(e, TestDb.Open(db, e, "secret").Conn.SAFUser.Name)
     End Sub
 
     <Fact>
