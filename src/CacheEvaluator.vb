@@ -279,10 +279,10 @@ Friend Class CacheEvaluator
                         End If
                     Loop
                     i -= 1
-                    ' A trailing comma can only be left here when the culture separator is "," and
-                    ' a non-digit follows it, as in "5, x". The comma is dropped, and i steps back
-                    ' once more so the comma is read again as a separator.
-                    If Right(scrap, 1) = "," Then
+                    ' A comma that ends the number (a non-digit follows it, as in "5, x") is a
+                    ' separator. Its mark is dropped, whatever the culture made of it, and i steps
+                    ' back once more so the comma is read again as a separator.
+                    If Mid(sExpression, i, 1) = "," Then
                         scrap = scrap.Substring(0, scrap.Length - 1)
                         If Len(scrap) > 0 Then
                             i -= 1
@@ -345,7 +345,8 @@ Friend Class CacheEvaluator
                     End If
                     tk = New EvalToken(EvalObjEnum.evopString, scrap)
                     _parseResult.Add(tk)
-                    st = StateEnum.StateOperand
+                    ' Inside an IN list the state stays at StateInlist, as after a number.
+                    If st <> StateEnum.StateInlist Then st = StateEnum.StateOperand
 
                 Case 35  ' "#"
 
@@ -382,7 +383,7 @@ Friend Class CacheEvaluator
                         tk.ObjVal = DateTime.Parse(scrap)
                     End If
                     _parseResult.Add(tk)
-                    st = StateEnum.StateOperand
+                    If st <> StateEnum.StateInlist Then st = StateEnum.StateOperand
 
                 Case Else
 
@@ -537,7 +538,7 @@ Friend Class CacheEvaluator
 
                             _parseResult.Add(tk)
 
-                            st = StateEnum.StateOperand
+                            If st <> StateEnum.StateInlist Then st = StateEnum.StateOperand
                             ' The symbol loop stops on the first character after the name.
                             ' Stepping back lets the shared i += 1 land on that character.
                             i -= 1
@@ -751,7 +752,7 @@ L_Fatal:
                     PopStack()
                     op2 = TopStack()
                     PopStack()
-                    PushStack(CStr(op1) & CStr(op2))
+                    PushStack(CStr(op2) & CStr(op1))
                 Case EvalObjEnum.evopAsc
                     op1 = TopStack()
                     PopStack()
@@ -874,9 +875,9 @@ L0:
 
         If _parseResult.Any(Function(tok) tok.ObjType = EvalObjEnum.evopDate) Then
             ' A date followed by + or - and a number is rewritten into DATEADD tokens. For example
-            ' D + 5 becomes DATEADD, day, ",", 5, ",", D, ")", and D - 5 uses -5. The For limit is
-            ' read once, so tokens added by the rewrite move some of the originals past it.
-            For i As Integer = 0 To _parseResult.Count - 3
+            ' D + 5 becomes DATEADD, day, ",", 5, ",", D, ")", and D - 5 uses -5. The loop runs
+            ' from the end, so the tokens a rewrite adds never move a date it has still to read.
+            For i As Integer = _parseResult.Count - 3 To 0 Step -1
                 If _parseResult(i).ObjType = EvalObjEnum.evopDate Then
                     If _parseResult(i + 1).ObjType = EvalObjEnum.evopAdd OrElse _parseResult(i + 1).ObjType = EvalObjEnum.evopSub Then
                         If _parseResult(i + 2).ObjType = EvalObjEnum.evopNumber Then

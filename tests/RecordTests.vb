@@ -171,10 +171,14 @@ Public Class RecordTests
                       "Name LIKE 'A*' => C1", "Name LIKE '?ob' => C2", "U_Note IS NULL => C2", "U_Note IS NOT NULL => C1,C3", "Code IN ('C1', 'C3') => C1,C3",
                       "Born > #2000-01-01# => C1,C3", "Born < #01/01/2000# => C2", "Active = TRUE => C1,C3", "Active = FALSE => C2",
                       "Name = 'O''Neil' => C3", "NullCount = 2 => C1,C3", "Born > NOW() => ",
-                      "YEAR(Born) = 1990 => C2", "MONTH(Born) = 12 => C3")
+                      "YEAR(Born) = 1990 => C2", "MONTH(Born) = 12 => C3",
+                      "Amount IN (NullCount,10,30) => C1,C3", "DATEADD(day, 1, Born) > #2010-12-31# => C3")
         Dim o = Cust(h)
         Assert.True(Threading.Tasks.Task.Run(Sub() o.Filter = "Born > #2005-01-01").Wait(20000))
         Assert.Equal("C3", Rows(o, "Code"))
+        Dim ev As New CacheEvaluator
+        ev.ParseExpression("'A' & 'B'")
+        Assert.Equal("AB", ev.DoEvaluate(Nothing))
     End Sub
 
     <Fact>
