@@ -75,6 +75,7 @@ Partial Public Class SAFSQLConnect
 41:			If rec.EOF Then
 				' This is raised before anything has been dropped.
 				On Error GoTo 0
+				rec.Close()
 42:				Err.Clear()
 43:				Err.Source = "SAFServer"
 44:				Err.Description = ErrMessage(SAFServerErrorEnum.serverUserNoDBOAuth)
@@ -278,7 +279,7 @@ Err3:
 						' Outside a transaction the linked object is requeried at once. Inside
 						' one, the key is queued once in _needRefresh, and duplicates are skipped.
 						If _nestedTransactionCount = 0 Then
-							If _cachedLinks.ContainsKey(Convert.ToString(pValue)) Then
+							If _cachedLinks IsNot Nothing AndAlso _cachedLinks.ContainsKey(Convert.ToString(pValue)) Then
 								Dim connectedSAFObject As ISAFObject = CType(_cachedLinks(Convert.ToString(pValue)), ISAFObject)
 								If connectedSAFObject IsNot Nothing Then connectedSAFObject.Requery(True, False, True)
 							End If

@@ -15,6 +15,9 @@ Partial Class SAFSQLConnect
         If _nestedTransactionCount = 0 Then
 
             SQLBufferCommit()
+            ' A buffered batch that fails here is reported by returning False before anything
+            ' begins.
+            If Err.Number Then Return False
 
             Select Case pTransactionIsolation
 
@@ -44,20 +47,21 @@ Partial Class SAFSQLConnect
                     SQLExecute("SET TRANSACTION ISOLATION LEVEL READ UNCOMMITTED", "")
 
                 Case SAFTransactionType.Trans_Snapshot
-                    SQLExecute("SET TRANSACTION ISOLATION LEVEL REPEATABLE READ", "")
+                    SQLExecute("SET TRANSACTION ISOLATION LEVEL SNAPSHOT", "")
 
             End Select
 
+            Err.Clear()
             Connection.beginTran(connStr)
         End If
 
-        ' Errors are ignored above, so a nested call still counts a level; only the error with
-        ' this code leaves the count unchanged.
-        If Err.Number <> -2147168227 Then
+        ' Errors of the isolation level are ignored above; a server transaction that does not
+        ' begin adds no level and returns False, and a nested call always adds one.
+        If Err.Number = 0 Then
             _nestedTransactionCount += 1
         End If
         _rec = Nothing
-        Return True
+        Return Err.Number = 0
 
     End Function
 
@@ -71,7 +75,13 @@ Partial Class SAFSQLConnect
 
             SQLBufferCommit()
 
-            Connection.commitTran()
+            If Err.Number = 0 Then Connection.commitTran()
+            ' A failed flush or commit rolls the whole transaction back and returns False.
+            If Err.Number Then
+                _nestedTransactionCount = 1
+                Rollback()
+                Return False
+            End If
 
             For Each a As SAFSQLObjImpl In _rSetTransaction.Values
                 a.CommitTrans()
@@ -103,8 +113,9 @@ Partial Class SAFSQLConnect
 
 
         End If
-        ' Every commit, nested or not, resets the session to READ COMMITTED.
-        SQLExecute("SET TRANSACTION ISOLATION LEVEL READ COMMITTED", "")
+        ' Only the outermost commit resets the session to READ COMMITTED; a nested one keeps the
+        ' level of the transaction that is still open.
+        If _nestedTransactionCount = 0 Then SQLExecute("SET TRANSACTION ISOLATION LEVEL READ COMMITTED", "")
 
         Return True
 errHandler:
@@ -132,7 +143,8 @@ errHandler:
             _sqlBuffer = ""
             Connection.rollbackTran()
 
-            _nestedTransactionCount -= 1
+            ' The server transaction is rolled back at every level, so no level stays open.
+            _nestedTransactionCount = 0
 
             For Each a As SAFSQLObjImpl In _rSetTransaction.Values
                 a.RollBack()

@@ -51,7 +51,7 @@ Partial Public Class SAFSQLConnect
 		' sp_dboption does not exist from SQL Server 2012 on, so only the 2000, 2005 and 2008
 		' branch may call it.
 		If Not _isSQL2000 AndAlso Not _isSQL2005 AndAlso Not _isSQL2008 Then
-			SQLExecute("ALTER DATABASE [" & _dataSource & "] SET AUTO_SHRINK ON", "")
+			SQLExecute("ALTER DATABASE [" & _dataSource & "] SET RECURSIVE_TRIGGERS ON", "")
 		Else
 			SQLExecute("exec sp_dboption '" & _dataSource & "', 'recursive triggers', 'TRUE'", "")
 		End If
@@ -213,15 +213,17 @@ Partial Public Class SAFSQLConnect
 		With oRS
 			If Not .EOF Then
 				While Not .EOF
+					Err.Clear()
 					oSAFObject = _parent.NewObject(Trim(.StrField("ObjectName")))
 					oSAFParams = _parent.newISAFParams()
 					' "#." is removed wherever it appears, in any letter case, before the filter
 					' is handed to the object.
 					ParamsValue(oSAFParams, "Filter") = Replace(Trim(.StrField("FCondition")), "#.", "", , , vbTextCompare)
 					sSQLCond = Convert.ToString(oSAFObject.Execute("GetFilterSelect", oSAFParams, 0))
-					' An empty result leaves the stored FSQLCondition as it was. Quotes are
-					' doubled so the condition survives inside the string literal.
-					If sSQLCond <> "" Then
+					' An empty result, or a row whose object or filter failed, leaves the stored
+					' FSQLCondition as it was. Quotes are doubled so the condition survives inside
+					' the string literal.
+					If sSQLCond <> "" AndAlso Err.Number = 0 Then
 						SQLExecute("UPDATE SAFURights SET FSQLCondition = '" & Replace(Trim(sSQLCond), "'", "''", , , vbTextCompare) & "' WHERE ID = " & .StrField("ID"), "")
 					End If
 					.MoveNext()

@@ -65,8 +65,12 @@ Public Class ConnectionTests
 
     <Fact>
     Public Sub NestedTransactionCommitsAtTheOutermostCommit()
-        Dim h = TestDb.Open(TestDb.Create())
+        Dim db = TestDb.Create()
+        Dim h = TestDb.Open(db)
         Dim c = h.Conn
+        Assert.True(c.SAFClose())
+        Assert.True(c.SAFInit("(local)\" & db))
+        c.Attributes(ISAFConnectAttributeEnum.connRefreshCachedLink) = "SAFLocks"
         Dim o = h.NewObject("SAFLocks")
         Assert.True(o.Init())
         Dim link = h.InitObject("SELECT * FROM SAFLocks", "", "", "SAFLocks", SAFRecordSetType.DBCustomRS)
@@ -258,12 +262,31 @@ Public Class ConnectionTests
         Assert.True(c.BeginTrans())
         c.ExecuteSQL("INSERT INTO SAFLocks (SAFType) VALUES ('Buffered')")
         Assert.True(c.Rollback())
-        Assert.Equal(1, c.Attributes(ISAFConnectAttributeEnum.connNestedTransactionCount))
+        Assert.Equal(0, c.Attributes(ISAFConnectAttributeEnum.connNestedTransactionCount))
         Assert.Equal(0, o.Count)
         Assert.True(c.Rollback())
         Assert.Equal(0, c.Attributes(ISAFConnectAttributeEnum.connNestedTransactionCount))
         Sql(h, "INSERT INTO SAFLocks (SAFType) VALUES ('After')")
+        Assert.True(c.BeginTrans())
+        Sql(h, "INSERT INTO SAFLocks (SAFType) VALUES ('Undone')")
+        c.ExecuteSQL("INSERT INTO NoTable (x) VALUES (1)")
+        Assert.False(c.CommitTrans())
         Assert.Equal({"After"}, TestDb.Rows(h, "SELECT SAFType FROM SAFLocks", "SAFType"))
+    End Sub
+
+    <Fact>
+    Public Sub BeginTransThatBeginsNothingReturnsFalseAndCountsNoLevel()
+        Dim db = TestDb.Create()
+        Dim h = TestDb.Open(db)
+        Dim a = "ann" & Guid.NewGuid().ToString("N").Substring(0, 6)
+        Assert.True(h.Conn.SAFUser.Add(a, "secret"))
+        Dim c = TestDb.Open(db, a, "secret").Conn
+        c.ExecuteSQL("INSERT INTO NoTable (x) VALUES (1)")
+        Assert.False(c.BeginTrans())
+        h.Conn.SAFUser.Info(a) = "other"
+        Assert.True(h.Conn.SAFClose())
+        Assert.False(c.BeginTrans())
+        Assert.Equal(0, c.Attributes(ISAFConnectAttributeEnum.connNestedTransactionCount))
     End Sub
 
 End Class

@@ -79,6 +79,7 @@ Public Class RepairTests
         Sql(h, "INSERT INTO BQStatement DEFAULT VALUES; INSERT INTO BQStatementRow (IDBQStatement) VALUES (1), (9); INSERT INTO BQStatmCondition VALUES (1), (2)")
         Sql(h, "CREATE TABLE DDStoreDRow (IDDoc int NULL, DocDate datetime NULL, DealState nvarchar(10) NULL); INSERT INTO DDStoreDRow VALUES (1, '2019-01-01', 'B')")
         Sql(h, "INSERT INTO GDocument (DocDate, DealState) VALUES ('2020-01-02', 'A')")
+        Sql(h, "INSERT INTO SAFURights (ObjectName, FCondition) VALUES ('SAFLocks', 'RecID = 5'), ('SAFLocks', 'Customer.Code = 1')")
         Assert.True(Repair(h))
 
         Assert.Equal({"5|SAF5b", "6|SAF6b", "|"}, TestDb.Rows(h, "SELECT IDSAFTree, SAFIndex FROM SAFUTrees ORDER BY ID", "IDSAFTree", "SAFIndex"))
@@ -87,6 +88,7 @@ Public Class RepairTests
         Assert.Equal({"|Default_BRAccount|7", "|Default_GRArticle|3", "1|C|b"}, TestDb.Rows(h, "SELECT IDSAFUser, Category, OptValue FROM SAFUserOption ORDER BY ID", "IDSAFUser", "Category", "OptValue"))
         Assert.Equal({"1"}, TestDb.Rows(h, "SELECT IDBQStatementRow FROM BQStatmCondition", "IDBQStatementRow"))
         Assert.Equal({"A"}, TestDb.Rows(h, "SELECT DealState FROM DDStoreDRow WHERE DocDate = '2020-01-02'", "DealState"))
+        Assert.Equal({"SELECT A23.ID FROM SAFLocks A23 WHERE (A23.RecID=5)", ""}, TestDb.Rows(h, "SELECT FSQLCondition FROM SAFURights ORDER BY ID", "FSQLCondition"))
     End Sub
 
     <Fact>
