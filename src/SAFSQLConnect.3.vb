@@ -122,15 +122,15 @@ Partial Public Class SAFSQLConnect
 							End If
 							Select Case vlsUnit
 								Case "GB"
-									Execute = Round(vldSize * 1024, 0)
+									Execute += Round(vldSize * 1024, 0)
 								Case "MB"
-									Execute = Round(vldSize, 0)
+									Execute += Round(vldSize, 0)
 								Case "KB"
-									Execute = Round(vldSize / 1024, 0)
+									Execute += Round(vldSize / 1024, 0)
 								Case ""
-									Execute = Round(vldSize / 1024 / 1024, 0)
+									Execute += Round(vldSize / 1024 / 1024, 0)
 								Case Else
-									Execute = vldSize
+									Execute += vldSize
 							End Select
 						End If
 						vloTempRSet2.MoveNext()
@@ -153,7 +153,7 @@ Partial Public Class SAFSQLConnect
 					Execute = False
 				End If
 				vloTempRSet2.Close()
-				Exit Function
+				Exit Select
 
 			Case "UnLock"
 				On Error GoTo LockError
@@ -172,7 +172,7 @@ Partial Public Class SAFSQLConnect
 
 				SQLExecute("DELETE FROM SAFLocks " + slocWhere, "")
 				Execute = True
-				Exit Function
+				Exit Select
 
 			Case "LockInfo"
 				On Error GoTo LockError
@@ -198,9 +198,9 @@ Partial Public Class SAFSQLConnect
 				End If
 				vloTempRSet2.Close()
 
-				Exit Function
+				Exit Select
 LockError:
-				Return False
+				Execute = False
 
 				'Modified 02.02.2006
 				'Added corrections when deadlocks occur 
@@ -389,7 +389,7 @@ ExclusiveOpenRetry:
 						vlsDesc = vlsDesc + CStr(IIf(Len(vlsDesc), vbCrLf, "")) + Trim(Convert.ToString(ParamsValue(pParams, New String() {"Description"})))
 					End If
 
-					WriteLog(Log, _logSAFType, vlnRecID, Trim(vlsDesc), vlsDocNo, CInt(vldDocDate.ToOADate()))
+					WriteLog(Log, _logSAFType, vlnRecID, Trim(vlsDesc), vlsDocNo, CInt(Fix(vldDocDate.ToOADate())))
 				End If
 				ReDim _logInfo(0)
 
@@ -453,6 +453,7 @@ ExclusiveOpenRetry:
 									SQLExecute(.StrField("Script"), "")
 									.MoveNext()
 								End While
+								.Close()
 							End With
 							vloTempRSet = Nothing
 						End If
@@ -546,15 +547,17 @@ ExclusiveOpenRetry:
 				Next
 
 				cmd.Execute()
+				' A failed call returns False and leaves SPParams as they were given.
 				If Err.Number <> 0 Then
+					Execute = False
+				Else
+					For vlnParam As Integer = 1 To ParamsCount(pParams, New String() {"SPParams"})
+						param = cmd.ParameterByOrdinal(vlnParam - 1)
+						If param.Direction = DirectionEnum.seInOut OrElse param.Direction = DirectionEnum.seOutput Then
+							ParamsValue(pParams, New String() {"SPParams", Convert.ToString(vlnParam), "Value"}) = param.Value
+						End If
+					Next
 				End If
-
-				For vlnParam As Integer = 1 To ParamsCount(pParams, New String() {"SPParams"})
-					param = cmd.ParameterByOrdinal(vlnParam - 1)
-					If param.Direction = DirectionEnum.seInOut OrElse param.Direction = DirectionEnum.seOutput Then
-						ParamsValue(pParams, New String() {"SPParams", Convert.ToString(vlnParam), "Value"}) = param.Value
-					End If
-				Next
 				cmd.Close()
 				cmd = Nothing
 

@@ -260,9 +260,9 @@ Partial Public Class SAFSQLConnect
         SQLExecute("SET LOCK_TIMEOUT " & CInt(GetOption(_userID, "Database", "LockTimeout", 300000, False)), "")
         SQLExecute("SET NOCOUNT ON", "")
 
-        ' Read for user 0 and stored as an OLE Automation day number; CInt drops any time part.
+        ' Read for user 0 and stored as an OLE Automation day number; Fix drops any time part.
         ' With the default 0, a parent reporting any later modification date blocks the open.
-        Dim lastSDate As Date = Date.FromOADate(CInt(GetOption(0, "Database", "LastStrucChange", 0, False)))
+        Dim lastSDate As Date = Date.FromOADate(Fix(GetOption(0, "Database", "LastStrucChange", 0, False)))
 
         _initActive = False
         If _parent IsNot Nothing AndAlso _parent.StructureModificationDate > lastSDate Then
@@ -287,7 +287,7 @@ Partial Public Class SAFSQLConnect
         End If
 
         ' Written only after every check has passed, so a failed open leaves no open entry.
-        WriteLog(LogActionEnum.Open, _dataSource, 0, _appName & " version: " & GetVerInfo(), "", GetVerDate.ToOADate())
+        WriteLog(LogActionEnum.Open, _dataSource, 0, _appName & " version: " & GetVerInfo(), "", Fix(GetVerDate.ToOADate()))
         Return True
 
 SysError:
@@ -343,7 +343,7 @@ SysError:
         SQLExecute("DELETE FROM SAFLocks WHERE IDSAFUser = " & _userID & " AND SAFType <> 'Database'", "")
 
         ' Runs while the recordsets and connection fields are still set.
-        WriteLog(LogActionEnum.Close, "", 0, _appName & " version: " & GetVerInfo(), "", GetVerDate.ToOADate())
+        WriteLog(LogActionEnum.Close, "", 0, _appName & " version: " & GetVerInfo(), "", Fix(GetVerDate.ToOADate()))
 
         If _safUserTable IsNot Nothing Then
             _safUserTable.Close()

@@ -743,6 +743,7 @@ Module SQLStoredProcs
         ' The same UPDATE() rules apply as in the store balance trigger. A link change that
         ' touches none of these columns returns at once.
         lSQL += ML("IF UPDATE(IDDDStoreDRow) OR UPDATE(IDDRStockReserve) OR UPDATE(Quantity)", 1)
+        lSQL += ML("OR UPDATE(AltQuantity)", 2)
         lSQL += ML("OR NOT EXISTS (SELECT 1 FROM inserted)", 2)
         lSQL += ML("", 2)
         lSQL += ML("SET @UpdateNeeded = 1", 2)

@@ -229,7 +229,7 @@ Public Class ConnectionTests
         Dim h = TestDb.Open(TestDb.Create())
         Dim c = h.Conn
         h.Tables("GDocument") = New TableDef With {.IsDocument = True}
-        Sql(h, "INSERT INTO GDocument (SourceDocNo, DocDate) VALUES ('A-1', '2024-03-05')")
+        Sql(h, "INSERT INTO GDocument (SourceDocNo, DocDate) VALUES ('A-1', '2024-03-05 18:00')")
         Dim doc = h.InitObject("SELECT * FROM GDocument", "", "", "", SAFRecordSetType.DBCustomRS)
         c.Execute("BeginLog", Params(h, "SAFType", "GDocument"))
         Assert.True(c.WriteLog(LogActionEnum.saLogModify, "GDocument", 0, "Date changed"))

@@ -13,12 +13,14 @@ Public Class OpenCloseTests
         Dim h = TestDb.Open(db)
         Assert.True(CBool(h.Conn.Execute("Lock", LockParams(h, "Form"))))
         Assert.True(CBool(h.Conn.Execute("Lock", LockParams(h, "Database"))))
+        Assert.True(h.Conn.SetOption(0, "Database", "LastUpdate", #2024-03-05 18:00#.ToOADate()))
         Assert.True(h.Conn.SAFClose())
 
         Dim again = TestDb.Open(db)
         Assert.Equal({"Database"}, TestDb.Rows(again, "SELECT SAFType FROM SAFLocks", "SAFType"))
         Dim log = TestDb.Rows(again, "SELECT Action, SAFType, IDSAFUser FROM SAFLog", "Action", "SAFType", "IDSAFUser")
         Assert.Equal({CInt(LogActionEnum.Open) & "|" & db & "|1", CInt(LogActionEnum.Close) & "||1", CInt(LogActionEnum.Open) & "|" & db & "|1"}, log)
+        Assert.Equal({Convert.ToString(#2024-03-05#)}, TestDb.Rows(again, "SELECT DocDate FROM SAFLog WHERE Action = " & CInt(LogActionEnum.Close), "DocDate"))
     End Sub
 
     <Fact>
@@ -52,6 +54,9 @@ Public Class OpenCloseTests
         Assert.True(admin.Conn.SAFUser.Add("ann", "secret"))
         Dim newer As New Host() With {.StructureDate = Now}
         Assert.Equal(CInt(SAFServerErrorEnum.SAFServer_StrucUpdate), TestDb.ErrorOf(Sub() newer.Conn.SAFInit("(local)\" & db)).Number)
+        Assert.True(admin.Conn.SetOption(0, "Database", "LastStrucChange", Today.AddHours(13).ToOADate()))
+        Dim sameDay As New Host() With {.StructureDate = Today.AddHours(18)}
+        Assert.Equal(CInt(SAFServerErrorEnum.SAFServer_StrucUpdate), TestDb.ErrorOf(Sub() sameDay.Conn.SAFInit("(local)\" & db)).Number)
 
         Assert.True(CBool(admin.Conn.Execute("Lock", LockParams(admin, "Database"))))
         Assert.Equal(CInt(SAFServerErrorEnum.DatabaseLock), TestDb.ErrorOf(Sub() Call New Host().Conn.SAFInit("(local)\" & db, "ann", "secret")).Number)
