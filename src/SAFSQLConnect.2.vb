@@ -328,12 +328,11 @@ Err3:
 
 	Friend ReadOnly Property UserLinks As Dictionary(Of String, Object)
 		Get
-			' The Static flag in an instance property is kept per instance, so SAFOption is read
-			' only once. Later changes to that table are not seen.
-			Static optionsReaded As Boolean
+			' SAFOption is read once per open and again after ResetOptions, which clears _options.
+			' Later changes to that table are not seen until then.
 			Dim linkName As String
 
-			If Not optionsReaded Then
+			If Not _userLinksReaded Then
                 Dim rec As IRecordset = NewRecordset("SELECT Name, OptValue FROM SAFOption WHERE Category = 'UserLinks'", 0, "")
                 If Not rec.EOF Then
                     Do While Not rec.EOF
@@ -345,7 +344,7 @@ Err3:
                     Loop
                 End If
 				rec.Close()
-				optionsReaded = True
+				_userLinksReaded = True
 			End If
 
 			Return _options

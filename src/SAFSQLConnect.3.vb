@@ -273,6 +273,7 @@ ExclusiveOpenRetry:
 				Return True
 			Case "ResetOptions"
 				_options.Clear()
+				_userLinksReaded = False
 				Return True
 			Case "Translate"
 				If _language Is Nothing Then
