@@ -95,9 +95,10 @@ Public Class RecordTests
                         "CREATE VIEW Doc AS SELECT G.* FROM GDocument G JOIN L_Doc L ON L.IDREF = G.ID; INSERT INTO SAFOption (Category, Name, OptValue) VALUES ('UserLinks', 'GDocument#I_Town', 'Town');")
         Dim o = Cust(h)
         Dim names = o.Fields.Cast(Of ISAFField)().Select(Function(f) f.Name).ToList()
+        Assert.Equal({"ID", "Code", "Name", "Amount", "Born", "Active", "IDTown", "NullCount", "Town", "Sales", "U_Note", "I_Town", "Link_I_Town"}, names)
+        ' Town's fields are first built after ResetOptions: the global user links are read again.
         Assert.True(CBool(h.Conn.Execute("ResetOptions", Nothing)))
         Assert.Equal("Cust", h.NewObject("Town").Fields("Link_Cust_I_Town")?.LinkObject, ignoreCase:=True)
-        Assert.Equal({"ID", "Code", "Name", "Amount", "Born", "Active", "IDTown", "NullCount", "Town", "Sales", "U_Note", "I_Town", "Link_I_Town"}, names)
         Assert.True(CBool(o.Fields("I_Town").Attributes(ISAFFieldAttributeEnum.fiaLink)))
         Dim companion = o.Fields("Link_I_Town")
         Assert.Equal("Town|ID=<?>|ID=I_Town", companion.LinkObject & "|" & companion.LinkQuery & "|" & companion.LinkProperty.Name & "=" & companion.LinkProperty.Value)
