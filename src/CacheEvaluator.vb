@@ -5,7 +5,7 @@ Imports System.Text.RegularExpressions
 Imports Mellaria
 Imports Mellaria.SAF.SAFTypeLibNET
 #If NetVersion >= 4 Then
-Imports Mellaria.SAF.ParamsTypeLib
+Imports Mellaria.SAF.SAFParamsTypeLib
 #Else
 Imports ParamsTypeLib
 #End If
