@@ -52,7 +52,7 @@ Friend Class CacheEvaluator
         Dim tk As EvalToken
         Dim tokObj As EvalObjEnum
         Dim bHadDecPoint As Boolean
-        Dim cEndPar As Integer
+        Dim cEndQuote As Integer
         Dim scrap As String = ""
         Dim st As StateEnum
         Dim iNest As Integer
@@ -304,15 +304,15 @@ Friend Class CacheEvaluator
                         _errMsg = "Operator expected"
                         Err.Raise(1)
                     End If
-                    cEndPar = c
+                    cEndQuote = c
                     scrap = ""
                     i = i + 1
                     If i <= Len(sExpression) Then
                         c = AscW(Mid(sExpression, i, 1))
                         Do While True
                             If c = 39 OrElse c = 34 Then
-                                If c = cEndPar Then
-                                    If Mid(sExpression, i + 1, 1) = ChrW(cEndPar) Then
+                                If c = cEndQuote Then
+                                    If Mid(sExpression, i + 1, 1) = ChrW(cEndQuote) Then
                                         i = i + 1
                                     Else
                                         Exit Do
