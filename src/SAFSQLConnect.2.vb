@@ -332,7 +332,7 @@ Err3:
 			' Later changes to that table are not seen until then.
 			Dim linkName As String
 
-			If Not _userLinksReaded Then
+			If Not _userLinksRead Then
                 Dim rec As IRecordset = NewRecordset("SELECT Name, OptValue FROM SAFOption WHERE Category = 'UserLinks'", 0, "")
                 If Not rec.EOF Then
                     Do While Not rec.EOF
@@ -344,7 +344,7 @@ Err3:
                     Loop
                 End If
 				rec.Close()
-				_userLinksReaded = True
+				_userLinksRead = True
 			End If
 
 			Return _options

@@ -273,7 +273,7 @@ ExclusiveOpenRetry:
 				Return True
 			Case "ResetOptions"
 				_options.Clear()
-				_userLinksReaded = False
+				_userLinksRead = False
 				Return True
 			Case "Translate"
 				If _language Is Nothing Then

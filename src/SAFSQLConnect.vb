@@ -36,7 +36,7 @@ Partial Public Class SAFSQLConnect
     Private _info As String = ""
     Private _windowsAuthentication As Boolean
     Private _cachedLinks As Dictionary(Of String, Object)
-    Private _userLinksReaded As Boolean
+    Private _userLinksRead As Boolean
     Private _needRefresh As Dictionary(Of String, Boolean)
     Private _callback As ISAFCallback
     Private _strucChange As Boolean
@@ -100,7 +100,7 @@ Partial Public Class SAFSQLConnect
         ' Option and rights keys compare case-insensitively; the other dictionaries use the
         ' default, case-sensitive comparer.
         _options = New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
-        _userLinksReaded = False
+        _userLinksRead = False
         _rights = New Dictionary(Of String, Rights)(StringComparer.OrdinalIgnoreCase)
         _rSetCache = New Dictionary(Of String, IRecordset)
 
