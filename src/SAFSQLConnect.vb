@@ -295,19 +295,19 @@ Partial Public Class SAFSQLConnect
 SysError:
         ' Error 5 carrying a login, server, database or timeout message is mapped to a wrong user
         ' or wrong database error; any other nonzero error is wrapped as a connect error.
-        Dim k As Integer = Err.Number
+        Dim errNumber As Integer = Err.Number
         ERR_Description = Err.Description
 
         _initActive = False
         ' Option Compare Text makes these Like matches case-insensitive, as for the version checks
         ' above.
-        If k = 5 AndAlso (ERR_Description Like "*login failed for user*") Then
+        If errNumber = 5 AndAlso (ERR_Description Like "*login failed for user*") Then
             Err.Clear()
             Err.Source = "SAFServer"
             Err.Description = Trim(_user) & ": " & ErrMessage(SAFServerErrorEnum.SAFServer_WrongUser)
             Err.Raise(SAFServerErrorEnum.SAFServer_WrongUser)
             Return False
-        ElseIf k = 5 AndAlso (ERR_Description Like "*Server was not found*" OrElse _
+        ElseIf errNumber = 5 AndAlso (ERR_Description Like "*Server was not found*" OrElse _
                               ERR_Description Like "*Cannot open database*" OrElse _
                               ERR_Description Like "*timeout expired*") Then
             Err.Clear()
@@ -316,7 +316,7 @@ SysError:
             Err.Raise(SAFServerErrorEnum.SAFServer_WrongDB)
             Return False
         Else
-            If k <> 0 Then
+            If errNumber <> 0 Then
                 ERR_Description = Err.Description
                 Err.Clear()
                 Err.Source = "SAFServer"
