@@ -67,8 +67,7 @@ Partial Public Class SAFSQLConnect
 36:			If Trim(user) = "" Then
 				' With no explicit user, the sysadmin check uses the current login's name. Azure
 				' is not checked at all.
-				Dim userName As String = SQLGetString("SELECT SUser_SName() AS Name")
-37:				rec.Find("MemberName = '" & Replace(userName, "'", "''") & "'")
+37:				rec.Find("MemberName = '" & Replace(SQLGetString("SELECT SUser_SName() AS Name"), "'", "''") & "'")
 38:			Else
 39:				rec.Find("MemberName = '" & Replace(user, "'", "''") & "'")
 40:			End If
@@ -106,13 +105,13 @@ Partial Public Class SAFSQLConnect
 62:				rec.Close()
 63:				rec = Nothing
 				' A second failed drop is not ignored; it goes to the handler.
-				On Error GoTo Err3
+				On Error GoTo SysError
 64:				SQLExecute("DROP DATABASE [" & Replace(dataName, "]", "]]") & "]", "")
 65:			End If
 		End If
 
 		' The collation is fixed to Estonian_CI_AS for every new database.
-		On Error GoTo Err3
+		On Error GoTo SysError
 66:		SQLExecute("CREATE DATABASE [" & Replace(dataName, "]", "]]") & "] COLLATE Estonian_CI_AS", "")
         ' Only the first matching version sets a flag, and this method never clears one. A string
         ' matching none leaves all flags False, so the ALTER DATABASE path below is used.
@@ -143,7 +142,7 @@ Partial Public Class SAFSQLConnect
 
             ' connStr must point at the new database before the roles are created, or they would
             ' be made in the login's default database.
-            On Error GoTo Err3
+            On Error GoTo SysError
 89:         connStr = Connection.setConnection(_appName, dataPath, dataName, user, userInfo)
 90:         SQLExecute("CREATE ROLE SAFUser", "")
 91:         SQLExecute("GRANT CREATE TABLE TO SAFUser", "")
@@ -189,7 +188,7 @@ Partial Public Class SAFSQLConnect
 126:        SQLExecute("RECONFIGURE", "")
 
             ' Role creation errors go to the handler.
-            On Error GoTo Err3
+            On Error GoTo SysError
 127:        SQLExecute("exec sp_addrole 'SAFUser'", "")
 128:        SQLExecute("GRANT CREATE TABLE TO SAFUser", "")
 129:        SQLExecute("exec sp_addrole 'SAFPalk'", "")
@@ -200,7 +199,7 @@ Partial Public Class SAFSQLConnect
 
 ' SAFObject_Err decides the outcome: Resume retries the failing statement, ResumeNext skips it,
 ' and anything else returns False.
-Err3:
+SysError:
 133:	Select Case SAFObject_Err(DataConn, "CreateDatabase", Erl())
 			Case ErrorResumeEnum.Resume
 134:			Resume
