@@ -221,10 +221,8 @@ SysError:
 
 	Public Property Attributes(index As ISAFConnectAttributeEnum) As Object Implements ISAFConnect.Attributes
 		Get
-			Dim pValue As Integer
-
 			' An unknown index returns 0.
-			Attributes = pValue
+			Attributes = 0
 			Select Case index
 				Case ISAFConnectAttributeEnum.connMachine
 					Attributes = _dataServer & "\" & _dataSource
@@ -246,7 +244,7 @@ SysError:
 					Return _cachedLinks
 				Case ISAFConnectAttributeEnum.connCallback
 					Attributes = _callback
-				Case -2
+				Case ISAFConnectAttributeEnum.SAFConnectAttributeDataBase
 					Attributes = _dataSource
 				Case -3
 					Attributes = _dataServer
