@@ -12,10 +12,10 @@ Partial Public Class SAFSQLConnect
 	Implements ISAFConnect
 
 	Public Function Execute(ByVal pName As String, ByVal pParams As ISAFParams) As Object Implements ISAFConnect.Execute
-		Dim slocFiles As String, slocWhere As String, slocMode As String
+		Dim slocViewSQL As String, slocWhere As String, slocScript As String
 		Dim vloRecordSet As Mellaria.SAF.SAFSQLClient.IRecordset
-		Dim vloPLanguage, vloTempRSet, vloTempRSet2 As Mellaria.SAF.SAFSQLClient.IRecordset
-		Dim slocCommando As String
+		Dim vloIndexScripts, vloTempRSet, vloTempRSet2 As Mellaria.SAF.SAFSQLClient.IRecordset
+		Dim slocCommand As String
 		Dim Log As SAFTypeLibNET.LogActionEnum
 		Dim vlbCommit As Boolean
 		Dim vldDocDate As Date
@@ -418,23 +418,23 @@ ExclusiveOpenRetry:
 					While Not .EOF
 						If .IsNull("View_Definition") OrElse Len(.StrField("View_Definition")) > 3900 Then
 							vloTempRSet = NewRecordset("SELECT text FROM syscomments WHERE id = OBJECT_ID ('" & .StrField("Table_Name") & "') ORDER BY colid", 0, "")
-							slocFiles = ""
+							slocViewSQL = ""
 							While Not vloTempRSet.EOF
-								slocFiles = slocFiles & vloTempRSet.StrField("Text")
+								slocViewSQL = slocViewSQL & vloTempRSet.StrField("Text")
 								vloTempRSet.MoveNext()
 							End While
 							vloTempRSet.Close()
 						Else
-							slocFiles = .StrField("View_Definition")
+							slocViewSQL = .StrField("View_Definition")
 						End If
 						Err.Clear()
-						vloPLanguage = NewRecordset("SELECT S.Script FROM IndexScripts S WHERE S.TableName = '" & .StrField("Table_Name") & "'", 0, "")
-						If Err.Number <> 0 Then vloPLanguage = Nothing
+						vloIndexScripts = NewRecordset("SELECT S.Script FROM IndexScripts S WHERE S.TableName = '" & .StrField("Table_Name") & "'", 0, "")
+						If Err.Number <> 0 Then vloIndexScripts = Nothing
 
 						vloTempRSet = GetTablePermissions(.StrField("TABLE_SCHEMA") & "." & .StrField("Table_Name"))
 
 						SQLExecute("DROP VIEW [" & .StrField("TABLE_SCHEMA") & "].[" & .StrField("Table_Name") & "]", "")
-						SQLExecute(slocFiles, "")
+						SQLExecute(slocViewSQL, "")
 						If Not vloTempRSet Is Nothing Then
 							With vloTempRSet
 								While Not .EOF
@@ -447,8 +447,8 @@ ExclusiveOpenRetry:
 							End With
 						End If
 
-						If Not vloPLanguage Is Nothing Then
-							vloTempRSet = vloPLanguage
+						If Not vloIndexScripts Is Nothing Then
+							vloTempRSet = vloIndexScripts
 							With vloTempRSet
 								While Not .EOF
 									SQLExecute(.StrField("Script"), "")
@@ -519,10 +519,10 @@ ExclusiveOpenRetry:
 
 			Case "ExecuteSQLScript"
 				With File.OpenText(Convert.ToString(ParamsValue(pParams, New String() {"FileName"})))
-					slocMode = .ReadToEnd()
+					slocScript = .ReadToEnd()
 					.Close()
 					'Remember, next rows split the file into array of SQL commands separated with "GO" rows
-					Dim sqlCommands() As String = Split(slocMode, vbCrLf & "GO" & vbCrLf, Compare:=vbTextCompare)
+					Dim sqlCommands() As String = Split(slocScript, vbCrLf & "GO" & vbCrLf, Compare:=vbTextCompare)
 					For l = 0 To UBound(sqlCommands)
 						If Len(Trim(sqlCommands(l))) > 0 Then
 							SQLExecute(sqlCommands(l), "")
@@ -565,21 +565,21 @@ ExclusiveOpenRetry:
 			Case "SelectFromSP"
 				SQLBufferCommit()
 				vlsProcName = Convert.ToString(ParamsValue(pParams, New String() {"Name"}))
-				slocCommando = "exec " & vlsProcName & " "
+				slocCommand = "exec " & vlsProcName & " "
 
 				'Parameters
 				For vlnParam As Integer = 1 To ParamsCount(pParams, New String() {"SPParams"})
-					If vlnParam > 1 Then slocCommando = slocCommando + ", "
+					If vlnParam > 1 Then slocCommand = slocCommand + ", "
 					If ParamsValue(pParams, New String() {"SPParams", Convert.ToString(vlnParam), "Size"}) IsNot Nothing Then
-						slocCommando = slocCommando + "'" + Replace(Convert.ToString(ParamsValue(pParams, New String() {"SPParams", Convert.ToString(vlnParam), "Value"})), "'", "''") + "'"
+						slocCommand = slocCommand + "'" + Replace(Convert.ToString(ParamsValue(pParams, New String() {"SPParams", Convert.ToString(vlnParam), "Value"})), "'", "''") + "'"
 					Else
 						' to make sure that decimal separator is always period.
-						slocCommando = slocCommando + Replace(Convert.ToString(ParamsValue(pParams, New String() {"SPParams", Convert.ToString(vlnParam), "Value"})), ",", ".")
+						slocCommand = slocCommand + Replace(Convert.ToString(ParamsValue(pParams, New String() {"SPParams", Convert.ToString(vlnParam), "Value"})), ",", ".")
 					End If
 				Next
-				slocCommando += ""
+				slocCommand += ""
 
-				vloDocData = _parent.InitObject(slocCommando, "", "", "", SAFTypeLibNET.SAFRecordSetType.DBCustomRS)
+				vloDocData = _parent.InitObject(slocCommand, "", "", "", SAFTypeLibNET.SAFRecordSetType.DBCustomRS)
 				Execute = vloDocData
 
 			Case "Update_DCurPosBalance"
@@ -595,10 +595,10 @@ ExclusiveOpenRetry:
 			Case "CreateView"
 				On Error Resume Next
 				With _database
-					slocFiles = Convert.ToString(ParamsValue(pParams, New String() {"Select"}))
+					slocViewSQL = Convert.ToString(ParamsValue(pParams, New String() {"Select"}))
 
 					SQLExecute("DROP VIEW " & BracketName(Convert.ToString(ParamsValue(pParams, New String() {"Name"}))), "")
-					SQLExecute("CREATE VIEW dbo." & BracketName(Convert.ToString(ParamsValue(pParams, New String() {"Name"}))) & " AS " & slocFiles, "")
+					SQLExecute("CREATE VIEW dbo." & BracketName(Convert.ToString(ParamsValue(pParams, New String() {"Name"}))) & " AS " & slocViewSQL, "")
 					SQLExecute("GRANT ALL ON " & BracketName(Convert.ToString(ParamsValue(pParams, New String() {"Name"}))) & " TO SAFUser", "")
 
 				End With
