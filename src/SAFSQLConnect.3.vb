@@ -206,11 +206,11 @@ LockError:
 				'Added corrections when deadlocks occur 
 			Case "ExclusiveOpenPossible"
 ExclusiveOpenRetry:
-				Dim cerCounter, countOfSAFActions As Integer
-				cerCounter = 0
+				Dim otherClients, attempts As Integer
+				otherClients = 0
 				Execute = True
 				Dim prevHostName As String = ""
-				countOfSAFActions += 1
+				attempts += 1
 				vloTempRSet2 = NewRecordset("exec sp_who2", 0, "")
 				If Err.Number <> 0 Then Exit Function
 
@@ -244,7 +244,7 @@ ExclusiveOpenRetry:
 									prevHostName = check_HostName & check_LoginName & programName
 								Else
 									If Not (prevHostName = check_HostName & check_LoginName & programName) Then
-										cerCounter += 1
+										otherClients += 1
 									End If
 								End If
 							End If
@@ -254,8 +254,8 @@ ExclusiveOpenRetry:
 				End With
 				vloTempRSet2.Close()
 
-				If cerCounter > 0 Then
-					If countOfSAFActions < 3 Then
+				If otherClients > 0 Then
+					If attempts < 3 Then
 						Threading.Thread.Sleep(1000) 'Waits for other actions to complete
 						GoTo ExclusiveOpenRetry
 					Else                            ' SAF is being locked
