@@ -504,7 +504,7 @@ ExclusiveOpenRetry:
 
 			Case "ResetFieldInfo"
 
-				Closersetcache()
+				CloseRSetCache()
 				If _fieldInfo Is Nothing = False Then _fieldInfo = Nothing
 			Case "UpdateRSet"
 
@@ -579,8 +579,7 @@ ExclusiveOpenRetry:
 				Next
 				slocCommand += ""
 
-				vloDocData = _parent.InitObject(slocCommand, "", "", "", SAFTypeLibNET.SAFRecordSetType.DBCustomRS)
-				Execute = vloDocData
+				Execute = _parent.InitObject(slocCommand, "", "", "", SAFTypeLibNET.SAFRecordSetType.DBCustomRS)
 
 			Case "Update_DCurPosBalance"
 				Execute("Update_DCurBalance", Nothing)
