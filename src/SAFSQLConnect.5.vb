@@ -26,7 +26,7 @@ Partial Public Class SAFSQLConnect
 		Dim oSAFViewField As ISAFField
 		Dim sFld As String
 		Dim TableInfo As Object
-		Dim TableInfo1 As ISAFParams
+		Dim oTableInfo As ISAFParams
 		Dim aParts() As String
 
 		' Allow only ExclusiveSession
@@ -346,13 +346,13 @@ Partial Public Class SAFSQLConnect
 			ExecuteSQL("UPDATE A SET IDDoc = A.IDGDocument FROM DDStoreDRow A WHERE IsNull(A.IDGDocument, 0) <> IsNull(A.IDDoc, 0) AND Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDGDocument)", 5)
 
 			For Each TableInfo In _parent.TableInfos
-				TableInfo1 = TableInfo
+				oTableInfo = TableInfo
 				If CBool(ParamsValue(TableInfo, "isRegister")) Then
 					' This finds user options of type ID for this register whose numeric value
 					' names no row in the register table. A value of 0 or a non-numeric value is
 					' left alone.
 					Err.Clear()
-					oRS = NewRecordset("SELECT * FROM SAFUserOption WHERE ID In (SELECT B.ID FROM SAFOptionList A, SAFUserOption B WHERE A.TableName='" & TableInfo1.Name & "' AND A.Type='ID' AND A.Category=B.Category AND A.Name=B.Name AND IsNumeric(B.OptValue) <> 0 AND Cast(IsNull(B.OptValue, 0) AS money) <> 0 AND Not Exists (SELECT * FROM " & TableInfo1.Name & " X WHERE CAST(B.OptValue AS money)=X.ID))", 0, "")
+					oRS = NewRecordset("SELECT * FROM SAFUserOption WHERE ID In (SELECT B.ID FROM SAFOptionList A, SAFUserOption B WHERE A.TableName='" & oTableInfo.Name & "' AND A.Type='ID' AND A.Category=B.Category AND A.Name=B.Name AND IsNumeric(B.OptValue) <> 0 AND Cast(IsNull(B.OptValue, 0) AS money) <> 0 AND Not Exists (SELECT * FROM " & oTableInfo.Name & " X WHERE CAST(B.OptValue AS money)=X.ID))", 0, "")
 					' Err.Number is nonzero when the query failed, for example when the register
 					' table does not exist. The cleanup for that table is then skipped.
 					If Err.Number = 0 Then
@@ -370,9 +370,9 @@ Partial Public Class SAFSQLConnect
 				End If
 				If CBool(ParamsValue(TableInfo, "isReport")) Then
 					' Report rows whose user no longer exists are removed.
-					ExecuteSQL("DELETE A FROM " & TableInfo1.Name & " A WHERE Not Exists (SELECT * FROM SAFUser X WHERE A.IDSAFUser = X.ID)", 4)
+					ExecuteSQL("DELETE A FROM " & oTableInfo.Name & " A WHERE Not Exists (SELECT * FROM SAFUser X WHERE A.IDSAFUser = X.ID)", 4)
 				End If
-				oSAFObject = _parent.NewObject(TableInfo1.Name)
+				oSAFObject = _parent.NewObject(oTableInfo.Name)
 				For Each oSAFViewField In oSAFObject.Fields
 					With oSAFViewField
 						' Only updatable link fields are checked, and REFTYPE links are skipped.
@@ -384,15 +384,15 @@ Partial Public Class SAFSQLConnect
 								If .LinkProperty.Name = "IDREF" Then
 									' IDREF links are checked against the L_ table of the linked
 									' object.
-									ExecuteSQL("UPDATE A SET A." & .LinkProperty.Value & " = NULL  from " & TableInfo1.Name & " A LEFT JOIN L_" & .LinkObject & " X ON A." & .LinkProperty.Value & "=X.IDREF  WHERE A." & .LinkProperty.Value & " IS NOT NULL AND X.IDREF IS NULL", 0)
+									ExecuteSQL("UPDATE A SET A." & .LinkProperty.Value & " = NULL  from " & oTableInfo.Name & " A LEFT JOIN L_" & .LinkObject & " X ON A." & .LinkProperty.Value & "=X.IDREF  WHERE A." & .LinkProperty.Value & " IS NOT NULL AND X.IDREF IS NULL", 0)
 								Else
-									ExecuteSQL("UPDATE A  SET A." & .LinkProperty.Value & " = NULL  from " & TableInfo1.Name & " A LEFT JOIN " & .LinkObject & " X ON A." & .LinkProperty.Value & "=X." & .LinkProperty.Name & " WHERE A." & .LinkProperty.Value & " IS NOT NULL AND X." & .LinkProperty.Name & " IS NULL", 0)
+									ExecuteSQL("UPDATE A  SET A." & .LinkProperty.Value & " = NULL  from " & oTableInfo.Name & " A LEFT JOIN " & .LinkObject & " X ON A." & .LinkProperty.Value & "=X." & .LinkProperty.Name & " WHERE A." & .LinkProperty.Value & " IS NOT NULL AND X." & .LinkProperty.Name & " IS NULL", 0)
 								End If
 							End If
 						End If
 					End With
 				Next
-				TableInfo1 = Nothing
+				oTableInfo = Nothing
 			Next
 			' Viimane kord BDBookingO
 			ExecuteSQL("DELETE A FROM GDocument A WHERE A.RefType = 'BDBookingO' AND A.DocState <> 'F' AND A.BookState <> 'OK' AND Exists (SELECT * FROM L_BDBookingO X WHERE A.ID = X.IDREF AND Not Exists (SELECT * FROM BDBookingORow R WHERE X.IDREF = R.IDBDBookingO) AND Not Exists (SELECT * FROM GRComment R WHERE X.IDREF = R.IDGDocument))", 4)
