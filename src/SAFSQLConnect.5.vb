@@ -31,7 +31,7 @@ Partial Public Class SAFSQLConnect
 
 		' Allow only ExclusiveSession
 		If CBool(Execute("ExclusiveOpenPossible", Nothing)) = False Then
-			_callback.MsgBox(0, ErrMessage(-3), 0, "", "", 0)
+			_callback.MsgBox(0, ErrMessage(SAFServerErrorEnum.SAFServer_ExclusiveOpen), 0, "", "", 0)
 			Return False
 		End If
 
@@ -334,16 +334,16 @@ Partial Public Class SAFSQLConnect
 			' Missing invoice and order links on the delivery tables are filled from GDocRel
 			' before relations to deleted documents are removed a few lines down. Reversing that
 			' order would lose the source for those links.
-			ExecuteSQL("UPDATE D SET IDSDInvoice = REL.IDNextDoc FROM L_SDConsignmD D, GDocRel REL WHERE D.IDRef = REL.IDPrevDoc AND D.IDSDInvoice Is Null AND REL.NextDocName = 'SDInvoice'", 4)
-			ExecuteSQL("UPDATE D SET IDPDInvoice = REL.IDNextDoc FROM L_PDReceiptD D, GDocRel REL WHERE D.IDRef = REL.IDPrevDoc AND D.IDPDInvoice Is Null AND REL.NextDocName = 'PDInvoice'", 4)
-			ExecuteSQL("UPDATE D SET IDSDOrder = REL.IDPrevDoc FROM L_SDConsignmD D, GDocRel REL WHERE D.IDRef = REL.IDNextDoc AND D.IDSDOrder Is Null AND REL.NextDocName = 'SDOrder'", 4)
-			ExecuteSQL("UPDATE D SET IDPDOrder = REL.IDPrevDoc FROM L_PDReceiptD D, GDocRel REL WHERE D.IDRef = REL.IDNextDoc AND D.IDPDOrder Is Null AND REL.NextDocName = 'PDOrder'", 4)
-			ExecuteSQL("DELETE REL FROM GDocRel REL WHERE Not Exists (SELECT * FROM GDocument X WHERE X.ID = REL.IDPrevDoc) OR Not Exists (SELECT * FROM GDocument Y WHERE Y.ID = REL.IDNextDoc)", 4)
+			ExecuteSQL("UPDATE D SET IDSDInvoice = REL.IDNextDoc FROM L_SDConsignmD D, GDocRel REL WHERE D.IDRef = REL.IDPrevDoc AND D.IDSDInvoice Is Null AND REL.NextDocName = 'SDInvoice'", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("UPDATE D SET IDPDInvoice = REL.IDNextDoc FROM L_PDReceiptD D, GDocRel REL WHERE D.IDRef = REL.IDPrevDoc AND D.IDPDInvoice Is Null AND REL.NextDocName = 'PDInvoice'", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("UPDATE D SET IDSDOrder = REL.IDPrevDoc FROM L_SDConsignmD D, GDocRel REL WHERE D.IDRef = REL.IDNextDoc AND D.IDSDOrder Is Null AND REL.NextDocName = 'SDOrder'", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("UPDATE D SET IDPDOrder = REL.IDPrevDoc FROM L_PDReceiptD D, GDocRel REL WHERE D.IDRef = REL.IDNextDoc AND D.IDPDOrder Is Null AND REL.NextDocName = 'PDOrder'", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE REL FROM GDocRel REL WHERE Not Exists (SELECT * FROM GDocument X WHERE X.ID = REL.IDPrevDoc) OR Not Exists (SELECT * FROM GDocument Y WHERE Y.ID = REL.IDNextDoc)", SQLExecuteEnum.saBatchExecute)
 
 			' This runs before the reverse sync on the next line, so for rows with IDFirst NULL
 			' the IDDoc value wins when both point at existing documents.
-			ExecuteSQL("UPDATE A SET IDGDocument = A.IDDoc FROM DDStoreDRow A WHERE A.IDFirst Is Null AND IsNull(A.IDGDocument, 0) <> IsNull(A.IDDoc, 0) AND Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDDoc)", 5)
-			ExecuteSQL("UPDATE A SET IDDoc = A.IDGDocument FROM DDStoreDRow A WHERE IsNull(A.IDGDocument, 0) <> IsNull(A.IDDoc, 0) AND Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDGDocument)", 5)
+			ExecuteSQL("UPDATE A SET IDGDocument = A.IDDoc FROM DDStoreDRow A WHERE A.IDFirst Is Null AND IsNull(A.IDGDocument, 0) <> IsNull(A.IDDoc, 0) AND Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDDoc)", SQLExecuteEnum.sysSQLWithoutTrans)
+			ExecuteSQL("UPDATE A SET IDDoc = A.IDGDocument FROM DDStoreDRow A WHERE IsNull(A.IDGDocument, 0) <> IsNull(A.IDDoc, 0) AND Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDGDocument)", SQLExecuteEnum.sysSQLWithoutTrans)
 
 			For Each TableInfo In _parent.TableInfos
 				oTableInfo = TableInfo
@@ -370,7 +370,7 @@ Partial Public Class SAFSQLConnect
 				End If
 				If CBool(ParamsValue(TableInfo, "isReport")) Then
 					' Report rows whose user no longer exists are removed.
-					ExecuteSQL("DELETE A FROM " & oTableInfo.Name & " A WHERE Not Exists (SELECT * FROM SAFUser X WHERE A.IDSAFUser = X.ID)", 4)
+					ExecuteSQL("DELETE A FROM " & oTableInfo.Name & " A WHERE Not Exists (SELECT * FROM SAFUser X WHERE A.IDSAFUser = X.ID)", SQLExecuteEnum.saBatchExecute)
 				End If
 				oSAFObject = _parent.NewObject(oTableInfo.Name)
 				For Each oSAFViewField In oSAFObject.Fields
@@ -395,52 +395,52 @@ Partial Public Class SAFSQLConnect
 				oTableInfo = Nothing
 			Next
 			' Viimane kord BDBookingO
-			ExecuteSQL("DELETE A FROM GDocument A WHERE A.RefType = 'BDBookingO' AND A.DocState <> 'F' AND A.BookState <> 'OK' AND Exists (SELECT * FROM L_BDBookingO X WHERE A.ID = X.IDREF AND Not Exists (SELECT * FROM BDBookingORow R WHERE X.IDREF = R.IDBDBookingO) AND Not Exists (SELECT * FROM GRComment R WHERE X.IDREF = R.IDGDocument))", 4)
+			ExecuteSQL("DELETE A FROM GDocument A WHERE A.RefType = 'BDBookingO' AND A.DocState <> 'F' AND A.BookState <> 'OK' AND Exists (SELECT * FROM L_BDBookingO X WHERE A.ID = X.IDREF AND Not Exists (SELECT * FROM BDBookingORow R WHERE X.IDREF = R.IDBDBookingO) AND Not Exists (SELECT * FROM GRComment R WHERE X.IDREF = R.IDGDocument))", SQLExecuteEnum.saBatchExecute)
 			' Each document type is handled in two steps. First, GDocument drafts (DocState not F,
 			' BookState not OK) with no rows and no comments are deleted. Then headers with no
 			' rows, no comments and no GDocument are deleted. The header step must come second, so
 			' headers just stripped of their GDocument go in the same run.
-			ExecuteSQL("DELETE A FROM L_BDBookingO A WHERE Not Exists (SELECT * FROM BDBookingORow R WHERE A.IDREF = R.IDBDBookingO) AND Not Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDREF) AND Not Exists (SELECT * FROM GRComment R WHERE A.IDREF = R.IDGDocument)", 4)
-			ExecuteSQL("DELETE A FROM GDocument A WHERE A.RefType = 'DDCostInvD' AND A.DocState <> 'F' AND A.BookState <> 'OK' AND Exists (SELECT * FROM L_DDCostInvD X WHERE A.ID = X.IDREF AND Not Exists (SELECT * FROM DDStoreDRow R WHERE X.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GRComment R WHERE X.IDREF = R.IDGDocument))", 4)
-			ExecuteSQL("DELETE A FROM L_DDCostInvD A WHERE Not Exists (SELECT * FROM DDStoreDRow R WHERE A.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDREF) AND Not Exists (SELECT * FROM GRComment R WHERE A.IDREF = R.IDGDocument)", 4)
-			ExecuteSQL("DELETE A FROM GDocument A WHERE A.RefType = 'DDMovement' AND A.DocState <> 'F' AND A.BookState <> 'OK' AND Exists (SELECT * FROM L_DDMovement X WHERE A.ID = X.IDREF AND Not Exists (SELECT * FROM DDStoreDRow R WHERE X.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GRComment R WHERE X.IDREF = R.IDGDocument))", 4)
-			ExecuteSQL("DELETE A FROM L_DDMovement A WHERE Not Exists (SELECT * FROM DDStoreDRow R WHERE A.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDREF) AND Not Exists (SELECT * FROM GRComment R WHERE A.IDREF = R.IDGDocument)", 4)
-			ExecuteSQL("DELETE A FROM GDocument A WHERE A.RefType = 'PDInvoice' AND A.DocState <> 'F' AND A.BookState <> 'OK' AND Exists (SELECT * FROM L_PDInvoice X WHERE A.ID = X.IDREF AND Not Exists (SELECT * FROM PDInvoiceRow R WHERE X.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GRComment R WHERE X.IDREF = R.IDGDocument))", 4)
-			ExecuteSQL("DELETE A FROM L_PDInvoice A WHERE Not Exists (SELECT * FROM PDInvoiceRow R WHERE A.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDREF) AND Not Exists (SELECT * FROM GRComment R WHERE A.IDREF = R.IDGDocument)", 4)
-			ExecuteSQL("DELETE A FROM GDocument A WHERE A.RefType = 'PDOrder' AND A.DocState <> 'F' AND A.BookState <> 'OK' AND Exists (SELECT * FROM L_PDOrder X WHERE A.ID = X.IDREF AND Not Exists (SELECT * FROM PDOrderRow R WHERE X.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GRComment R WHERE X.IDREF = R.IDGDocument))", 4)
-			ExecuteSQL("DELETE A FROM L_PDOrder A WHERE Not Exists (SELECT * FROM PDOrderRow R WHERE A.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDREF) AND Not Exists (SELECT * FROM GRComment R WHERE A.IDREF = R.IDGDocument)", 4)
-			ExecuteSQL("DELETE A FROM GDocument A WHERE A.RefType = 'PDReceiptD' AND A.DocState <> 'F' AND A.BookState <> 'OK' AND Exists (SELECT * FROM L_PDReceiptD X WHERE A.ID = X.IDREF AND Not Exists (SELECT * FROM DDStoreDRow R WHERE X.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GRComment R WHERE X.IDREF = R.IDGDocument))", 4)
-			ExecuteSQL("DELETE A FROM L_PDReceiptD A WHERE Not Exists (SELECT * FROM DDStoreDRow R WHERE A.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDREF) AND Not Exists (SELECT * FROM GRComment R WHERE A.IDREF = R.IDGDocument)", 4)
-			ExecuteSQL("DELETE A FROM GDocument A WHERE A.RefType = 'SDConsignmD' AND A.DocState <> 'F' AND A.BookState <> 'OK' AND Exists (SELECT * FROM L_SDConsignmD X WHERE A.ID = X.IDREF AND Not Exists (SELECT * FROM DDStoreDRow R WHERE X.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GRComment R WHERE X.IDREF = R.IDGDocument))", 4)
-			ExecuteSQL("DELETE A FROM L_SDConsignmD A WHERE Not Exists (SELECT * FROM DDStoreDRow R WHERE A.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDREF) AND Not Exists (SELECT * FROM GRComment R WHERE A.IDREF = R.IDGDocument)", 4)
-			ExecuteSQL("DELETE A FROM GDocument A WHERE A.RefType = 'SDInvoice' AND A.DocState <> 'F' AND A.BookState <> 'OK' AND Exists (SELECT * FROM L_SDInvoice X WHERE A.ID = X.IDREF AND Not Exists (SELECT * FROM SDInvoiceRow R WHERE X.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GRComment R WHERE X.IDREF = R.IDGDocument))", 4)
-			ExecuteSQL("DELETE A FROM L_SDInvoice A WHERE Not Exists (SELECT * FROM SDInvoiceRow R WHERE A.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDREF) AND Not Exists (SELECT * FROM GRComment R WHERE A.IDREF = R.IDGDocument)", 4)
-			ExecuteSQL("DELETE A FROM GDocument A WHERE A.RefType = 'SDOrder' AND A.DocState <> 'F' AND A.BookState <> 'OK' AND Exists (SELECT * FROM L_SDOrder X WHERE A.ID = X.IDREF AND Not Exists (SELECT * FROM SDOrderRow R WHERE X.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GRComment R WHERE X.IDREF = R.IDGDocument))", 4)
-			ExecuteSQL("DELETE A FROM L_SDOrder A WHERE Not Exists (SELECT * FROM SDOrderRow R WHERE A.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDREF) AND Not Exists (SELECT * FROM GRComment R WHERE A.IDREF = R.IDGDocument)", 4)
-			ExecuteSQL("DELETE A FROM GDocument A WHERE A.RefType = 'VDVoucher' AND A.DocState <> 'F' AND A.BookState <> 'OK' AND Exists (SELECT * FROM L_VDVoucher X WHERE A.ID = X.IDREF AND Not Exists (SELECT * FROM VDVoucherRow R WHERE X.IDREF = R.IDVDVoucher) AND Not Exists (SELECT * FROM GRComment R WHERE X.IDREF = R.IDGDocument))", 4)
-			ExecuteSQL("DELETE A FROM L_VDVoucher A WHERE Not Exists (SELECT * FROM VDVoucherRow R WHERE A.IDREF = R.IDVDVoucher) AND Not Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDREF) AND Not Exists (SELECT * FROM GRComment R WHERE A.IDREF = R.IDGDocument)", 4)
-			ExecuteSQL("DELETE A FROM GDocument A WHERE A.RefType = 'CADocument' AND A.DocState <> 'F' AND A.BookState <> 'OK' AND Exists (SELECT * FROM L_CADocument X WHERE A.ID = X.IDREF AND Not Exists (SELECT * FROM CADocRow R WHERE X.IDREF = R.IDCADocument) AND Not Exists (SELECT * FROM GRComment R WHERE X.IDREF = R.IDGDocument))", 4)
-			ExecuteSQL("DELETE A FROM L_CADocument A WHERE Not Exists (SELECT * FROM CADocRow R WHERE A.IDREF = R.IDCADocument) AND Not Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDREF) AND Not Exists (SELECT * FROM GRComment R WHERE A.IDREF = R.IDGDocument)", 4)
-			ExecuteSQL("DELETE A FROM GDocument A WHERE A.RefType = 'WDocument' AND A.DocState <> 'F' AND A.BookState <> 'OK' AND Exists (SELECT * FROM L_WDocument X WHERE A.ID = X.IDREF AND Not Exists (SELECT * FROM WDocumentRow R WHERE X.IDREF = R.IDWDocument) AND Not Exists (SELECT * FROM GRComment R WHERE X.IDREF = R.IDGDocument))", 4)
-			ExecuteSQL("DELETE A FROM L_WDocument A WHERE Not Exists (SELECT * FROM WDocumentRow R WHERE A.IDREF = R.IDWDocument) AND Not Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDREF) AND Not Exists (SELECT * FROM GRComment R WHERE A.IDREF = R.IDGDocument)", 4)
+			ExecuteSQL("DELETE A FROM L_BDBookingO A WHERE Not Exists (SELECT * FROM BDBookingORow R WHERE A.IDREF = R.IDBDBookingO) AND Not Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDREF) AND Not Exists (SELECT * FROM GRComment R WHERE A.IDREF = R.IDGDocument)", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM GDocument A WHERE A.RefType = 'DDCostInvD' AND A.DocState <> 'F' AND A.BookState <> 'OK' AND Exists (SELECT * FROM L_DDCostInvD X WHERE A.ID = X.IDREF AND Not Exists (SELECT * FROM DDStoreDRow R WHERE X.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GRComment R WHERE X.IDREF = R.IDGDocument))", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM L_DDCostInvD A WHERE Not Exists (SELECT * FROM DDStoreDRow R WHERE A.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDREF) AND Not Exists (SELECT * FROM GRComment R WHERE A.IDREF = R.IDGDocument)", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM GDocument A WHERE A.RefType = 'DDMovement' AND A.DocState <> 'F' AND A.BookState <> 'OK' AND Exists (SELECT * FROM L_DDMovement X WHERE A.ID = X.IDREF AND Not Exists (SELECT * FROM DDStoreDRow R WHERE X.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GRComment R WHERE X.IDREF = R.IDGDocument))", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM L_DDMovement A WHERE Not Exists (SELECT * FROM DDStoreDRow R WHERE A.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDREF) AND Not Exists (SELECT * FROM GRComment R WHERE A.IDREF = R.IDGDocument)", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM GDocument A WHERE A.RefType = 'PDInvoice' AND A.DocState <> 'F' AND A.BookState <> 'OK' AND Exists (SELECT * FROM L_PDInvoice X WHERE A.ID = X.IDREF AND Not Exists (SELECT * FROM PDInvoiceRow R WHERE X.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GRComment R WHERE X.IDREF = R.IDGDocument))", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM L_PDInvoice A WHERE Not Exists (SELECT * FROM PDInvoiceRow R WHERE A.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDREF) AND Not Exists (SELECT * FROM GRComment R WHERE A.IDREF = R.IDGDocument)", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM GDocument A WHERE A.RefType = 'PDOrder' AND A.DocState <> 'F' AND A.BookState <> 'OK' AND Exists (SELECT * FROM L_PDOrder X WHERE A.ID = X.IDREF AND Not Exists (SELECT * FROM PDOrderRow R WHERE X.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GRComment R WHERE X.IDREF = R.IDGDocument))", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM L_PDOrder A WHERE Not Exists (SELECT * FROM PDOrderRow R WHERE A.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDREF) AND Not Exists (SELECT * FROM GRComment R WHERE A.IDREF = R.IDGDocument)", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM GDocument A WHERE A.RefType = 'PDReceiptD' AND A.DocState <> 'F' AND A.BookState <> 'OK' AND Exists (SELECT * FROM L_PDReceiptD X WHERE A.ID = X.IDREF AND Not Exists (SELECT * FROM DDStoreDRow R WHERE X.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GRComment R WHERE X.IDREF = R.IDGDocument))", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM L_PDReceiptD A WHERE Not Exists (SELECT * FROM DDStoreDRow R WHERE A.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDREF) AND Not Exists (SELECT * FROM GRComment R WHERE A.IDREF = R.IDGDocument)", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM GDocument A WHERE A.RefType = 'SDConsignmD' AND A.DocState <> 'F' AND A.BookState <> 'OK' AND Exists (SELECT * FROM L_SDConsignmD X WHERE A.ID = X.IDREF AND Not Exists (SELECT * FROM DDStoreDRow R WHERE X.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GRComment R WHERE X.IDREF = R.IDGDocument))", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM L_SDConsignmD A WHERE Not Exists (SELECT * FROM DDStoreDRow R WHERE A.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDREF) AND Not Exists (SELECT * FROM GRComment R WHERE A.IDREF = R.IDGDocument)", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM GDocument A WHERE A.RefType = 'SDInvoice' AND A.DocState <> 'F' AND A.BookState <> 'OK' AND Exists (SELECT * FROM L_SDInvoice X WHERE A.ID = X.IDREF AND Not Exists (SELECT * FROM SDInvoiceRow R WHERE X.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GRComment R WHERE X.IDREF = R.IDGDocument))", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM L_SDInvoice A WHERE Not Exists (SELECT * FROM SDInvoiceRow R WHERE A.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDREF) AND Not Exists (SELECT * FROM GRComment R WHERE A.IDREF = R.IDGDocument)", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM GDocument A WHERE A.RefType = 'SDOrder' AND A.DocState <> 'F' AND A.BookState <> 'OK' AND Exists (SELECT * FROM L_SDOrder X WHERE A.ID = X.IDREF AND Not Exists (SELECT * FROM SDOrderRow R WHERE X.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GRComment R WHERE X.IDREF = R.IDGDocument))", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM L_SDOrder A WHERE Not Exists (SELECT * FROM SDOrderRow R WHERE A.IDREF = R.IDDoc) AND Not Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDREF) AND Not Exists (SELECT * FROM GRComment R WHERE A.IDREF = R.IDGDocument)", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM GDocument A WHERE A.RefType = 'VDVoucher' AND A.DocState <> 'F' AND A.BookState <> 'OK' AND Exists (SELECT * FROM L_VDVoucher X WHERE A.ID = X.IDREF AND Not Exists (SELECT * FROM VDVoucherRow R WHERE X.IDREF = R.IDVDVoucher) AND Not Exists (SELECT * FROM GRComment R WHERE X.IDREF = R.IDGDocument))", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM L_VDVoucher A WHERE Not Exists (SELECT * FROM VDVoucherRow R WHERE A.IDREF = R.IDVDVoucher) AND Not Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDREF) AND Not Exists (SELECT * FROM GRComment R WHERE A.IDREF = R.IDGDocument)", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM GDocument A WHERE A.RefType = 'CADocument' AND A.DocState <> 'F' AND A.BookState <> 'OK' AND Exists (SELECT * FROM L_CADocument X WHERE A.ID = X.IDREF AND Not Exists (SELECT * FROM CADocRow R WHERE X.IDREF = R.IDCADocument) AND Not Exists (SELECT * FROM GRComment R WHERE X.IDREF = R.IDGDocument))", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM L_CADocument A WHERE Not Exists (SELECT * FROM CADocRow R WHERE A.IDREF = R.IDCADocument) AND Not Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDREF) AND Not Exists (SELECT * FROM GRComment R WHERE A.IDREF = R.IDGDocument)", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM GDocument A WHERE A.RefType = 'WDocument' AND A.DocState <> 'F' AND A.BookState <> 'OK' AND Exists (SELECT * FROM L_WDocument X WHERE A.ID = X.IDREF AND Not Exists (SELECT * FROM WDocumentRow R WHERE X.IDREF = R.IDWDocument) AND Not Exists (SELECT * FROM GRComment R WHERE X.IDREF = R.IDGDocument))", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM L_WDocument A WHERE Not Exists (SELECT * FROM WDocumentRow R WHERE A.IDREF = R.IDWDocument) AND Not Exists (SELECT * FROM GDocument X WHERE X.ID = A.IDREF) AND Not Exists (SELECT * FROM GRComment R WHERE A.IDREF = R.IDGDocument)", SQLExecuteEnum.saBatchExecute)
 			' This runs after the document deletes above, so rows of documents removed there are
 			' included.
-			ExecuteSQL("DELETE A FROM DDStoreDRow A WHERE Not Exists (SELECT * FROM GDocument G WHERE A.IDDoc = G.ID)", 4)
-			ExecuteSQL("DELETE A FROM DRStockReserve A WHERE Not Exists (SELECT * FROM DDStoreDRow G WHERE A.IDDDStoreDRow = G.ID)", 4)
-			ExecuteSQL("DELETE A FROM DRStockReserveRel A WHERE Not Exists (SELECT * FROM DDStoreDRow G WHERE A.IDDDStoreDRow = G.ID)", 4)
+			ExecuteSQL("DELETE A FROM DDStoreDRow A WHERE Not Exists (SELECT * FROM GDocument G WHERE A.IDDoc = G.ID)", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM DRStockReserve A WHERE Not Exists (SELECT * FROM DDStoreDRow G WHERE A.IDDDStoreDRow = G.ID)", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM DRStockReserveRel A WHERE Not Exists (SELECT * FROM DDStoreDRow G WHERE A.IDDDStoreDRow = G.ID)", SQLExecuteEnum.saBatchExecute)
 			' This runs after the reserve delete above, so relations to reserves just removed are
 			' caught too.
-			ExecuteSQL("DELETE A FROM DRStockReserveRel A WHERE Not Exists (SELECT * FROM DRStockReserve G WHERE A.IDDRStockReserve = G.ID)", 4)
-			ExecuteSQL("DELETE A FROM SDInvoiceRow A WHERE Not Exists (SELECT * FROM GDocument G WHERE A.IDDoc = G.ID)", 4)
-			ExecuteSQL("DELETE A FROM PDInvoiceRow A WHERE Not Exists (SELECT * FROM GDocument G WHERE A.IDDoc = G.ID)", 4)
-			ExecuteSQL("DELETE A FROM SDOrderRow A WHERE Not Exists (SELECT * FROM GDocument G WHERE A.IDDoc = G.ID)", 4)
-			ExecuteSQL("DELETE A FROM PDOrderRow A WHERE Not Exists (SELECT * FROM GDocument G WHERE A.IDDoc = G.ID)", 4)
-			ExecuteSQL("DELETE A FROM VDVoucherRow A WHERE Not Exists (SELECT * FROM GDocument G WHERE A.IDVDVoucher = G.ID)", 4)
-			ExecuteSQL("DELETE A FROM CADocRow A WHERE Not Exists (SELECT * FROM GDocument G WHERE A.IDCADocument = G.ID)", 4)
-			ExecuteSQL("DELETE A FROM WDocumentRow A WHERE Not Exists (SELECT * FROM GDocument G WHERE A.IDWDocument = G.ID)", 4)
-			ExecuteSQL("DELETE A FROM GUDocumentRow A WHERE Not Exists (SELECT * FROM GDocument G WHERE A.IDDoc = G.ID)", 4)
-			ExecuteSQL("DELETE A FROM BDBookingORow A WHERE Not Exists (SELECT * FROM GDocument G WHERE A.IDBDBookingO = G.ID)", 4)
-			ExecuteSQL("DELETE A FROM GDTax A WHERE Not Exists (SELECT * FROM GDocument G WHERE A.IDGDocument = G.ID)", 4)
+			ExecuteSQL("DELETE A FROM DRStockReserveRel A WHERE Not Exists (SELECT * FROM DRStockReserve G WHERE A.IDDRStockReserve = G.ID)", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM SDInvoiceRow A WHERE Not Exists (SELECT * FROM GDocument G WHERE A.IDDoc = G.ID)", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM PDInvoiceRow A WHERE Not Exists (SELECT * FROM GDocument G WHERE A.IDDoc = G.ID)", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM SDOrderRow A WHERE Not Exists (SELECT * FROM GDocument G WHERE A.IDDoc = G.ID)", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM PDOrderRow A WHERE Not Exists (SELECT * FROM GDocument G WHERE A.IDDoc = G.ID)", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM VDVoucherRow A WHERE Not Exists (SELECT * FROM GDocument G WHERE A.IDVDVoucher = G.ID)", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM CADocRow A WHERE Not Exists (SELECT * FROM GDocument G WHERE A.IDCADocument = G.ID)", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM WDocumentRow A WHERE Not Exists (SELECT * FROM GDocument G WHERE A.IDWDocument = G.ID)", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM GUDocumentRow A WHERE Not Exists (SELECT * FROM GDocument G WHERE A.IDDoc = G.ID)", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM BDBookingORow A WHERE Not Exists (SELECT * FROM GDocument G WHERE A.IDBDBookingO = G.ID)", SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("DELETE A FROM GDTax A WHERE Not Exists (SELECT * FROM GDocument G WHERE A.IDGDocument = G.ID)", SQLExecuteEnum.saBatchExecute)
 			sFld = ""
 			Dim aFld(0) As String
 			oRS = NewRecordset("SELECT Name FROM dbo.SAFOption WHERE Category = 'UserLinks' AND OptValue = 'SAFFile'", 0, "")
@@ -460,39 +460,39 @@ Partial Public Class SAFSQLConnect
 			' An SAFFile row is deleted only when SAFIndex is '' and no listed table or user link
 			' refers to it. The clearing below handles references to files that were already
 			' missing.
-			ExecuteSQL("DELETE A FROM SAFFile A WHERE A.SAFIndex = '' AND Not Exists (SELECT * FROM GDocument G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM EREmployee G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM WRPerson G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM WRPersonDependent G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM WRPersonEducation G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM WRPersonWork G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM WRPersonAuto G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM WRPersonDisability G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM WRPersonVacation G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM ERPersonActivity G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM ERPersonDisability G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM ERPersonDocument G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM ERPersonLanguage G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM ERPersonSanction G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM ERPersonSupplies G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM ERPersonTraining G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM GRArticle G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM SAFNote G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM SAFNoteRow G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM CRCapitalAssets G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM GRReport G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM GDContract G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM GRComment G WHERE A.ID = G.IDSAFFile) " & sFld, 4)
-			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM GDocument D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", 5)
-			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM EREmployee D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", 5)
-			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM WRPerson D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", 5)
-			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM WRPersonDependent D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", 5)
-			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM WRPersonEducation D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", 5)
-			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM WRPersonWork D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", 5)
-			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM WRPersonAuto D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", 5)
-			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM WRPersonDisability D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", 5)
-			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM WRPersonVacation D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", 5)
-			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM ERPersonActivity D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", 5)
-			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM ERPersonDisability D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", 5)
-			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM ERPersonDocument D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", 5)
-			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM ERPersonLanguage D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", 5)
-			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM ERPersonSanction D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", 5)
-			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM ERPersonSupplies D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", 5)
-			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM ERPersonTraining D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", 5)
-			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM GRArticle D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", 5)
-			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM GRComment D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", 5)
-			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM SAFNote D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", 5)
-			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM SAFNoteRow D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", 5)
-			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM CRCapitalAssets D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", 5)
-			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM GDContract D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", 5)
-			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM GRReport D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", 5)
+			ExecuteSQL("DELETE A FROM SAFFile A WHERE A.SAFIndex = '' AND Not Exists (SELECT * FROM GDocument G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM EREmployee G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM WRPerson G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM WRPersonDependent G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM WRPersonEducation G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM WRPersonWork G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM WRPersonAuto G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM WRPersonDisability G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM WRPersonVacation G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM ERPersonActivity G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM ERPersonDisability G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM ERPersonDocument G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM ERPersonLanguage G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM ERPersonSanction G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM ERPersonSupplies G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM ERPersonTraining G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM GRArticle G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM SAFNote G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM SAFNoteRow G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM CRCapitalAssets G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM GRReport G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM GDContract G WHERE A.ID = G.IDSAFFile) AND Not Exists (SELECT * FROM GRComment G WHERE A.ID = G.IDSAFFile) " & sFld, SQLExecuteEnum.saBatchExecute)
+			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM GDocument D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", SQLExecuteEnum.sysSQLWithoutTrans)
+			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM EREmployee D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", SQLExecuteEnum.sysSQLWithoutTrans)
+			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM WRPerson D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", SQLExecuteEnum.sysSQLWithoutTrans)
+			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM WRPersonDependent D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", SQLExecuteEnum.sysSQLWithoutTrans)
+			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM WRPersonEducation D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", SQLExecuteEnum.sysSQLWithoutTrans)
+			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM WRPersonWork D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", SQLExecuteEnum.sysSQLWithoutTrans)
+			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM WRPersonAuto D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", SQLExecuteEnum.sysSQLWithoutTrans)
+			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM WRPersonDisability D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", SQLExecuteEnum.sysSQLWithoutTrans)
+			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM WRPersonVacation D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", SQLExecuteEnum.sysSQLWithoutTrans)
+			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM ERPersonActivity D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", SQLExecuteEnum.sysSQLWithoutTrans)
+			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM ERPersonDisability D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", SQLExecuteEnum.sysSQLWithoutTrans)
+			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM ERPersonDocument D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", SQLExecuteEnum.sysSQLWithoutTrans)
+			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM ERPersonLanguage D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", SQLExecuteEnum.sysSQLWithoutTrans)
+			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM ERPersonSanction D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", SQLExecuteEnum.sysSQLWithoutTrans)
+			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM ERPersonSupplies D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", SQLExecuteEnum.sysSQLWithoutTrans)
+			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM ERPersonTraining D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", SQLExecuteEnum.sysSQLWithoutTrans)
+			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM GRArticle D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", SQLExecuteEnum.sysSQLWithoutTrans)
+			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM GRComment D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", SQLExecuteEnum.sysSQLWithoutTrans)
+			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM SAFNote D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", SQLExecuteEnum.sysSQLWithoutTrans)
+			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM SAFNoteRow D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", SQLExecuteEnum.sysSQLWithoutTrans)
+			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM CRCapitalAssets D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", SQLExecuteEnum.sysSQLWithoutTrans)
+			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM GDContract D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", SQLExecuteEnum.sysSQLWithoutTrans)
+			ExecuteSQL("UPDATE D SET IDSAFFile = NULL FROM GRReport D WHERE Not Exists (SELECT * FROM SAFFile F WHERE D.IDSAFFile = F.ID) AND D.IDSAFFile Is Not NULL", SQLExecuteEnum.sysSQLWithoutTrans)
 			For Each sFld In aFld
-				ExecuteSQL(sFld, 5)
+				ExecuteSQL(sFld, SQLExecuteEnum.sysSQLWithoutTrans)
 			Next
 			' Only bookings dated after the DateFixed Booking option and having no document are
 			' deleted. The default passed for that option is the current time.
-			ExecuteSQL("DELETE A FROM BBooking A WHERE A.DealDate > " & SQLDate(Date.FromOADate(CDbl(GetOption(0, "DateFixed", "Booking", Now.ToOADate(), False))), False, False) & " AND Not Exists (SELECT * FROM GDocument X WHERE A.IDDoc = X.ID)", 4)
+			ExecuteSQL("DELETE A FROM BBooking A WHERE A.DealDate > " & SQLDate(Date.FromOADate(CDbl(GetOption(0, "DateFixed", "Booking", Now.ToOADate(), False))), False, False) & " AND Not Exists (SELECT * FROM GDocument X WHERE A.IDDoc = X.ID)", SQLExecuteEnum.saBatchExecute)
 			' Booking rows follow their bookings, so rows of bookings deleted just above are
 			' included.
-			ExecuteSQL("DELETE A FROM BBookingRow A WHERE Not Exists (SELECT * FROM BBooking G WHERE A.IDBBooking = G.ID)", 4)
+			ExecuteSQL("DELETE A FROM BBookingRow A WHERE Not Exists (SELECT * FROM BBooking G WHERE A.IDBBooking = G.ID)", SQLExecuteEnum.saBatchExecute)
 			' Stored procedures are dropped before the index and view passes. They are recreated
 			' only after both passes have finished for every table.
 			Execute("DeleteStoredProcs", Nothing)

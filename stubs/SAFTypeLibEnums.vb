@@ -166,7 +166,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         sysLevel1TransOpen = 256
     End Enum
 
-    ' Bit flags. SAFSQLConnect.5 passes the bare numbers 0, 4 and 5, and 4 and 5 must contain saBatchExecute.
+    ' Bit flags. RepairDatabase passes 0, saBatchExecute and sysSQLWithoutTrans, and 4 and 5 must contain saBatchExecute.
     Public Enum SQLExecuteEnum
         saDirect = 1 : saBatchExecute = 4 : sysSQLWithoutTrans = 5
     End Enum
