@@ -36,7 +36,7 @@ Partial Public Class SAFSQLConnect
 		End If
 
 		' Logs
-		WriteLog(CInt(LogActionEnum.lgaInform), "", 0, _appName & " version: " & GetVerInfo(), "", CInt(GetVerDate().ToOADate()))
+		WriteLog(LogActionEnum.lgaInform, "", 0, _appName & " version: " & GetVerInfo(), "", CInt(GetVerDate().ToOADate()))
 		If Not _callback Is Nothing Then
 			' The extra 35 equals the number of Notify checkpoints inside the DeleteReportContents
 			' block below. Adding or removing a step there changes that count.
@@ -360,7 +360,7 @@ Partial Public Class SAFSQLConnect
 							While Not oRS.EOF
 								' Each option is logged with its category, name and value before
 								' deletion, so the removed setting can be found in the log.
-								WriteLog(CInt(LogActionEnum.lgaDelete), "SAFUserOption", oRS.Id, "Category: " & oRS.StrField("Category") & vbCrLf & "Name: " & oRS.StrField("Name") & vbCrLf & "OptValue: " & oRS.StrField("OptValue"), "", 0)
+								WriteLog(LogActionEnum.lgaDelete, "SAFUserOption", oRS.Id, "Category: " & oRS.StrField("Category") & vbCrLf & "Name: " & oRS.StrField("Name") & vbCrLf & "OptValue: " & oRS.StrField("OptValue"), "", 0)
 								SQLExecute("DELETE FROM SAFUserOption WHERE ID = " & CStr(oRS.Id), "")
 								oRS.MoveNext()
 							End While
