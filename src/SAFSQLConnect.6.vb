@@ -134,9 +134,9 @@ errH:
 9:
             SC.SQLFunctions.WriteOption(connStr, optionUserID, category, name, optValue, userOnly)
 
-            Const UserOnlyStr As String = "Global@"
+            Const KeyPrefix As String = "Global@"
 
-            Dim keyName As String = UserOnlyStr & UCase(category) & "@" & UCase(name) & "@"
+            Dim keyName As String = KeyPrefix & UCase(category) & "@" & UCase(name) & "@"
 
 10:
             ' The "@" after the name stops "COPIES" from matching "COPIES2". Every cached user,
@@ -173,11 +173,11 @@ errH:
 
         On Error GoTo errH
 
-        Const UserOnlyStr As String = "Global@"
+        Const KeyPrefix As String = "Global@"
         ' Example: category "Print", name "Copies", user 5, userOnly False and default 1 give
         ' "Global@PRINT@COPIES@5@0@1". The default is part of the key so that a call with another
         ' default does not get a result cached under the first.
-        optionKey = UserOnlyStr & UCase(category) & "@" & UCase(name) & "@" & Convert.ToString(optionUserID) & If(userOnly, "@1@", "@0@") & UCase(CStr(defValue))
+        optionKey = KeyPrefix & UCase(category) & "@" & UCase(name) & "@" & Convert.ToString(optionUserID) & If(userOnly, "@1@", "@0@") & UCase(CStr(defValue))
 
 4:
         If _options.ContainsKey(optionKey) Then
@@ -233,9 +233,9 @@ errH:
 9:
             SC.SQLFunctions.WriteUserOption(connStr, optionUserID, category, name, optValue, userOnly)
 
-            Const UserOnlyStr As String = "User@"
+            Const KeyPrefix As String = "User@"
 
-            Dim keyName As String = UserOnlyStr & UCase(category) & "@" & UCase(name) & "@"
+            Dim keyName As String = KeyPrefix & UCase(category) & "@" & UCase(name) & "@"
 
 10:
             Dim keysToDelete = (From kvp In _options Where kvp.Key.StartsWith(keyName)).ToList()
@@ -269,8 +269,8 @@ errH:
         On Error GoTo errH
 
         ' User options use the "User@" prefix so they never share cache keys with global options.
-        Const UserOnlyStr As String = "User@"
-        optionKey = UserOnlyStr & UCase(category) & "@" & UCase(name) & "@" & Convert.ToString(optionUserID) & If(userOnly, "@1@", "@0@") & UCase(CStr(defValue))
+        Const KeyPrefix As String = "User@"
+        optionKey = KeyPrefix & UCase(category) & "@" & UCase(name) & "@" & Convert.ToString(optionUserID) & If(userOnly, "@1@", "@0@") & UCase(CStr(defValue))
 
 4:
         If _options.ContainsKey(optionKey) Then
