@@ -169,7 +169,7 @@ ErrorHandler:
 
         ' Err is read before the On Error statement below, because executing On Error resets Err
         ' and would lose the number, text and source.
-        Dim [eNum] As Integer = Err.Number
+        Dim errNumber As Integer = Err.Number
         Dim errText As String = Err.Description
         Dim errSource As String = Err.Source
         Dim errTextTemp As String
@@ -178,19 +178,19 @@ ErrorHandler:
         errTextTemp = errText
         On Error GoTo ErrorHandler
         If pConn Is Nothing Then
-            errTextTemp = Hex([eNum]) & ":  " & errText
+            errTextTemp = Hex(errNumber) & ":  " & errText
         End If
 ErrorHandler:
         ' Errors from here on propagate to the caller instead of looping back to this label.
         On Error GoTo 0
         'Got info that might be useful?
-        If Len(pErrInfo) > 0 AndAlso [eNum] <> &H8004020D Then '7.2.15 (also don't need the info in 0x8004020D, connection killed)
+        If Len(pErrInfo) > 0 AndAlso errNumber <> &H8004020D Then '7.2.15 (also don't need the info in 0x8004020D, connection killed)
             ' With pErrInfo "Save" and pErrLine 12 the text becomes "[Save] (12) 80040E14:  ...";
             ' a line of 0 is left out.
             errTextTemp = "[" & pErrInfo & "] " & If(pErrLine = 0, "", "(" & pErrLine & ") ") & errTextTemp
         End If
 
-        If [eNum] = &H80040E31 Then
+        If errNumber = &H80040E31 Then
         End If
 
         ' The log is written before the re-raise; AppendText creates the file if it is missing,
@@ -204,7 +204,7 @@ ErrorHandler:
 
         ' Always rethrows with the original number and the extended text, so the return below is
         ' not reached.
-        Err.Raise([eNum], , errTextTemp)
+        Err.Raise(errNumber, , errTextTemp)
         Return ErrorResumeEnum.ResumeNext
     End Function
 
