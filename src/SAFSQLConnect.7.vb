@@ -8,7 +8,7 @@ Partial Public Class SAFSQLConnect
     Friend Function LinkOBName(ByRef pISAFObject As SAFTypeLibNET.ISAFObject, ByVal pName As String, Optional ByVal pFName As String = "", Optional ByRef pIDField As String = "") As String  '7.7
         Dim sKey As String = UCase(pName & "@" & pFName)
         If _linkOBName.ContainsKey(sKey) Then  'Found in cache
-            sKey = CStr(_linkOBName.Item(sKey))
+            sKey = _linkOBName.Item(sKey)
             ' The cached value joins name and ID field with "@"; "GDocument@ID" splits into
             ' "GDocument" and "ID" at the first "@".
             Dim p As Integer = InStr(1, sKey, "@", CompareMethod.Binary)
