@@ -360,7 +360,7 @@ errH:
         Dim bDenied As Integer
         Dim bGranted As Integer
         Dim bResult As Integer
-        Dim bAuditing As Integer
+        Dim bAllowed As Integer
 
         Dim lObjectName As String
 1:
@@ -416,7 +416,7 @@ errH:
                 ' A bit counts as granted only if no earlier or same-row denial, and no more
                 ' specific row, has already set it. Example: Denied=2 and Granted=3 on one row
                 ' gives bResult=2 first, and (2 Xor 3) And 3 = 1, so only bit 1 is granted.
-                bAuditing = bAuditing Or ((bResult Xor bGranted) And bGranted)
+                bAllowed = bAllowed Or ((bResult Xor bGranted) And bGranted)
 17:
                 bResult = bResult Or bGranted
 18:
@@ -461,7 +461,7 @@ errH:
         Loop
 
 37:
-        GetAccess = bAuditing And pAccessMask
+        GetAccess = bAllowed And pAccessMask
 
         On Error Resume Next
 38:
