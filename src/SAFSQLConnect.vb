@@ -36,7 +36,7 @@ Partial Public Class SAFSQLConnect
     Private _info As String = ""
     Private _windowsAuthentication As Boolean
     Private _cachedLinks As Dictionary(Of String, Object)
-    Private _userLinksReaded As Boolean
+    Private _userLinksRead As Boolean
     Private _needRefresh As Dictionary(Of String, Boolean)
     Private _callback As ISAFCallback
     Private _strucChange As Boolean
@@ -100,7 +100,7 @@ Partial Public Class SAFSQLConnect
         ' Option and rights keys compare case-insensitively; the other dictionaries use the
         ' default, case-sensitive comparer.
         _options = New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
-        _userLinksReaded = False
+        _userLinksRead = False
         _rights = New Dictionary(Of String, Rights)(StringComparer.OrdinalIgnoreCase)
         _rSetCache = New Dictionary(Of String, IRecordset)
 
@@ -295,19 +295,19 @@ Partial Public Class SAFSQLConnect
 SysError:
         ' Error 5 carrying a login, server, database or timeout message is mapped to a wrong user
         ' or wrong database error; any other nonzero error is wrapped as a connect error.
-        Dim k As Integer = Err.Number
+        Dim errNumber As Integer = Err.Number
         ERR_Description = Err.Description
 
         _initActive = False
         ' Option Compare Text makes these Like matches case-insensitive, as for the version checks
         ' above.
-        If k = 5 AndAlso (ERR_Description Like "*login failed for user*") Then
+        If errNumber = 5 AndAlso (ERR_Description Like "*login failed for user*") Then
             Err.Clear()
             Err.Source = "SAFServer"
             Err.Description = Trim(_user) & ": " & ErrMessage(SAFServerErrorEnum.SAFServer_WrongUser)
             Err.Raise(SAFServerErrorEnum.SAFServer_WrongUser)
             Return False
-        ElseIf k = 5 AndAlso (ERR_Description Like "*Server was not found*" OrElse _
+        ElseIf errNumber = 5 AndAlso (ERR_Description Like "*Server was not found*" OrElse _
                               ERR_Description Like "*Cannot open database*" OrElse _
                               ERR_Description Like "*timeout expired*") Then
             Err.Clear()
@@ -316,7 +316,7 @@ SysError:
             Err.Raise(SAFServerErrorEnum.SAFServer_WrongDB)
             Return False
         Else
-            If k <> 0 Then
+            If errNumber <> 0 Then
                 ERR_Description = Err.Description
                 Err.Clear()
                 Err.Source = "SAFServer"

@@ -134,9 +134,9 @@ errH:
 9:
             SC.SQLFunctions.WriteOption(connStr, optionUserID, category, name, optValue, userOnly)
 
-            Const UserOnlyStr As String = "Global@"
+            Const KeyPrefix As String = "Global@"
 
-            Dim keyName As String = UserOnlyStr & UCase(category) & "@" & UCase(name) & "@"
+            Dim keyName As String = KeyPrefix & UCase(category) & "@" & UCase(name) & "@"
 
 10:
             ' The "@" after the name stops "COPIES" from matching "COPIES2". Every cached user,
@@ -173,11 +173,11 @@ errH:
 
         On Error GoTo errH
 
-        Const UserOnlyStr As String = "Global@"
+        Const KeyPrefix As String = "Global@"
         ' Example: category "Print", name "Copies", user 5, userOnly False and default 1 give
         ' "Global@PRINT@COPIES@5@0@1". The default is part of the key so that a call with another
         ' default does not get a result cached under the first.
-        optionKey = UserOnlyStr & UCase(category) & "@" & UCase(name) & "@" & Convert.ToString(optionUserID) & If(userOnly, "@1@", "@0@") & UCase(CStr(defValue))
+        optionKey = KeyPrefix & UCase(category) & "@" & UCase(name) & "@" & Convert.ToString(optionUserID) & If(userOnly, "@1@", "@0@") & UCase(CStr(defValue))
 
 4:
         If _options.ContainsKey(optionKey) Then
@@ -233,9 +233,9 @@ errH:
 9:
             SC.SQLFunctions.WriteUserOption(connStr, optionUserID, category, name, optValue, userOnly)
 
-            Const UserOnlyStr As String = "User@"
+            Const KeyPrefix As String = "User@"
 
-            Dim keyName As String = UserOnlyStr & UCase(category) & "@" & UCase(name) & "@"
+            Dim keyName As String = KeyPrefix & UCase(category) & "@" & UCase(name) & "@"
 
 10:
             Dim keysToDelete = (From kvp In _options Where kvp.Key.StartsWith(keyName)).ToList()
@@ -269,8 +269,8 @@ errH:
         On Error GoTo errH
 
         ' User options use the "User@" prefix so they never share cache keys with global options.
-        Const UserOnlyStr As String = "User@"
-        optionKey = UserOnlyStr & UCase(category) & "@" & UCase(name) & "@" & Convert.ToString(optionUserID) & If(userOnly, "@1@", "@0@") & UCase(CStr(defValue))
+        Const KeyPrefix As String = "User@"
+        optionKey = KeyPrefix & UCase(category) & "@" & UCase(name) & "@" & Convert.ToString(optionUserID) & If(userOnly, "@1@", "@0@") & UCase(CStr(defValue))
 
 4:
         If _options.ContainsKey(optionKey) Then
@@ -360,7 +360,7 @@ errH:
         Dim bDenied As Integer
         Dim bGranted As Integer
         Dim bResult As Integer
-        Dim bAuditing As Integer
+        Dim bAllowed As Integer
 
         Dim lObjectName As String
 1:
@@ -416,7 +416,7 @@ errH:
                 ' A bit counts as granted only if no earlier or same-row denial, and no more
                 ' specific row, has already set it. Example: Denied=2 and Granted=3 on one row
                 ' gives bResult=2 first, and (2 Xor 3) And 3 = 1, so only bit 1 is granted.
-                bAuditing = bAuditing Or ((bResult Xor bGranted) And bGranted)
+                bAllowed = bAllowed Or ((bResult Xor bGranted) And bGranted)
 17:
                 bResult = bResult Or bGranted
 18:
@@ -461,7 +461,7 @@ errH:
         Loop
 
 37:
-        GetAccess = bAuditing And pAccessMask
+        GetAccess = bAllowed And pAccessMask
 
         On Error Resume Next
 38:
