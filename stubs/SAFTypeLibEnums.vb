@@ -5,7 +5,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
 
     ' Field types. Values under 1000 are stored columns, and the SAFDT_* set is the one SAFSQLField maps to
     ' SQL types. The enF* (FillParameter), saf* (LinkedFieldType), SAF_* (Field set) and ft* names share the
-    ' SAFDT_* value of the same SQL type. 1000 marks a link or object field (GetPropertyValue, 8.vb "= 1000").
+    ' SAFDT_* value of the same SQL type. 1000 marks a link or object field (GetPropertyValue, SAFSQLObjImpl.FindAndRequery "= 1000").
     Public Enum SAFDataType
         SAFDT_UI1 = 1 : enFSet = 1 : safByte = 1
         SAFDT_I2 = 2 : enFShortMemo = 2
@@ -219,7 +219,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
     End Enum
 
     ' Tokens of the expression evaluator under three spellings: evop* (CacheEvaluator), *_Operator/_Function/_Constant
-    ' (EvalToken) and Op*/*Value (SAFSQLObjImpl.14). The same token has one value in every spelling. 0 and -1 are unused.
+    ' (EvalToken) and Op*/*Value (SAFSQLObjImpl.ParseExpression). The same token has one value in every spelling. 0 and -1 are unused.
     Public Enum EvalObjEnum
         evopSymbol = 1 : Complex_Constant = 1 : FieldName = 1
         evopNumber = 2 : Numeric_Constant = 2 : NumericValue = 2
