@@ -11,9 +11,9 @@ Imports Mellaria.SAF.SAFParamsTypeLib
 Partial Public Class SAFSQLObjImpl
     Implements ISAFObject
     Implements IDisposable
-    Private Shared v As Boolean
+    Private Shared _loggedAt65 As Boolean
 
-    Private Shared x As Boolean
+    Private Shared _loggedAt200 As Boolean
 
     ''___________________________________________________
     Private Shared Function InAggrStr(pString As String, Optional pStart As Integer = 1) As Integer
@@ -162,7 +162,6 @@ Ex:
         ' match, or 0 when no "(" is there or none matches. Example: "f(a(b)c)" with start 2 gives
         ' 8. Quotes are not considered.
         If str(start - 1) = "(" Then
-            ' This local x hides the shared flag x for the rest of the function.
             Dim x As Integer = start
             ' x is a 0-based index. A nested call returns the 1-based position of its closing
             ' bracket, which is the 0-based index just past it.
@@ -299,24 +298,24 @@ Ex:
             l = 6
             Dim count As Integer = OpenObjects.Count
             l = 7
-            ' Each threshold is dumped at most once per process: v marks 65 and x marks 200, and
-            ' neither is reset here. The count must equal the threshold when a recordset is
-            ' registered.
+            ' Each threshold is dumped at most once per process: _loggedAt65 marks 65 and _loggedAt200
+            ' marks 200, and neither is reset here. The count must equal the threshold when a
+            ' recordset is registered.
             If count = 65 OrElse count = 200 Then
                 l = 8
-                If count = 65 AndAlso Not v Then
+                If count = 65 AndAlso Not _loggedAt65 Then
                     l = 9
                     Log = True
                     l = 10
-                    v = True
+                    _loggedAt65 = True
                     l = 11
                 End If
                 l = 12
-                If count = 200 AndAlso Not x Then
+                If count = 200 AndAlso Not _loggedAt200 Then
                     l = 13
                     Log = True
                     l = 14
-                    x = True
+                    _loggedAt200 = True
                     l = 15
                 End If
                 l = 16
