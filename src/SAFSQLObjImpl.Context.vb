@@ -17,11 +17,9 @@ Partial Public Class SAFSQLObjImpl
     ''' </summary>
     Public Property SAFConnect() As ISAFConnect Implements ISAFObject.SAFConnect
         Get
-            'SAFObjImpl_Property_Get 'SAFConnect' 
             SAFConnect = _safConnect
         End Get
         Set(ByVal pValue As ISAFConnect)
-            'SAFObjImpl_Property_Let 'SAFConnect' 
             On Error GoTo Err_SAFObjImpl
 2:              _safConnect = pValue
 3:              _safSQLConn = pValue
@@ -58,11 +56,9 @@ Err_SAFObjImpl:
     ''' </summary>
     Public Property Parent() As ISAFObject Implements ISAFObject.Parent
         Get
-            'SAFObjImpl_Property_Get 'Parent' 
             Parent = _parent
         End Get
         Set(ByVal pValue As ISAFObject)
-            'SAFObjImpl_Property_Let 'Parent' 
             On Error GoTo Err_SAFObjImpl
 2:              _parent = pValue
 3:              _tableName = pValue.SAFType
@@ -93,7 +89,6 @@ Err_SAFObjImpl:
     ''' </summary>
     Public ReadOnly Property LinkProperty() As ISAFProperty Implements ISAFObject.LinkProperty
         Get
-            'SAFObjImpl_Property_Get 'LinkProperty' 
             On Error GoTo Err_SAFObjImpl
 1:              If Not _linkPropExists Then
 2:                  _linkProperty = New SAFSQLProperty
@@ -115,14 +110,12 @@ Err_SAFObjImpl:
     ''' </summary>
     Public ReadOnly Property SAFType() As String Implements ISAFObject.SAFType
         Get
-            'SAFObjImpl_Property_Get 'SAFType' 
             SAFType = "SAFObjImpl"
             Exit Property
         End Get
     End Property
     Public ReadOnly Property IsValid() As Boolean Implements ISAFObject.IsValid
         Get
-            'SAFObjImpl_Property_Get 'IsValid' 
             IsValid = _isValid
             Exit Property
         End Get
@@ -204,7 +197,6 @@ Err_SAFObjImpl:
     ''' </summary>
     Private ReadOnly Property DataConn() As Object
         Get
-            'SAFObjImpl_Property_Get 'DataConn' 
             DataConn = Nothing
         End Get
     End Property
@@ -214,7 +206,6 @@ Err_SAFObjImpl:
     ''' through TransactionRSet, because _addNewBkm of 0 means nothing has been recorded yet.
     ''' </summary>
     Public Function AddNew() As Boolean Implements ISAFObject.AddNew
-        'SAFObjImpl_AddNew 
 1:          If Not _addEnabled Then
 2:              Err.Clear()
 3:              Err.Source = "SAFServer"
