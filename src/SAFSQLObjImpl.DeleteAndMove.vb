@@ -9,12 +9,6 @@ Imports Mellaria.SAF.SAFTypeLibNET
 Partial Public Class SAFSQLObjImpl
   Implements ISAFObject
   Implements IDisposable
-#Region "private vars"
-  ' *************************************************************************************************
-  ' DECLARES
-  ' *************************************************************************************************
-#End Region
-
   ' *************************************************************************************************
   ' CANCELUPDATE
   ' *************************************************************************************************
@@ -254,7 +248,6 @@ errcatch:
 143:  End Select
 144:  Return False
   End Function
-  ' ===================================================================================================
   Public Function Move(pOff As Integer, Optional pStart As Object = Nothing) As Boolean Implements ISAFObject.Move
     ' Pending updates are dropped before moving, even if the move then fails. With no start, or
     ' a Missing start, the move is relative to the current row, and an offset of 0 does nothing.

@@ -15,7 +15,6 @@ Partial Public Class SAFSQLObjImpl
 
     Private Shared _loggedAt200 As Boolean
 
-    ''___________________________________________________
     Private Shared Function InAggrStr(pString As String, Optional pStart As Integer = 1) As Integer
 
         ' Returns the earliest position of any listed function name from pStart, or 0 when none
@@ -87,7 +86,6 @@ Partial Public Class SAFSQLObjImpl
         Return Pos
     End Function
 
-    ''___________________________________________________
     Private Shared Sub CloseRecordset(pRec As IRecordset)
         ' Errors while deregistering or closing are swallowed, so closing never throws.
         On Error Resume Next
@@ -101,7 +99,6 @@ Partial Public Class SAFSQLObjImpl
         End If
     End Sub
 
-    ''___________________________________________________
     Private ReadOnly Property JoinRec As SAFSQLClient.IRecordset
         Get
             ' Filled on first access. If FillJoinRec leaves it Nothing, the next access tries
@@ -113,7 +110,6 @@ Partial Public Class SAFSQLObjImpl
         End Get
     End Property
 
-    '''''''_________________________________________________________________________________
     Private Function CheckRegisterUsage(pID As Integer, pTableName As String, pRowTable As String) As Boolean
         Dim s As String
         Dim aRowObj As ISAFObject
@@ -347,7 +343,6 @@ Ex:
         End If
     End Sub
 
-    ''___________________________________________________
     Private Function CheckTableInfos(table As String, condition As String) As Boolean
         ' Names containing a space are never looked up and give False.
         If InStr(table, " ", CompareMethod.Text) = 0 Then
@@ -359,7 +354,6 @@ Ex:
         CheckTableInfos = False
     End Function
 
-    ''___________________________________________________
     Private Function NewRecordset(s As String, Optional l As Integer = 0) As IRecordset
         NewRecordset = _safSQLConn.NewRecordset(s, l, "")
         ' Every recordset made here is tracked. Close it through CloseRecordset so its entry is
@@ -367,17 +361,14 @@ Ex:
         RegisterRecordset(NewRecordset)
     End Function
 
-    ''___________________________________________________
     Private Sub SQLExecute(s As String)
         SQLFunctions.Execute(_safSQLConn.connStr, s)
     End Sub
 
-    ''___________________________________________________
     Private Function SQLGetInt(s As String) As Integer
         Return SQLFunctions.GetInt(_safSQLConn.connStr, s)
     End Function
 
-    ''___________________________________________________
     Private Structure FieldInfoType
         Dim OrigName As String
         Dim NewName As String

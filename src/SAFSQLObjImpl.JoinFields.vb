@@ -7,10 +7,6 @@ Imports Mellaria.SAF.ServFunctions
 
 Partial Public Class SAFSQLObjImpl
 
-#Region " Class Declarations"
-
-#End Region
-
 
 	Private Function FieldExists(ByRef pIndex As String) As Boolean
 		On Error Resume Next

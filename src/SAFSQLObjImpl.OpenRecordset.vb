@@ -11,11 +11,6 @@ Imports Mellaria.SAF.SAFShared
 Partial Public Class SAFSQLObjImpl
     Implements SAFTypeLibNET.ISAFObject
 
-#Region "declarations"
-
-
-#End Region
-
     Private Sub OpenRSet()
 
         Dim s1 As Integer
