@@ -15,16 +15,16 @@ Partial Public Class SAFSQLObjImpl
     ''' </summary>
     Private Function MakeFilter(ByVal pFilter As String) As String
         Dim i, i1, i2 As Integer
-        Dim ia As String
-        Dim tEnum As CacheEvaluator
-        Dim tPartEne(,) As String
+        Dim plainPart As String
+        Dim evaluator As CacheEvaluator
+        Dim exclParts(,) As String
         Dim mc As Integer
-        Dim a2 As String
-        Dim parsErp As String
+        Dim idField As String
+        Dim newFilter As String
         Dim strTemp As String
-        Dim scriviAccessFrom As Boolean
+        Dim writeAccessFrom As Boolean
         Dim isAliasQuery As Boolean
-        Dim _order2 As List(Of EvalToken)
+        Dim tokens As List(Of EvalToken)
         ' Receives join conditions from the filter parse; only the rewritten filter is kept.
         Dim x1 As String = ""
 
@@ -32,7 +32,7 @@ Partial Public Class SAFSQLObjImpl
         ' it, row 2 the start of that connector, row 3 the position after the closing parenthesis.
         ' The loop always leaves an empty last column, which the Len check at the build step
         ' skips.
-        ReDim tPartEne(3, 0)
+        ReDim exclParts(3, 0)
 
         ' Statements carry numeric labels so Erl can report the failing step to the error handler.
         On Error GoTo ErrSection
@@ -42,7 +42,7 @@ Partial Public Class SAFSQLObjImpl
 2:          pFilter = Replace(pFilter, "#IDSAFUSER#", Convert.ToString(_safConnect.UserID))
 3:      End If
 
-4:      a2 = "ID"
+4:      idField = "ID"
         ' su estensioni
 5:      If Not _isISAFObject Then
 
@@ -50,14 +50,14 @@ Partial Public Class SAFSQLObjImpl
                 ' oggetto con query specializzata
 7:              If _realTableName = _tableName AndAlso Len(_inheritQuery) > 0 AndAlso _isDocument Then
                     ' caso di istanza diretta
-8:                  scriviAccessFrom = True
+8:                  writeAccessFrom = True
 9:              ElseIf _realTableName <> _tableName Then
                     ' caso di oggetto ereditato
-10:                 a2 = "IDREF"
+10:                 idField = "IDREF"
 11:                 If Len(pFilter) = 0 AndAlso _order = "ID" Then
 12:                     _order = "IDREF"
 13:                 Else
-14:                     scriviAccessFrom = True
+14:                     writeAccessFrom = True
 15:                 End If
 16:             End If
 
@@ -65,14 +65,14 @@ Partial Public Class SAFSQLObjImpl
 18:     End If
 
 19:     If _safType = "GDocument" AndAlso InStr(pFilter, "Date", CompareMethod.Text) > 0 Then
-20:         scriviAccessFrom = True
+20:         writeAccessFrom = True
 21:     End If
 
         ' se c'e' il carattere '.' vuole dire che il filtro coinvolge
         ' campi di referenze.
-22:     If InWhereStr(pFilter, ".", 1) <> 0 OrElse InWhereStr(pFilter, "EXCL", 1) <> 0 OrElse InStr(1, _order, ".", CompareMethod.Binary) <> 0 OrElse (scriviAccessFrom AndAlso Len(pFilter & _order) > 0) OrElse _complexFilter Then
+22:     If InWhereStr(pFilter, ".", 1) <> 0 OrElse InWhereStr(pFilter, "EXCL", 1) <> 0 OrElse InStr(1, _order, ".", CompareMethod.Binary) <> 0 OrElse (writeAccessFrom AndAlso Len(pFilter & _order) > 0) OrElse _complexFilter Then
 
-23:         If InWhereStr(pFilter, ".", 1) <> 0 OrElse InWhereStr(pFilter, "EXCL", 1) <> 0 OrElse InAggrStr(pFilter, 1) <> 0 OrElse (scriviAccessFrom AndAlso Len(pFilter) > 0) OrElse _complexFilter Then
+23:         If InWhereStr(pFilter, ".", 1) <> 0 OrElse InWhereStr(pFilter, "EXCL", 1) <> 0 OrElse InAggrStr(pFilter, 1) <> 0 OrElse (writeAccessFrom AndAlso Len(pFilter) > 0) OrElse _complexFilter Then
 
 24:             If InWhereStr(pFilter, "EXCL", 1) Then
 25:                 pFilter = Replace(pFilter, ")AND", ") AND")
@@ -83,82 +83,82 @@ Partial Public Class SAFSQLObjImpl
                         ' ricava il Filtro Minimo
 29:                     i1 = InWhereStr(pFilter, "(", i) + 1
 30:                     i = MatchParenthesis(pFilter, i1 - 1)
-31:                     tPartEne(0, UBound(tPartEne, 2)) = Mid(pFilter, i1, i - i1)
+31:                     exclParts(0, UBound(exclParts, 2)) = Mid(pFilter, i1, i - i1)
 32:                     If InStrRev(pFilter, "AND ", i1, CompareMethod.Text) Then
                             ' Takes the nearest "AND " before the group. The connector text runs
                             ' from there up to EXCL.
                             i2 = InStrRev(pFilter, "AND ", i1, CompareMethod.Text)
-33:                         tPartEne(1, UBound(tPartEne, 2)) = Trim(Mid(pFilter, i2, InWhereStr(pFilter, "EXCL", i2) - i2))
+33:                         exclParts(1, UBound(exclParts, 2)) = Trim(Mid(pFilter, i2, InWhereStr(pFilter, "EXCL", i2) - i2))
 34:                     ElseIf InStrRev(pFilter, "OR ", i1, CompareMethod.Text) Then
                             ' When neither connector is found, i2 stays 1 and row 1 stays empty,
                             ' so the exclusion is treated as the first term.
                             i2 = InStrRev(pFilter, "OR ", i1, CompareMethod.Text)
-35:                         tPartEne(1, UBound(tPartEne, 2)) = Trim(Mid(pFilter, i2, InWhereStr(pFilter, "EXCL", i2) - i2))
+35:                         exclParts(1, UBound(exclParts, 2)) = Trim(Mid(pFilter, i2, InWhereStr(pFilter, "EXCL", i2) - i2))
 36:                     Else
 37:                         i2 = 1
 38:                     End If
-39:                     tPartEne(2, UBound(tPartEne, 2)) = Convert.ToString(i2)
-40:                     tPartEne(3, UBound(tPartEne, 2)) = Convert.ToString(i + 1)
+39:                     exclParts(2, UBound(exclParts, 2)) = Convert.ToString(i2)
+40:                     exclParts(3, UBound(exclParts, 2)) = Convert.ToString(i + 1)
 41:                     i = InWhereStr(pFilter, "EXCL", i)
-42:                     ReDim Preserve tPartEne(3, UBound(tPartEne, 2) + 1)
+42:                     ReDim Preserve exclParts(3, UBound(exclParts, 2) + 1)
 43:                 Loop
                     ' costruisce il filtro
 44:                 i = 1
-45:                 parsErp = ""
-46:                 For mc = 0 To UBound(tPartEne, 2)
-47:                     If Len(tPartEne(0, mc)) > 0 Then
-48:                         ia = Trim(Mid(pFilter, i, CInt(tPartEne(2, mc)) - i))
-49:                         If Len(ia) > 4 Then
-50:                             If Left(ia, 4) = "AND " Then
-51:                                 parsErp = parsErp & " AND "
-52:                                 ia = Mid(ia, 5)
-53:                             ElseIf Left(ia, 6) = ") AND " Then
-54:                                 parsErp = parsErp & ") AND "
-55:                                 ia = Mid(ia, 7)
-56:                             ElseIf Left(ia, 3) = "OR " Then
-57:                                 parsErp = parsErp & " OR "
-58:                                 ia = Mid(ia, 4)
-59:                             ElseIf Left(ia, 5) = ") OR " Then
-60:                                 parsErp = parsErp & ") OR "
-61:                                 ia = Mid(ia, 6)
+45:                 newFilter = ""
+46:                 For mc = 0 To UBound(exclParts, 2)
+47:                     If Len(exclParts(0, mc)) > 0 Then
+48:                         plainPart = Trim(Mid(pFilter, i, CInt(exclParts(2, mc)) - i))
+49:                         If Len(plainPart) > 4 Then
+50:                             If Left(plainPart, 4) = "AND " Then
+51:                                 newFilter = newFilter & " AND "
+52:                                 plainPart = Mid(plainPart, 5)
+53:                             ElseIf Left(plainPart, 6) = ") AND " Then
+54:                                 newFilter = newFilter & ") AND "
+55:                                 plainPart = Mid(plainPart, 7)
+56:                             ElseIf Left(plainPart, 3) = "OR " Then
+57:                                 newFilter = newFilter & " OR "
+58:                                 plainPart = Mid(plainPart, 4)
+59:                             ElseIf Left(plainPart, 5) = ") OR " Then
+60:                                 newFilter = newFilter & ") OR "
+61:                                 plainPart = Mid(plainPart, 6)
 62:                             End If
-63:                             parsErp = parsErp & ComputeFilterPart(BalanceParenthesis(ia), a2, 77 + (mc * 2))
+63:                             newFilter = newFilter & ComputeFilterPart(BalanceParenthesis(plainPart), idField, 77 + (mc * 2))
 64:                         Else
-65:                             parsErp = parsErp & ia
+65:                             newFilter = newFilter & plainPart
 66:                         End If
-67:                         parsErp = parsErp & " " & tPartEne(1, mc) & " " & ComputeFilterPart(BalanceParenthesis(tPartEne(0, mc)), a2, 77 + (mc * 2) + 1, True)
-68:                         i = CInt(tPartEne(3, mc)) + 1
+67:                         newFilter = newFilter & " " & exclParts(1, mc) & " " & ComputeFilterPart(BalanceParenthesis(exclParts(0, mc)), idField, 77 + (mc * 2) + 1, True)
+68:                         i = CInt(exclParts(3, mc)) + 1
 69:                     End If
 70:                 Next
-71:                 ia = Trim(Mid(pFilter, i))
-72:                 If Len(ia) > 4 Then
-73:                     If Left(ia, 4) = "AND " Then
-74:                         parsErp = parsErp & " AND "
-75:                         ia = Mid(ia, 5)
-76:                     ElseIf Left(ia, 6) = ") AND " Then
-77:                         parsErp = parsErp & " AND "
-78:                         ia = Mid(ia, 7)
-79:                     ElseIf Left(ia, 3) = "OR " Then
-80:                         parsErp = parsErp & " OR "
-81:                         ia = Mid(ia, 4)
-82:                     ElseIf Left(ia, 5) = ") OR " Then
-83:                         parsErp = parsErp & " OR "
-84:                         ia = Mid(ia, 6)
+71:                 plainPart = Trim(Mid(pFilter, i))
+72:                 If Len(plainPart) > 4 Then
+73:                     If Left(plainPart, 4) = "AND " Then
+74:                         newFilter = newFilter & " AND "
+75:                         plainPart = Mid(plainPart, 5)
+76:                     ElseIf Left(plainPart, 6) = ") AND " Then
+77:                         newFilter = newFilter & " AND "
+78:                         plainPart = Mid(plainPart, 7)
+79:                     ElseIf Left(plainPart, 3) = "OR " Then
+80:                         newFilter = newFilter & " OR "
+81:                         plainPart = Mid(plainPart, 4)
+82:                     ElseIf Left(plainPart, 5) = ") OR " Then
+83:                         newFilter = newFilter & " OR "
+84:                         plainPart = Mid(plainPart, 6)
 85:                     End If
-86:                     parsErp = parsErp & ComputeFilterPart(BalanceParenthesis(ia), a2, 77 + (mc * 2))
+86:                     newFilter = newFilter & ComputeFilterPart(BalanceParenthesis(plainPart), idField, 77 + (mc * 2))
 87:                 Else
-88:                     parsErp = parsErp & ia
+88:                     newFilter = newFilter & plainPart
 89:                 End If
-90:                 pFilter = BalanceParenthesis(parsErp)
+90:                 pFilter = BalanceParenthesis(newFilter)
 91:             Else
-92:                 pFilter = ComputeFilterPart(pFilter, a2, 77)
+92:                 pFilter = ComputeFilterPart(pFilter, idField, 77)
 93:             End If
 94:         End If
 
 95:     Else
-96:         tEnum = New CacheEvaluator
-97:         tEnum.ParseExpression(pFilter, False, False)
-98:         pFilter = tEnum.MakeExpression()
+96:         evaluator = New CacheEvaluator
+97:         evaluator.ParseExpression(pFilter, False, False)
+98:         pFilter = evaluator.MakeExpression()
 99:     End If
 
 100:    If Left(_query, 18) = "SELECT QB.DealDate" Then
@@ -174,7 +174,7 @@ Partial Public Class SAFSQLObjImpl
 107:        pFilter = "UT." & Mid(pFilter, 3)
 108:    End If
 
-109:    If InStr(1, _order, ".", CompareMethod.Binary) <> 0 OrElse (scriviAccessFrom AndAlso Len(_order) > 0) Then
+109:    If InStr(1, _order, ".", CompareMethod.Binary) <> 0 OrElse (writeAccessFrom AndAlso Len(_order) > 0) Then
 
             ' Joins for the sort order are only added for extensions. The order then gets a final
             ' A.ID (or InnerTable.ID) key unless it already ends with one. That key copies the
@@ -205,11 +205,11 @@ Partial Public Class SAFSQLObjImpl
 123:                _query = _query & " A,"
 124:            End If
 
-125:            tEnum = New CacheEvaluator
-126:            tEnum.ParseExpression(_order, False, False)
-127:            _order2 = tEnum.ParseResult
+125:            evaluator = New CacheEvaluator
+126:            evaluator.ParseExpression(_order, False, False)
+127:            tokens = evaluator.ParseResult
 
-128:            ParseExpression(_order2, _query, SOuterJoin, True, "", InnerTable, False)
+128:            ParseExpression(tokens, _query, SOuterJoin, True, "", InnerTable, False)
 
                 ' costruisce query
 129:            _query = _query & parsInnerTable
@@ -219,7 +219,7 @@ Partial Public Class SAFSQLObjImpl
 132:                _query = Left(_query, mc - 1) & "A." & Mid(_query, mc)
 133:            End If
 
-134:            _order = tEnum.MakeExpression()
+134:            _order = evaluator.MakeExpression()
 
 135:            If Not _order Like "*" & If(InnerTable = "", "A", InnerTable) & ".ID" AndAlso Not _order Like "*" & If(InnerTable = "", "A", InnerTable) & ".ID desc" Then
 136:                _order = _order & If(Len(_order) <> 0, ", ", "") & If(InnerTable = "", "A", InnerTable) & ".ID" & If(Right(_order, 5) = " desc", " desc", "")
@@ -229,13 +229,13 @@ Partial Public Class SAFSQLObjImpl
 139:                If isAliasQuery Then
 140:                    pFilter = Replace(pFilter, _tableName & ".", "A.", , , CompareMethod.Text)
 141:                ElseIf InStr(1, pFilter, ".", CompareMethod.Binary) = 0 Then
-142:                    tEnum = New CacheEvaluator
-143:                    tEnum.ParseExpression(pFilter, False, False)
-144:                    _order2 = tEnum.ParseResult
+142:                    evaluator = New CacheEvaluator
+143:                    evaluator.ParseExpression(pFilter, False, False)
+144:                    tokens = evaluator.ParseResult
 
 145:                    strTemp = _query
-146:                    ParseExpression(_order2, strTemp, x1, True, "", "", False)
-147:                    pFilter = tEnum.MakeExpression()
+146:                    ParseExpression(tokens, strTemp, x1, True, "", "", False)
+147:                    pFilter = evaluator.MakeExpression()
 148:                End If
 149:                pFilter = SOuterJoin & If(Len(pFilter) = 0, "", " AND (" & pFilter & ")")
 150:                If Left(pFilter, 5) = " AND " Then
@@ -276,7 +276,7 @@ ErrSection:
         Dim x2 As Integer
         Dim k As Integer
         Dim SubStr() As String
-        Dim tEnum As CacheEvaluator
+        Dim evaluator As CacheEvaluator
         Dim k1 As Integer
         Dim OQ As String
         Dim tcol As List(Of EvalToken)
@@ -317,14 +317,14 @@ ErrSection:
         ' for each dotted reference and writes the join conditions into x3.
         OQ = _tableName & " AF" & pAlias & ","
 
-        tEnum = New CacheEvaluator()
-        tEnum.ParseExpression(pFilterPart, False, False)
-        tcol = tEnum.ParseResult
+        evaluator = New CacheEvaluator()
+        evaluator.ParseExpression(pFilterPart, False, False)
+        tcol = evaluator.ParseResult
 
         ParseExpression(tcol, OQ, x3, True, "F" & pAlias, "", False)
 
         ' Join conditions come first, then the parsed expression in parentheses.
-        x3 = x3 & If(Len(x3) = 0, "", " AND ") & "(" & tEnum.MakeExpression() & ")"
+        x3 = x3 & If(Len(x3) = 0, "", " AND ") & "(" & evaluator.MakeExpression() & ")"
 
         If InParseAggrStr(pFilterPart, 1) Then
             x1 = InParseAggrStr(x3, 1)
