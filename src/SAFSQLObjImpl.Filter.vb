@@ -283,7 +283,7 @@ ErrSection:
         Dim x3 As String = ""
 
         ' Text in braces is swapped for a quoted placeholder '<<<{k}>>>' so CacheEvaluator reads
-        ' it as a string literal. The block at 332 puts each one back in the same k order, with
+        ' it as a string literal. The last block puts each one back in the same k order, with
         ' the table name rewritten to the AF alias and the outer braces removed.
         If InWhereStr(pFilterPart, "{", 1) Then
             k = 0
@@ -302,7 +302,7 @@ ErrSection:
 
 
         ' Each aggregate call, up to the first ")" after it, becomes a '<<<...>>>' literal. The
-        ' block at 315 swaps it for the LinkQuery of the field named by that text.
+        ' InParseAggrStr block swaps it for the LinkQuery of the field named by that text.
         If InAggrStr(pFilterPart, 1) Then
             x1 = InAggrStr(pFilterPart, 1)
             Do
