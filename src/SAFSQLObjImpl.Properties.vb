@@ -213,8 +213,8 @@ SAFObjErr:
             ' reopen happens. Line breaks in the value become spaces.
             On Error GoTo SAFObjErr
 
-            Dim woldFilter As String
-            Dim woldActiveFilter As String
+            Dim oldFilter As String
+            Dim oldActiveFilter As String
 
 7:              _complexFilter = False
 8:              value = Trim(value)
@@ -248,8 +248,8 @@ SAFObjErr:
 25:             End If
 
             'SAVE OLD FILTER AND ACTIVE FILTER
-26:             woldFilter = _filter
-27:             woldActiveFilter = _activeFilter
+26:             oldFilter = _filter
+27:             oldActiveFilter = _activeFilter
 
             'ASSIGN FILTER
 28:             _filter = Trim(value)
@@ -269,8 +269,8 @@ SAFObjErr:
 
             'CHECK FOR ERRORS
 35:             If Err.Number <> 0 Then
-36:                 _filter = woldFilter
-37:                 _activeFilter = woldActiveFilter
+36:                 _filter = oldFilter
+37:                 _activeFilter = oldActiveFilter
 
 38:                 OpenRSet()
 39:             End If
