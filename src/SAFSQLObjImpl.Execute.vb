@@ -24,7 +24,7 @@ Partial Public Class SAFSQLObjImpl
         Dim query As String
         Dim table As String
         Dim fldname As String
-        Dim val_Renamed As Object
+        Dim newValue As Object
         Dim lnkType As SAFTypeLibNET.SAFDataType
         Dim sql As String
         Dim leftSide As String
@@ -107,11 +107,11 @@ Partial Public Class SAFSQLObjImpl
                     If Len(fldname) = 0 Then
                         Continue For
                     End If
-                    If AscW(fldname) = 64 Then
+                    If AscW(fldname) = AscW("@") Then
                         Continue For ' return paramters
                     End If
 
-                    If AscW(fldname) = &H2A Then
+                    If AscW(fldname) = AscW("*") Then
                         ReDim Preserve _fieldsColl(UBound(_fieldsColl) + _fields.Count)
                         For Each fld In _fields
                             If CInt(fld.FType) < 1000 AndAlso fld.FType <> SAFTypeLibNET.SAFDataType.safByte Then
@@ -228,7 +228,7 @@ NO_LOOKUP_TABLE:
                 tbl = parent
                 fields = Split(fldname, ".", , vbBinaryCompare)
                 For c = 0 To UBound(fields) - 1
-                    lnkOBName = _safSQLConn.LinkOBName(Me, tbl.Fields.Item(CStr(fields(c))).LinkObject, "", "")
+                    lnkOBName = _safSQLConn.LinkOBName(Me, tbl.Fields.Item(fields(c)).LinkObject, "", "")
                     tbl = _safSQLConn.CachedISAFObject(lnkOBName)
                     If tbl Is Nothing Then
                         If lnkOBName Like "*SELECT * FROM*" Then
@@ -267,12 +267,12 @@ NO_LOOKUP_TABLE:
                         Return retVal
                     End If
                 Next c
-                If Not tbl.Fields.Exists(CStr(fields(UBound(fields)))) Then
+                If Not tbl.Fields.Exists(fields(UBound(fields))) Then
                     Return -1
                 ElseIf Not SAFServFunctions.ParamsValue(pParams, "SQLType") Is Nothing Then
-                    Return tbl.Fields.Item(CStr(fields(UBound(fields)))).Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SafFALinkType)
+                    Return tbl.Fields.Item(fields(UBound(fields))).Attributes(SAFTypeLibNET.ISAFFieldAttributeEnum.SafFALinkType)
                 End If
-                Return tbl.Fields.Item(CStr(fields(UBound(fields)))).FType
+                Return tbl.Fields.Item(fields(UBound(fields))).FType
             Case "LinkedTableName"
                 parent = _parent
                 fldname = Convert.ToString(SAFServFunctions.ParamsValue(pParams, "Field"))
@@ -282,7 +282,7 @@ NO_LOOKUP_TABLE:
                 tbl = parent
                 fields = Split(fldname, ".", , vbBinaryCompare)
                 For i = 0 To UBound(fields) - 1
-                    tbl = _safSQLConn.CachedISAFObject(_safSQLConn.LinkOBName(Me, tbl.Fields.Item(CStr(fields(i))).LinkObject, "", ""))
+                    tbl = _safSQLConn.CachedISAFObject(_safSQLConn.LinkOBName(Me, tbl.Fields.Item(fields(i)).LinkObject, "", ""))
                 Next i
                 Return tbl.SAFType
             Case "GetFields"
@@ -398,11 +398,11 @@ SKIP_INDEXES:
                     If fld.LinkAttributes = SAFTypeLibNET.SAFFieldLinkAttributeEnum.safFLALinkedFile _
                      OrElse fld.LinkAttributes = SAFTypeLibNET.SAFFieldLinkAttributeEnum.safFLAFile Then
                         If fld.LinkObject = "SAFFile" Then
-                            val_Renamed = SAFServFunctions.ParamsValue(pParams, "Value")
+                            newValue = SAFServFunctions.ParamsValue(pParams, "Value")
                             i = CInt(Field(fld.LinkProperty.Value))
                             If i = 0 AndAlso fld.LinkObject = "SAFFile" AndAlso Not (
-                             (TypeName(val_Renamed) = "Byte()" AndAlso fldname = "SAFFILE.FILEDATA" AndAlso CType(val_Renamed, Byte()).Length = 0) _
-                             OrElse ((fldname = "SAFFile.Name" OrElse fldname = "SAFFile.FILEPATH" OrElse fldname = "SAFFile.FILENAME") AndAlso Convert.ToString(val_Renamed) = "")
+                             (TypeName(newValue) = "Byte()" AndAlso fldname = "SAFFILE.FILEDATA" AndAlso CType(newValue, Byte()).Length = 0) _
+                             OrElse ((fldname = "SAFFile.Name" OrElse fldname = "SAFFile.FILEPATH" OrElse fldname = "SAFFile.FILENAME") AndAlso Convert.ToString(newValue) = "")
                             ) Then
                                 rec = NewRecordset("INSERT INTO SAFFile DEFAULT VALUES;SELECT scope_identity() AS ID", 0)
                                 If rec.EOF Then
@@ -418,13 +418,13 @@ SKIP_INDEXES:
                             tmpStr = Mid(fldname, InStr(1, fldname, ".", vbBinaryCompare) + 1)
                             Dim tmpCommand As Command = New Command(_safSQLConn.connStr, "")
                             tmpCommand.AddParameter(FillParameter("ID", SAFTypeLibNET.SAFDataType.safInteger, i))
-                            tmpCommand.AddParameter(FillParameter(tmpStr, lnkType, val_Renamed))
+                            tmpCommand.AddParameter(FillParameter(tmpStr, lnkType, newValue))
                             tmpStr = tmpStr & "=@" & tmpStr
                             tmpCommand.ExecuteSQL("UPDATE " & fld.LinkObject & " SET " & tmpStr & " WHERE ID=@ID")
                             tmpCommand.Close()
                             If _safSQLConn.LogActive AndAlso _logEnabled Then
                                 If fldname = "SAFFILE.FILEPATH" OrElse fldname = "SAFFILE.NAME" Then
-                                    _log = _log & vbNewLine & fldname & ": " & CStr(val_Renamed)
+                                    _log = _log & vbNewLine & fldname & ": " & CStr(newValue)
                                 End If
                             End If
                         End If
