@@ -9,9 +9,9 @@ Partial Public Class SAFSQLObjImpl
     ''' <summary>
     ''' Holds the 1-based row position of the last Find and carries it into the next call. Next and
     ''' Previous step from it, and Last replaces it with the real row count. For example, 37 matches
-    ''' make q 37, and a following Previous asks for row 36.
+    ''' make _findRow 37, and a following Previous asks for row 36.
     ''' </summary>
-    Private q As Integer
+    Private _findRow As Integer
 
     ''' <summary>
     ''' Moves to the requested record pointer or error it does not exist
@@ -33,9 +33,9 @@ Partial Public Class SAFSQLObjImpl
         ' build the query and are put back before the recordset is opened.
         Dim sActive As String = ""
         Dim tmpRec As IRecordset
-        ' Example: if MakeQuery gives "SELECT * FROM T WHERE ..." and q is 3, this becomes "SELECT
-        ' TOP 3 WITH TIES ID FROM T WHERE ...", so only IDs come back. An existing TOP n is
-        ' replaced with q, and " ORDER BY ID" is added when there is no ORDER BY.
+        ' Example: if MakeQuery gives "SELECT * FROM T WHERE ..." and _findRow is 3, this becomes
+        ' "SELECT TOP 3 WITH TIES ID FROM T WHERE ...", so only IDs come back. An existing TOP n is
+        ' replaced with _findRow, and " ORDER BY ID" is added when there is no ORDER BY.
         Dim sNewQuery As String
         ' Taken from bit 8 of pDirection before pDirection is reduced to its low two bits. It only
         ' turns NOLOCK into FORCESEEK on SQL 2008 connections where the query has no LIKE '%
@@ -86,8 +86,8 @@ Partial Public Class SAFSQLObjImpl
 
 22:         Return True
 23:     End If
-' SQL path. It runs a TOP q WITH TIES query over the active filter AND the find condition, takes
-' the q-th row, then moves _rec to the row with the same ID.
+' SQL path. It runs a TOP _findRow WITH TIES query over the active filter AND the find condition,
+' takes the _findRow-th row, then moves _rec to the row with the same ID.
 nextspot:
         ' From here on, errors go to errorhandler, which puts back the saved filter, order and
         ' query.
@@ -98,25 +98,25 @@ nextspot:
                 ' 1,000,000 rows and step _rec one row at a time until its ID is in that set, or
                 ' until BOF or EOF.
                 Case SAFFindDirectionEnum.First, SAFFindDirectionEnum.Last
-26:                 q = 1
+26:                 _findRow = 1
                 Case SAFFindDirectionEnum.Next, SAFFindDirectionEnum.Previous
-27:                 q = 1000000
+27:                 _findRow = 1000000
 28:         End Select
 29:     Else
 30:         Select Case pDirection
                 Case SAFFindDirectionEnum.First
-31:                 q = 1
-                ' Relies on q from the previous Find, so Next only advances correctly when it uses
-                ' the same filter and order.
+31:                 _findRow = 1
+                ' Relies on _findRow from the previous Find, so Next only advances correctly when it
+                ' uses the same filter and order.
                 Case SAFFindDirectionEnum.Next
-32:                 q = q + 1
+32:                 _findRow = _findRow + 1
                 Case SAFFindDirectionEnum.Last
-33:                 q = 1000000
-                ' q stays at zero here rather than going negative.
+33:                 _findRow = 1000000
+                ' _findRow stays at zero here rather than going negative.
                 Case SAFFindDirectionEnum.Previous
-34:                 If q = 0 Then
+34:                 If _findRow = 0 Then
 35:                 Else
-36:                     q = q - 1
+36:                     _findRow = _findRow - 1
 37:                 End If
 38:         End Select
 39:     End If
@@ -191,15 +191,15 @@ nextspot:
 
 100:    If Left(sNewQuery, 11) = "SELECT TOP " Then
 101:        If StrComp(Mid(sNewQuery, InStr(12, sNewQuery, " ") + 1, 1), "*", vbBinaryCompare) = 0 Then
-102:            sNewQuery = "SELECT TOP " & q & " WITH TIES ID " & Mid(sNewQuery, InStr(12, sNewQuery, " ") + 2)
+102:            sNewQuery = "SELECT TOP " & _findRow & " WITH TIES ID " & Mid(sNewQuery, InStr(12, sNewQuery, " ") + 2)
 103:        Else
-104:            sNewQuery = "SELECT TOP " & q & " WITH TIES " & Mid(sNewQuery, InStr(12, sNewQuery, " "))
+104:            sNewQuery = "SELECT TOP " & _findRow & " WITH TIES " & Mid(sNewQuery, InStr(12, sNewQuery, " "))
 105:        End If
 106:    Else
 107:        If StrComp(Mid(sNewQuery, 8, 1), "*", vbBinaryCompare) = 0 Then
-108:            sNewQuery = "SELECT TOP " & q & " WITH TIES ID " & Mid(sNewQuery, 9)
+108:            sNewQuery = "SELECT TOP " & _findRow & " WITH TIES ID " & Mid(sNewQuery, 9)
 109:        Else
-110:            sNewQuery = "SELECT TOP " & q & " WITH TIES " & Mid(sNewQuery, 7)
+110:            sNewQuery = "SELECT TOP " & _findRow & " WITH TIES " & Mid(sNewQuery, 7)
 111:        End If
 112:    End If
 
@@ -271,9 +271,9 @@ nextspot:
 165:        Else
 166:            If pDirection = SAFFindDirectionEnum.Last Then
 167:                .MoveLast()
-168:                q = .RecordCount
+168:                _findRow = .RecordCount
 169:            Else
-170:                For x = 1 To q - 1
+170:                For x = 1 To _findRow - 1
 171:                    .MoveNext()
 172:                    If .EOF Then
 173:                        CloseRecordset(tmpRec)
