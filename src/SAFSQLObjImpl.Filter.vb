@@ -434,12 +434,12 @@ ErrSection:
     End Function
 
     ''' <summary>
-    ''' FType 1000 means Value names a field of the current record, with "IDREF" read as "ID". Other
-    ''' types return Value unchanged.
+    ''' FType SAF_OBJECT means Value names a field of the current record, with "IDREF" read as "ID".
+    ''' Other types return Value unchanged.
     ''' </summary>
     Private Function GetPropertyValue(ByVal pProp As ISAFProperty) As String
         Select Case pProp.FType
-            Case 1000
+            Case SAFDataType.SAF_OBJECT
                 GetPropertyValue = Convert.ToString(Field(If(pProp.Value = "IDREF", "ID", pProp.Value)))
             Case Else
                 GetPropertyValue = pProp.Value

@@ -418,7 +418,7 @@ restartfields:
 51:         For Each rF In VC
 52:             x = 0
 
-53:             If rF.FType = 1000 AndAlso rF.ISAFObject IsNot Nothing Then
+53:             If rF.FType = SAFDataType.[Object] AndAlso rF.ISAFObject IsNot Nothing Then
                     ' An error while requerying a sub-object jumps to fieldHasNoISAFObject instead
                     ' of the shared handler.
                     On Error GoTo fieldHasNoISAFObject

@@ -5,7 +5,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
 
     ' Field types. Values under 1000 are stored columns, and the SAFDT_* set is the one SAFSQLField maps to
     ' SQL types. The enF* (FillParameter), saf* (LinkedFieldType), SAF_* (Field set) and ft* names share the
-    ' SAFDT_* value of the same SQL type. 1000 marks a link or object field (GetPropertyValue, SAFSQLObjImpl.FindAndRequery "= 1000").
+    ' SAFDT_* value of the same SQL type. 1000 marks a link or object field (SAFSQLObjImpl tests "< 1000" for a stored column).
     Public Enum SAFDataType
         SAFDT_UI1 = 1 : enFSet = 1 : safByte = 1
         SAFDT_I2 = 2 : enFShortMemo = 2
