@@ -24,7 +24,7 @@ Partial Public Class SAFSQLObjImpl
             If Len(pIndex) = 0 Then GoTo exitHand
 
             ' Names starting with "@" return Nothing without any lookup.
-            If AscW(pIndex) = 64 Then Exit Property
+            If AscW(pIndex) = AscW("@") Then Exit Property
 
             If Me.UseQuickRead Then
                 If pIndex = _idField OrElse pIndex = "ID" Then
@@ -232,7 +232,7 @@ exitHand:
         End Get
         Set(ByVal Value As Object)
             'USA CRITTOGRAFATO
-118:        If AscW(pIndex) = 64 Then 'new to avoid crypt id
+118:        If AscW(pIndex) = AscW("@") Then 'new to avoid crypt id
 119:            Exit Property
 120:        End If
 
@@ -269,7 +269,7 @@ exitHand:
 141:                    Exit Property
 142:                End If
 143:                With objField
-144:                    If ((.LinkAttributes And 4096) <> 0 OrElse (.LinkAttributes And 8192) <> 0) AndAlso .LinkProperty.Name <> "ID" AndAlso .LinkProperty.Name <> "IDREF" Then
+144:                    If ((.LinkAttributes And 4096) <> 0 OrElse (.LinkAttributes And LinkAttributeEnum.laSharedID) <> 0) AndAlso .LinkProperty.Name <> "ID" AndAlso .LinkProperty.Name <> "IDREF" Then
 145:                        obj.Field(.LinkProperty.Name) = GetPropertyValue(.LinkProperty)
 146:                        obj.Update()
 147:                    Else
@@ -299,7 +299,7 @@ dd1:
             End If
 
             On Error Resume Next
-168:        If AscW(pIndex) = 64 Then 'new to avoid crypt id
+168:        If AscW(pIndex) = AscW("@") Then 'new to avoid crypt id
 169:            Exit Property
 170:        End If
 

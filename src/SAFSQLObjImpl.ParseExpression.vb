@@ -174,7 +174,7 @@ Partial Public Class SAFSQLObjImpl
 87:                                         End If
 88:                                     End If
 89:                                 End If
-90:                                 If pUse1NSubQueries AndAlso pOrder AndAlso (pField.LinkAttributes And 8192) = 8192 Then
+90:                                 If pUse1NSubQueries AndAlso pOrder AndAlso (pField.LinkAttributes And LinkAttributeEnum.laSharedID) = LinkAttributeEnum.laSharedID Then
 91:                                     bSubQuery = True
 92:                                 End If
 93:                                 strAlias = If(nAliasCount \ 25 > 0, ChrW(64 + nAliasCount \ 25), "") & ChrW(66 + nAliasCount Mod 25)

@@ -148,7 +148,7 @@ Namespace Mellaria.SAF.SAFTypeLibNET
         safITIndexWithoutLink = 4
     End Enum
 
-    ' Bit flags. src tests the raw bits 4096 and 8192 (8192 is a 1:N link that can be used as a subquery).
+    ' Bit flags. src tests the raw bit 4096 beside laSharedID (8192, a 1:N link that can be used as a subquery).
     Public Enum LinkAttributeEnum
         laSingleID = 1 : laSharedID = 8192
     End Enum
