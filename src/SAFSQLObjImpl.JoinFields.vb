@@ -556,7 +556,7 @@ Finish:
 								' so "0", "0.00" and "00:00" are left out while "12.5" is kept.
 								If Len(value) > 0 AndAlso System.Text.RegularExpressions.Regex.IsMatch(value, "[^0,.:]+") Then
 									Start = 14
-									result = result & vbCrLf & fname & ": " & Trim(System.Convert.ToString(value))
+									result = result & vbCrLf & fname & ": " & Trim(value)
 									Start = 15
 								End If
 								Start = 16

@@ -180,7 +180,7 @@ Partial Public Class SAFSQLObjImpl
 93:                                 strAlias = If(nAliasCount \ 25 > 0, ChrW(64 + nAliasCount \ 25), "") & ChrW(66 + nAliasCount Mod 25)
 94:                                 If bLinkedProperty Then
 95:                                     If dictLinkTables.ContainsKey(Left(strExpr, nDot - 1)) Then
-96:                                         strCheck = Convert.ToString(dictLinkTables(Left(strExpr, nDot - 1)))
+96:                                         strCheck = dictLinkTables(Left(strExpr, nDot - 1))
 97:                                         If InStr(strCheck, "[" & strTable & "]") <> 0 Then
 98:                                             strAlias = Mid(strCheck, InStr(InStr(strCheck, "[" & strTable & "]"), strCheck, "](") + 2)
                                             strAlias = Left(strAlias, InStr(strAlias, ")") - 1)
@@ -188,17 +188,17 @@ Partial Public Class SAFSQLObjImpl
 100:                                        Else
 101:                                            dictLinkTables.Remove(Left(strExpr, nDot - 1))
 102:                                            dictLinkTables.Add(Left(strExpr, nDot - 1), strCheck & "[" & strTable & "](" & strAlias & ")")
-103:                                            dictAliases.Add(Left(strExpr, nDot - 1) & "[" & strAlias & "]", Convert.ToString(strAlias))
+103:                                            dictAliases.Add(Left(strExpr, nDot - 1) & "[" & strAlias & "]", strAlias)
 104:                                            nAliasCount = nAliasCount + 1
 105:                                        End If
 106:                                    Else
 107:                                        dictLinkTables.Add(Left(strExpr, nDot - 1), "[" & strTable & "](" & strAlias & ")")
-108:                                        dictAliases.Add(Left(strExpr, nDot - 1), Convert.ToString(strAlias))
+108:                                        dictAliases.Add(Left(strExpr, nDot - 1), strAlias)
 109:                                        nAliasCount = nAliasCount + 1
 110:                                    End If
 111:                                Else
 112:                                    If Not bSubQuery Then
-113:                                        dictAliases.Add(Left(strExpr, nDot - 1), Convert.ToString(strAlias))
+113:                                        dictAliases.Add(Left(strExpr, nDot - 1), strAlias)
 114:                                    End If
 115:                                    nAliasCount = nAliasCount + 1
 116:                                End If
@@ -251,7 +251,7 @@ Partial Public Class SAFSQLObjImpl
 163:                                If dictLinkTables.ContainsKey(Left(strExpr, nDot - 1)) Then
 164:                                    GoTo 73
 165:                                End If
-166:                                strAlias = Convert.ToString(dictAliases(Left(strExpr, nDot - 1)))
+166:                                strAlias = dictAliases(Left(strExpr, nDot - 1))
 167:                            End If
 168:                            strPrevAlias = strAlias
 169:                            If nPos < dictDots.Count Then
@@ -263,7 +263,7 @@ Partial Public Class SAFSQLObjImpl
 175:                        If dictLinkTables.ContainsKey(Left(strExpr, nLastDot - 1)) Then
 176:                            GoTo 51
 177:                        End If
-178:                        strAlias = Convert.ToString(dictAliases(Left(strExpr, nLastDot - 1)))
+178:                        strAlias = dictAliases(Left(strExpr, nLastDot - 1))
 179:                    End If
 180:                    If bSubQuery Then
 181:                        If nIndex < pRes.Count - 1 Then
@@ -295,7 +295,7 @@ Partial Public Class SAFSQLObjImpl
 207:                    Else
 208:                        pToken.ObjVal = strAlias & pLetterSuffix & Mid(strExpr, nLastDot)
 209:                    End If
-210:                    If Not dictUsedAliases.ContainsKey(Convert.ToString(strAlias)) Then
+210:                    If Not dictUsedAliases.ContainsKey(strAlias) Then
 211:                        dictUsedAliases.Add(strAlias, True)
 212:                    End If
 213:                    If nIndex < pRes.Count - 1 Then

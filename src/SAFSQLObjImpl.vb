@@ -375,7 +375,7 @@ Err_Init:
                             For liCtr2 = 0 To liJoinFieldsCount - 1
                                 liDest = tJoinRets(liCtr2)
                                 If IsDBNull(lcArray(0, liCtr2)) Then
-                                    If Left(CStr(lcJoinFld(liCtr2)), 2) = "ID" Then
+                                    If Left(lcJoinFld(liCtr2), 2) = "ID" Then
                                         returnArray(liCtr, liDest) = 0
                                     Else
                                         returnArray(liCtr, liDest) = Nothing
@@ -391,7 +391,7 @@ Err_Init:
                     ' MoveNext.
                     If liTmpFieldsCount > 0 Then
                         For liCtr2 = 0 To liTmpFieldsCount - 1
-                            returnArray(liCtr, tmpFieldsPos(liCtr2)) = Field(Convert.ToString(tmpFields(liCtr2)))
+                            returnArray(liCtr, tmpFieldsPos(liCtr2)) = Field(tmpFields(liCtr2))
                         Next
                     End If
 
@@ -405,7 +405,7 @@ Err_Init:
                     If liIDCol <> -1 Then returnArray(liCtr, liIDCol) = GetID()
                     If liTmpFieldsCount > 0 Then
                         For liCtr2 = 0 To liTmpFieldsCount - 1
-                            returnArray(liCtr, tmpFieldsPos(liCtr2)) = Field(Convert.ToString(tmpFields(liCtr2)))
+                            returnArray(liCtr, tmpFieldsPos(liCtr2)) = Field(tmpFields(liCtr2))
                         Next
                     End If
                     .MoveNext()
