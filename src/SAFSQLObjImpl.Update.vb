@@ -39,7 +39,7 @@ Partial Public Class SAFSQLObjImpl
         Dim myID As Integer
         Dim realTableNameToUpdate As String
         Dim bInsert As Boolean
-        Dim sfieldnames, sfieldnamos As String
+        Dim sfieldnames, sfieldvalues As String
         If _realTableName = _tableName AndAlso Len(_inheritQuery) > 0 AndAlso _isDocument Then
             Dim settokens() As String = Split(_inheritQuery, " ")
             realTableNameToUpdate = "L_" & settokens(3)
@@ -82,15 +82,15 @@ Partial Public Class SAFSQLObjImpl
 
             Else
                 sfieldnames = ""
-                sfieldnamos = ""
+                sfieldvalues = ""
                 Dim fi As ISAFField
                 For Each fi In Fields
                     If fi.IndexType = IndexTypeEnum.e_FieldIndex Then
                         sfieldnames = sfieldnames & fi.Name & ","
                         If CBool(fi.Attributes(ISAFFieldAttributeEnum.e_AttributeIsDateTime)) Then
-                            sfieldnamos = sfieldnamos & "{ d '" & Format(Year(CDate(Me(fi.Name))), "0000") & "-" & Format(Month(CDate(Me(fi.Name))), "00") & "-" & Format(Day(CDate(Me(fi.Name))), "00") & "'},"
+                            sfieldvalues = sfieldvalues & "{ d '" & Format(Year(CDate(Me(fi.Name))), "0000") & "-" & Format(Month(CDate(Me(fi.Name))), "00") & "-" & Format(Day(CDate(Me(fi.Name))), "00") & "'},"
                         Else
-                            sfieldnamos = sfieldnamos & System.Convert.ToString(If(CBool(fi.Attributes(ISAFFieldAttributeEnum.e_AttributeIsString)), "'" & Replace(System.Convert.ToString(Me(fi.Name)), "'", "''") & "'", Me(fi.Name))) & ","
+                            sfieldvalues = sfieldvalues & System.Convert.ToString(If(CBool(fi.Attributes(ISAFFieldAttributeEnum.e_AttributeIsString)), "'" & Replace(System.Convert.ToString(Me(fi.Name)), "'", "''") & "'", Me(fi.Name))) & ","
                         End If
                     End If
                 Next fi
@@ -98,15 +98,15 @@ Partial Public Class SAFSQLObjImpl
                     sfieldnames = " DEFAULT VALUES"
                 Else
                     sfieldnames = " (" & Left(sfieldnames, Len(sfieldnames) - 1) & ") "
-                    sfieldnamos = "VALUES (" & Left(sfieldnamos, Len(sfieldnamos) - 1) & ")"
+                    sfieldvalues = "VALUES (" & Left(sfieldvalues, Len(sfieldvalues) - 1) & ")"
                 End If
-                myID = SQLGetInt("SET NOCOUNT ON;INSERT INTO " & If(_tableName = "ISAFObject", realTableNameToUpdate, _tableName) & sfieldnames & sfieldnamos & ";SELECT SCOPE_IDENTITY() AS ID;")
+                myID = SQLGetInt("SET NOCOUNT ON;INSERT INTO " & If(_tableName = "ISAFObject", realTableNameToUpdate, _tableName) & sfieldnames & sfieldvalues & ";SELECT SCOPE_IDENTITY() AS ID;")
 
             End If
             _rec.FieldValue(_idField) = myID
             _rec.Update()
         End If
-        Dim sSetString, sTableToUpdate As String
+        Dim sSetString, sKeyField As String
         sSetString = ""
         If Not _updateGDocument Is Nothing AndAlso _updateGDocument.Count > 0 Then
             'Clausola Update per tabella padre
@@ -133,8 +133,8 @@ Partial Public Class SAFSQLObjImpl
                 sSetString = sSetString & s & "=@" & s & ","
             Next
             sSetString = Left(sSetString, Len(sSetString) - 1)
-            sTableToUpdate = If(Left(realTableNameToUpdate, 2) = "L_", "IDREF", "ID")
-            cmd.ExecuteSQL("UPDATE " & realTableNameToUpdate & " SET " & sSetString & " WHERE " & sTableToUpdate & "=@ID")
+            sKeyField = If(Left(realTableNameToUpdate, 2) = "L_", "IDREF", "ID")
+            cmd.ExecuteSQL("UPDATE " & realTableNameToUpdate & " SET " & sSetString & " WHERE " & sKeyField & "=@ID")
             cmd.Close()
         End If
 
@@ -210,15 +210,15 @@ Partial Public Class SAFSQLObjImpl
 
 err_:
         If Err.Number = 5 AndAlso Err.Description Like "*Cannot insert duplicate key*" Then
-            Dim s2, s3 As String 'gestione errore chiave duplicata
-            s2 = Err.Description
-            If Left(s2, 19) = "Invalid column name" Then
+            Dim sErrText, sConstraint As String 'gestione errore chiave duplicata
+            sErrText = Err.Description
+            If Left(sErrText, 19) = "Invalid column name" Then
                 'entra qua solo se è stato cambiato il primo campo che non è chiave e quindi che porta a un update.
                 'it can only enter here if the first field which is not the key field has been changed, so it generates an update.
-                _errorDescription = SQLGlobals.ErrMessage(SAFServerErrorEnum.e_UpdateDuplicateKey) & ": " & Mid(s2, InStr(s2, "'"))
-            ElseIf InStr(1, s2, "'") > 0 Then
-                s3 = Mid(s2, InStr(1, s2, "'") + 1, InStr(InStr(1, s2, "'") + 1, s2, "'") - InStr(1, s2, "'") - 1)
-                Dim rs1 As IRecordset = NewRecordset("select COLUMN_NAME from INFORMATION_SCHEMA.CONSTRAINT_COLUMN_USAGE WHERE CONSTRAINT_NAME='" & s3 & "'", 0)
+                _errorDescription = SQLGlobals.ErrMessage(SAFServerErrorEnum.e_UpdateDuplicateKey) & ": " & Mid(sErrText, InStr(sErrText, "'"))
+            ElseIf InStr(1, sErrText, "'") > 0 Then
+                sConstraint = Mid(sErrText, InStr(1, sErrText, "'") + 1, InStr(InStr(1, sErrText, "'") + 1, sErrText, "'") - InStr(1, sErrText, "'") - 1)
+                Dim rs1 As IRecordset = NewRecordset("select COLUMN_NAME from INFORMATION_SCHEMA.CONSTRAINT_COLUMN_USAGE WHERE CONSTRAINT_NAME='" & sConstraint & "'", 0)
                 If rs1.EOF Then
                     _errorDescription = SQLGlobals.ErrMessage(SAFServerErrorEnum.e_InsertDuplicateKey)
                 Else
@@ -226,7 +226,7 @@ err_:
                 End If
                 CloseRecordset(rs1)
             Else
-                _errorDescription = s2
+                _errorDescription = sErrText
             End If
             _isValid = False
             Return False
