@@ -81,9 +81,9 @@ errcatch:
 20:   _isValid = True
 
     ' Each UserLinks Name must hold "table#column". For example, "L_Items#GRArticle" gives rname
-    ' "L_Items" and recid "GRArticle". A Name without "#" makes Left get length -1, which raises
+    ' "L_Items" and fieldName "GRArticle". A Name without "#" makes Left get length -1, which raises
     ' into errcatch. A matching UserLinks_NoDeleteCheck row skips the check for that Name.
-    Dim recid, rname As String
+    Dim fieldName, rname As String
 
     ' Walks the rows of the links array. Column 0 is the table, column 1 is the referring
     ' column, and only rows whose column 2 is True are queried. A Nothing array skips the loop.
@@ -116,10 +116,10 @@ errcatch:
 42:         Dim r1 As IRecordset = NewRecordset("SELECT TOP 1 ID FROM SAFOption WHERE Category = 'UserLinks_NoDeleteCheck' AND OptValue = '" & Replace(_tableName, "'", "''") & "' AND Name = '" & Replace(.StrField("Name"), "'", "''") & "'", 0)
 43:         If r1.EOF Then
 44:           CloseRecordset(r1)
-45:           recid = Mid(.StrField("Name"), InStr(1, .StrField("Name"), "#", CompareMethod.Binary) + 1)
+45:           fieldName = Mid(.StrField("Name"), InStr(1, .StrField("Name"), "#", CompareMethod.Binary) + 1)
 46:           rname = Left(.StrField("Name"), InStr(1, .StrField("Name"), "#", CompareMethod.Binary) - 1)
             'Se é lista nao é necassariametne ID chave local
-47:           r1 = NewRecordset("SELECT TOP 1 " & If(Left(rname, 2) = "L_", "IDREF", "ID") & " FROM " & rname & If(_useNoLock, " WITH (NOLOCK) ", "") & " WHERE " & recid & " = " & GetID(), 0)
+47:           r1 = NewRecordset("SELECT TOP 1 " & If(Left(rname, 2) = "L_", "IDREF", "ID") & " FROM " & rname & If(_useNoLock, " WITH (NOLOCK) ", "") & " WHERE " & fieldName & " = " & GetID(), 0)
 48:           If Not r1.EOF Then
 49:             CloseRecordset(r1)
 50:             CloseRecordset(r)
