@@ -18,7 +18,7 @@ Partial Public Class SAFSQLObjImpl
         Dim l_RsOldFields As IRecordset
         Dim l_RsNewFields As IRecordset
         Dim l_FieldList As String = ""
-        Dim l_SpaceAvailable As Integer
+        Dim l_OldRowCount As Integer
         Dim l_ConstraintName As String
         Dim l_Table As Object
         Dim l_ErrStr As String
@@ -30,7 +30,7 @@ Partial Public Class SAFSQLObjImpl
         Dim l_rsView As IRecordset
         Dim l_rsIndex As IRecordset
         Dim l_rsTriggertext As IRecordset
-        Dim l_intDeb As Integer
+        Dim l_Pass As Integer
         Dim l_strText As String
         Dim l_rsConstraint As IRecordset
         Dim l_rsKeyName As IRecordset
@@ -111,7 +111,7 @@ Partial Public Class SAFSQLObjImpl
                             End If
                         End If
                         If Not l_StrucChange Then
-                            Dim l_Fld_AE As SAFSQLField = l_CurrField
+                            Dim l_SQLField As SAFSQLField = l_CurrField
                             Dim l_DefQ As String
                             l_DefQ = If(l_rsConstraintInfo.IsNull("COLUMN_DEFAULT"), "<null>", l_rsConstraintInfo.StrField("COLUMN_DEFAULT"))
                             If Left(l_DefQ, 2) = "((" Then
@@ -119,12 +119,12 @@ Partial Public Class SAFSQLObjImpl
                                     l_DefQ = Replace(Replace(l_DefQ, "))", ")"), "((", "(")
                                 Loop
                             End If
-                            If l_Fld_AE.DefaultString <> l_DefQ Then
-                                If l_Fld_AE.DefaultString = "('1899-12-30 00:00:00.000')" Then
+                            If l_SQLField.DefaultString <> l_DefQ Then
+                                If l_SQLField.DefaultString = "('1899-12-30 00:00:00.000')" Then
                                     If l_DefQ <> "('Dec 30 1899 12:00AM')" AndAlso l_DefQ <> "('1899-12-30 00:00:00.000')" Then
                                         l_StrucChange = True
                                     End If
-                                ElseIf l_Fld_AE.DefaultString <> "('1899-12-30 00:00:00.000')" Then
+                                ElseIf l_SQLField.DefaultString <> "('1899-12-30 00:00:00.000')" Then
                                     l_StrucChange = True
                                 End If
                             End If
@@ -275,8 +275,8 @@ Partial Public Class SAFSQLObjImpl
             If Len(l_FieldList) > 0 Then
                 l_FieldList = Left(l_FieldList, Len(l_FieldList) - 1)
                 Connection.beginTran(_safSQLConn.connStr)
-                l_SpaceAvailable = SQLGetInt("SELECT Count(*) AS C FROM " + l_CurTableName)
-                If l_SpaceAvailable > 0 Then
+                l_OldRowCount = SQLGetInt("SELECT Count(*) AS C FROM " + l_CurTableName)
+                If l_OldRowCount > 0 Then
                     l_ScriptBuf = "SET NOCOUNT ON;" + ControlChars.CrLf
                     If Left(_realTableName, 2) <> "L_" Then
                         l_ScriptBuf = l_ScriptBuf + "SET IDENTITY_INSERT " + _realTableName + " ON;" + ControlChars.CrLf
@@ -396,7 +396,7 @@ g_trytable:
                 On Error Resume Next
                 Dim l_view As ISAFParams = _safConnect.Parent.NewISAFParams
                 Dim l_tableObject As ISAFObject
-                For l_intDeb = 1 To 2
+                For l_Pass = 1 To 2
                     For Each l_Table In _safConnect.Parent.TableInfos
                         If ParamsValue(CType(l_Table, ISAFParams), "isDocument") Then
                             l_tableObject = _safConnect.Parent.NewObject(CType(l_Table, ISAFParams).Name)
