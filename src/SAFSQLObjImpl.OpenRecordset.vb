@@ -160,9 +160,7 @@ ErrorHandler:
             _order = sTmpOrder
             _query = sTmpQuery
         End If
-        Dim eResumeCode As SAFSQLConnect.ErrorResumeEnum = _safSQLConn.SAFObject_Err(DataConn, _safType & " -> OpenRSet <" & sQuery & ">", Erl)
-		
-        Select Case eResumeCode
+        Select Case _safSQLConn.SAFObject_Err(DataConn, _safType & " -> OpenRSet <" & sQuery & ">", Erl)
             Case SAFSQLConnect.ErrorResumeEnum.Resume
                 Resume
             Case SAFSQLConnect.ErrorResumeEnum.ResumeNext
@@ -272,8 +270,7 @@ ErrorHandler:
 
 ErrorHandler:
 
-        Dim eResumeCode As SAFSQLConnect.ErrorResumeEnum = _safSQLConn.SAFObject_Err(DataConn, _safType & " -> MakeQuery", Erl)
-        Select Case eResumeCode
+        Select Case _safSQLConn.SAFObject_Err(DataConn, _safType & " -> MakeQuery", Erl)
             Case SAFSQLConnect.ErrorResumeEnum.Resume
                 Resume
             Case SAFSQLConnect.ErrorResumeEnum.ResumeNext
