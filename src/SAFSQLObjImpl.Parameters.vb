@@ -72,8 +72,8 @@ Partial Public Class SAFSQLObjImpl
                 ' value is passed through unchanged.
                 pa.Value = DBNull.Value
                 If TypeOf value Is String Then
-                    Dim _g As Guid
-                    If Guid.TryParse(CStr(value), _g) Then pa.Value = _g
+                    Dim parsedGuid As Guid
+                    If Guid.TryParse(CStr(value), parsedGuid) Then pa.Value = parsedGuid
                 Else
                     pa.Value = value
                 End If
