@@ -21,14 +21,14 @@ Partial Public Class SAFSQLObjImpl
         Dim i As Integer
         Dim oField As ISAFField
         Dim NewTextInRow As Boolean
-        Dim dIndex As ISAFObject
+        Dim docTable As ISAFObject
         Dim params As SAFParamsTypeLib.ISAFParams
         Dim OldUniqueName As String
         Dim GotUniqIndex As Boolean
         Dim IsClustered As Boolean
         Dim IsPrimaryKey As Boolean
-        Dim errthr As Object
-        Dim FirstDocument As String
+        Dim tableInfo As Object
+        Dim TriggerSQL As String
         Dim TriggerCode As String
 
         On Error GoTo err_h
@@ -41,8 +41,7 @@ Partial Public Class SAFSQLObjImpl
                     ' Do not create physical column for non-relational fields
                     If .FType < 1000 AndAlso Not CBool(.Attributes(SAFConst.SAFFieldAttribute.acIsBirthDayString)) _
                         AndAlso Not CBool(.Attributes(SAFConst.SAFFieldAttribute.acIsTelephoneAreaCodesString)) AndAlso Not CBool(.Attributes(SAFConst.SAFFieldAttribute.acIsAggregate)) Then
-                        Dim field As SAFSQLField = CType(oField, SAFSQLField)
-                        SQLString = SQLString & field.CreateSQLField(_realTableName)
+                        SQLString = SQLString & CType(oField, SAFSQLField).CreateSQLField(_realTableName)
                     End If
                     If .FType = SAFConst.SAFDataType.adNText AndAlso Not CBool(.Attributes(SAFConst.SAFFieldAttribute.acIsBirthDayString)) _
                         AndAlso Not CBool(.Attributes(SAFConst.SAFFieldAttribute.acIsTelephoneAreaCodesString)) Then
@@ -177,12 +176,12 @@ DeleteTrigger:
             ' For GDocument, every document table's IDREF must follow deletions of GDocument rows.
             If _tableName = "GDocument" Then
                 On Error Resume Next
-                For Each errthr In _safConnect.Parent.TableInfos
+                For Each tableInfo In _safConnect.Parent.TableInfos
                     ' Clears Err so the check after the ALTER sees only this table's failure.
                     Err.Clear()
-                    If CBool(SAFServFunctions.ParamsValue(CType(errthr, SAFParamsTypeLib.ISAFParams), "isDocument")) Then
-                        dIndex = _safConnect.Parent.NewObject(Convert.ToString(CType(errthr, SAFParamsTypeLib.ISAFParams).Name))
-                        With dIndex
+                    If CBool(SAFServFunctions.ParamsValue(CType(tableInfo, SAFParamsTypeLib.ISAFParams), "isDocument")) Then
+                        docTable = _safConnect.Parent.NewObject(Convert.ToString(CType(tableInfo, SAFParamsTypeLib.ISAFParams).Name))
+                        With docTable
                             If Len(.Attributes(SAFConst.SAFObjectAttribute.acInheritQuery)) = 0 OrElse Convert.ToString(.Attributes(SAFConst.SAFObjectAttribute.acVirtualAddress)) <> Convert.ToString(.Attributes(SAFConst.SAFObjectAttribute.acRealTableName)) Then
                                 If _useReferentialIntegrity AndAlso Convert.ToString(.Attributes(SAFConst.SAFObjectAttribute.acVirtualAddress)) <> "GDocument" Then
                                     SQLExecute("ALTER TABLE " & Convert.ToString(.Attributes(SAFConst.SAFObjectAttribute.acVirtualAddress)) & " WITH CHECK ADD CONSTRAINT DEL_" & Convert.ToString(.Attributes(SAFConst.SAFObjectAttribute.acVirtualAddress)) & "_IDREF FOREIGN KEY (IDREF) REFERENCES GDocument (ID) ON DELETE CASCADE ON UPDATE CASCADE NOT FOR REPLICATION")
@@ -204,18 +203,18 @@ DeleteTriggerDocument:
             If Not _useReferentialIntegrity OrElse TriggerCode <> "" Then
                     If Len(TriggerCode) > 0 Then
 
-                        FirstDocument = SQLStoredProcs.ML("CREATE TRIGGER SAF_DEL_" & _realTableName, 0)
-                        FirstDocument = FirstDocument & SQLStoredProcs.ML(" ON " & _realTableName, 1)
-                        FirstDocument = FirstDocument & SQLStoredProcs.ML(" FOR DELETE", 1)
-                        FirstDocument = FirstDocument & SQLStoredProcs.ML("AS", 0)
+                        TriggerSQL = SQLStoredProcs.ML("CREATE TRIGGER SAF_DEL_" & _realTableName, 0)
+                        TriggerSQL = TriggerSQL & SQLStoredProcs.ML(" ON " & _realTableName, 1)
+                        TriggerSQL = TriggerSQL & SQLStoredProcs.ML(" FOR DELETE", 1)
+                        TriggerSQL = TriggerSQL & SQLStoredProcs.ML("AS", 0)
                         ' @@ROWCOUNT is read first, before SET NOCOUNT, so it still holds the
                         ' deleting statement's count. A delete of zero rows does nothing.
-                        FirstDocument = FirstDocument & SQLStoredProcs.ML("IF @@ROWCOUNT > 0", 1)
-                        FirstDocument = FirstDocument & SQLStoredProcs.ML("BEGIN", 2)
-                        FirstDocument = FirstDocument & SQLStoredProcs.ML("SET NOCOUNT ON", 3)
-                        FirstDocument = FirstDocument & TriggerCode
-                        FirstDocument = FirstDocument & SQLStoredProcs.ML("END", 2)
-                        SQLExecute(FirstDocument)
+                        TriggerSQL = TriggerSQL & SQLStoredProcs.ML("IF @@ROWCOUNT > 0", 1)
+                        TriggerSQL = TriggerSQL & SQLStoredProcs.ML("BEGIN", 2)
+                        TriggerSQL = TriggerSQL & SQLStoredProcs.ML("SET NOCOUNT ON", 3)
+                        TriggerSQL = TriggerSQL & TriggerCode
+                        TriggerSQL = TriggerSQL & SQLStoredProcs.ML("END", 2)
+                        SQLExecute(TriggerSQL)
                     End If
             End If
         End If
