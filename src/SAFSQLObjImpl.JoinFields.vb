@@ -10,10 +10,10 @@ Partial Public Class SAFSQLObjImpl
 
 	Private Function FieldExists(ByRef pIndex As String) As Boolean
 		On Error Resume Next
-		Dim pFields As Integer
-		pFields = If(_fieldsColl Is Nothing, -1, UBound(_fieldsColl))
+		Dim i As Integer
+		i = If(_fieldsColl Is Nothing, -1, UBound(_fieldsColl))
 
-		If pFields = -1 Then
+		If i = -1 Then
 			FieldExists = False
 			Exit Function
 		End If
@@ -23,12 +23,12 @@ Partial Public Class SAFSQLObjImpl
 		pIndex = UCase(pIndex)
 
 		' test fields in collection
-		For pFields = 0 To UBound(_fieldsColl)
-			If StrComp(_fieldsColl(pFields).OrigName, pIndex, CompareMethod.Binary) = 0 Then
+		For i = 0 To UBound(_fieldsColl)
+			If StrComp(_fieldsColl(i).OrigName, pIndex, CompareMethod.Binary) = 0 Then
 				FieldExists = True
 				Exit Function
 			End If
-		Next pFields
+		Next i
 		FieldExists = False
 	End Function
 
@@ -39,13 +39,13 @@ Partial Public Class SAFSQLObjImpl
 		' it will return -1
 
 		Dim getName As Boolean
-		Dim pFields As Integer
+		Dim i As Integer
 
 		FieldIndex = -1
 		pIndex = pIndex.ToUpper
 
-		pFields = If(_fieldsColl Is Nothing, -1, UBound(_fieldsColl))
-		If pFields = -1 Then
+		i = If(_fieldsColl Is Nothing, -1, UBound(_fieldsColl))
+		If i = -1 Then
 			' Touching Fields forces the fields collection to initialize before the first field is
 			' added.
 			If Not UseQuickRead AndAlso Not _fieldInitDone Then
@@ -62,16 +62,16 @@ Partial Public Class SAFSQLObjImpl
 
 		Do
 			' test fields in collection
-			For pFields = 0 To UBound(_fieldsColl)
-				If StrComp(_fieldsColl(pFields).OrigName, pIndex, CompareMethod.Binary) = 0 Then
-					FieldIndex = pFields
+			For i = 0 To UBound(_fieldsColl)
+				If StrComp(_fieldsColl(i).OrigName, pIndex, CompareMethod.Binary) = 0 Then
+					FieldIndex = i
 					Exit Function
 				End If
 			Next
 
 			' When the search runs past the end, the name is added once and searched again. A
 			' second miss or a failed add gives -1.
-			If pFields > UBound(_fieldsColl) Then
+			If i > UBound(_fieldsColl) Then
 				If getName = False Then
 					getName = True
 					If AddPreparedField(pIndex) Then
@@ -349,7 +349,7 @@ FeedBackError:
 				' With no WHERE part the column is on the base table. It is read from alias A
 				' under FFFF plus the slot, such as "FFFF3".
 				If Len(WhereStr) = 0 Then
-					SelStr = Mid(SelStr, InStr(1, SelStr, ".", 0) + 1) ' take out the alias
+					SelStr = Mid(SelStr, InStr(1, SelStr, ".", CompareMethod.Binary) + 1) ' take out the alias
 					_joinList &= ",A." & SelStr & " As " & "FFFF" & pOff
 					.Link1Part = SelStr
 					.NewName = "FFFF" & pOff
@@ -375,9 +375,9 @@ FeedBackError:
 					.Link1Part = Mid(WhereStr, InStr(1, WhereStr, ".", CompareMethod.Binary) + 1, InStr(1, WhereStr, "=", CompareMethod.Binary) - InStr(1, WhereStr, ".", CompareMethod.Binary) - 1)
 					' A single-dot path to a plain column becomes a LEFT JOIN. Deeper paths and
 					' functions use the correlated TOP 1 subquery instead.
-					If InStr(1, pIndex, ".", 0) = InStrRev(pIndex, ".", , CompareMethod.Binary) AndAlso InStr(1, SelStr, "(", CompareMethod.Binary) = 0 Then
+					If InStr(1, pIndex, ".", CompareMethod.Binary) = InStrRev(pIndex, ".", , CompareMethod.Binary) AndAlso InStr(1, SelStr, "(", CompareMethod.Binary) = 0 Then
 						' field is only one dot and has no parenthesis in it
-						.Link2Part = Mid(WhereStr, InStr(InStr(1, WhereStr, "=", 0), WhereStr, ".", 0) + 1) ' ID field name
+						.Link2Part = Mid(WhereStr, InStr(InStr(1, WhereStr, "=", CompareMethod.Binary), WhereStr, ".", CompareMethod.Binary) + 1) ' ID field name
 						.LinkAlias = Mid(FromStr, InStrRev(FromStr, " ", , CompareMethod.Binary) + 1) 'Provides a placeholder for matching
 						' Check to make sure this table has not already been joined
 						If pOff > 0 Then
