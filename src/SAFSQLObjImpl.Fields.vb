@@ -41,7 +41,7 @@ Partial Public Class SAFSQLObjImpl
             ' flagged fiaCalc. Fields that already exist only gain fialtNativeType (ASCII on
             ' nvarchar, BLOB on varbinary), and their char size only grows to DATA_LEN, never
             ' shrinks.
-            Dim rsII As IRecordset
+            Dim rsFieldInfo As IRecordset
             ' Holds sp_helpindex output; the type name is embedded with quotes doubled. A
             ' field becomes itUnique when some row's index_keys equals exactly its name, so
             ' only single-column keys can match.
@@ -60,10 +60,10 @@ Partial Public Class SAFSQLObjImpl
             ' UserLinks options, loaded at most once per call and only when a custom-named
             ' column turns up. Keys read type#field and type#field#NewByOld. A missing
             ' NewByOld key defaults to True.
-            Dim oIGD As IDictionary(Of String, Object) = Nothing
-            ' UserFields options, always loaded together with oIGD so both are set or both are
-            ' Nothing.
-            Dim oISD As IDictionary(Of String, Object) = Nothing
+            Dim oUserLinks As IDictionary(Of String, Object) = Nothing
+            ' UserFields options, always loaded together with oUserLinks so both are set or both
+            ' are Nothing.
+            Dim oUserFields As IDictionary(Of String, Object) = Nothing
             ' Connection-wide user links. Each key starting "Global@0@UserLinks@" whose value
             ' equals strType adds one shared-ID field. The tail after the last "@" must read
             ' "Object#Field". For example, "L_Invoice#I_Order" becomes the field
@@ -91,13 +91,13 @@ Partial Public Class SAFSQLObjImpl
 13:                         _fields.Attributes(ISAFFieldsAttributeEnum.fiaVirtual) = True
 14:                         If (_realTableName = _tableName AndAlso Len(_inheritQuery) > 0 AndAlso _isDocument) Then
 15:                             StrArr = Split(_inheritQuery, " ")
-16:                             rsII = _safSQLConn.GetFieldInfo("L_" & StrArr(3))
+16:                             rsFieldInfo = _safSQLConn.GetFieldInfo("L_" & StrArr(3))
 17:                             strType = "L_" & StrArr(3)
 18:                         ElseIf _tableName <> _realTableName Then
-19:                             rsII = _safSQLConn.GetFieldInfo(_realTableName)
+19:                             rsFieldInfo = _safSQLConn.GetFieldInfo(_realTableName)
 20:                             strType = _realTableName
 21:                         Else
-22:                             rsII = _safSQLConn.GetFieldInfo(_safType)
+22:                             rsFieldInfo = _safSQLConn.GetFieldInfo(_safType)
 23:                             strType = _safType
 24:                         End If
 
@@ -114,7 +114,7 @@ Partial Public Class SAFSQLObjImpl
                         ' through Err_Handler.
                         On Error GoTo Err_Handler
 
-30:                         With rsII
+30:                         With rsFieldInfo
 31:                             If (.BOF AndAlso .EOF = False) Then
 32:                                 .MoveFirst()
 33:                             End If
@@ -122,13 +122,13 @@ Partial Public Class SAFSQLObjImpl
 35:                                 FieldName = .StrField("COLUMN_NAME")
 36:                                 If _fields(FieldName) Is Nothing Then
 37:                                     If (Left(FieldName, 2) = "U_" OrElse Left(FieldName, 2) = "I_" OrElse FieldName Like "*_???") Then
-38:                                         If oIGD Is Nothing Then
-39:                                             oIGD = (NewRecordset("SELECT Name, OptValue FROM dbo.SAFOption WHERE Category = N'UserLinks' AND IDSAFUser is null", 0)).GetKeyValues()
-40:                                             oISD = (NewRecordset("SELECT Name, OptValue FROM dbo.SAFOption WHERE Category = N'UserFields' AND IDSAFUser is null", 0)).GetKeyValues()
+38:                                         If oUserLinks Is Nothing Then
+39:                                             oUserLinks = (NewRecordset("SELECT Name, OptValue FROM dbo.SAFOption WHERE Category = N'UserLinks' AND IDSAFUser is null", 0)).GetKeyValues()
+40:                                             oUserFields = (NewRecordset("SELECT Name, OptValue FROM dbo.SAFOption WHERE Category = N'UserFields' AND IDSAFUser is null", 0)).GetKeyValues()
 41:                                         End If
 42:                                         strLink = ""
 43:                                         If (Left(FieldName, 2) = "I_") Then
-44:                                             strLink = Convert.ToString(GetDictionaryItem(oIGD, strType & "#" & FieldName, ""))
+44:                                             strLink = Convert.ToString(GetDictionaryItem(oUserLinks, strType & "#" & FieldName, ""))
 45:                                         End If
 46:                                         myField = New SAFSQLField
 47:                                         rsField = myField
@@ -137,10 +137,10 @@ Partial Public Class SAFSQLObjImpl
 
 50:                                         If (Left(FieldName, 2) = "I_" AndAlso Len(strLink) > 0) Then
 51:                                             rsField.Attributes(ISAFFieldAttributeEnum.fiaLink) = True
-52:                                             rsField.Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oIGD, strType & "#" & FieldName & "#NewByOld", True)
+52:                                             rsField.Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oUserLinks, strType & "#" & FieldName & "#NewByOld", True)
 53:                                         Else
 54:                                             rsField.Attributes(ISAFFieldAttributeEnum.fialtStored) = True
-55:                                             rsField.Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oISD, _tableName & "#" & FieldName & "#NewByOld", True)
+55:                                             rsField.Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oUserFields, _tableName & "#" & FieldName & "#NewByOld", True)
 56:                                         End If
 
 57:                                         If InStr(.StrField("DATA_TYPE"), "char", CompareMethod.Text) Then
@@ -184,31 +184,31 @@ Partial Public Class SAFSQLObjImpl
 89:                                                     .Name = "ID"
 90:                                                     .Value = FieldName
 91:                                                 End With
-92:                                                 .Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oIGD, strType & "#" & FieldName & "#NewByOld", True)
+92:                                                 .Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oUserLinks, strType & "#" & FieldName & "#NewByOld", True)
 93:                                             End With
 94:                                             _fields.Add(rsField)
 95:                                         End If
 96:                                     End If
 97:                                 Else
 98:                                     With _fields(FieldName)
-99:                                         If (.FType = SAFDataType.ftASCII AndAlso rsII.StrField("DATA_TYPE") = "nvarchar") OrElse (.FType = SAFDataType.ftBLOB AndAlso rsII.StrField("DATA_TYPE") = "varbinary") Then
+99:                                         If (.FType = SAFDataType.ftASCII AndAlso rsFieldInfo.StrField("DATA_TYPE") = "nvarchar") OrElse (.FType = SAFDataType.ftBLOB AndAlso rsFieldInfo.StrField("DATA_TYPE") = "varbinary") Then
 100:                                            .Attributes(ISAFFieldAttributeEnum.fialtNativeType) = True
 101:                                        End If
-102:                                        If InStr(rsII.StrField("DATA_TYPE"), "char", CompareMethod.Text) <> 0 AndAlso .Size < CInt(rsII.FieldValue("DATA_LEN")) Then
-103:                                            .Size = CInt(rsII.FieldValue("DATA_LEN"))
+102:                                        If InStr(rsFieldInfo.StrField("DATA_TYPE"), "char", CompareMethod.Text) <> 0 AndAlso .Size < CInt(rsFieldInfo.FieldValue("DATA_LEN")) Then
+103:                                            .Size = CInt(rsFieldInfo.FieldValue("DATA_LEN"))
 104:                                        End If
 105:                                    End With
 106:                                End If
 107:                                .MoveNext()
 108:                            End While
 109:                        End With
-110:                        CloseRecordset(rsII)
+110:                        CloseRecordset(rsFieldInfo)
 111:                        CloseRecordset(rsIndex)
 
 112:                        If _tableName <> _realTableName OrElse _isDocument Then
-113:                            rsII = _safSQLConn.GetFieldInfo("GDocument")
+113:                            rsFieldInfo = _safSQLConn.GetFieldInfo("GDocument")
 114:                            rsIndex = NewRecordset("exec sp_helpindex N'GDocument'", 0)
-115:                            With rsII
+115:                            With rsFieldInfo
 116:                                If (.BOF AndAlso .EOF = False) Then
 117:                                    .MoveFirst()
 118:                                End If
@@ -216,14 +216,14 @@ Partial Public Class SAFSQLObjImpl
 120:                                    FieldName = .StrField("COLUMN_NAME")
 121:                                    If _fields(FieldName) Is Nothing Then
 122:                                        If (Left(FieldName, 2) = "U_" OrElse Left(FieldName, 2) = "I_" OrElse FieldName Like "*_???") Then
-123:                                            If oIGD Is Nothing Then
-124:                                                oIGD = (NewRecordset("SELECT Name, OptValue FROM dbo.SAFOption WHERE Category = N'UserLinks' AND IDSAFUser is null", 0)).GetKeyValues()
-125:                                                oISD = (NewRecordset("SELECT Name, OptValue FROM dbo.SAFOption WHERE Category = N'UserFields' AND IDSAFUser is null", 0)).GetKeyValues()
+123:                                            If oUserLinks Is Nothing Then
+124:                                                oUserLinks = (NewRecordset("SELECT Name, OptValue FROM dbo.SAFOption WHERE Category = N'UserLinks' AND IDSAFUser is null", 0)).GetKeyValues()
+125:                                                oUserFields = (NewRecordset("SELECT Name, OptValue FROM dbo.SAFOption WHERE Category = N'UserFields' AND IDSAFUser is null", 0)).GetKeyValues()
 126:                                            End If
 
 127:                                            strLink = ""
 128:                                            If (Left(FieldName, 2) = "I_") Then
-129:                                                strLink = Convert.ToString(GetDictionaryItem(oIGD, "GDocument#" & FieldName, ""))
+129:                                                strLink = Convert.ToString(GetDictionaryItem(oUserLinks, "GDocument#" & FieldName, ""))
 130:                                            End If
 131:                                            myField = New SAFSQLField
 132:                                            rsField = myField
@@ -241,9 +241,9 @@ Partial Public Class SAFSQLObjImpl
 142:                                            End If
 
 143:                                            If (Left(FieldName, 2) = "I_" AndAlso Len(strLink) > 0) Then
-144:                                                rsField.Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oIGD, "GDocument#" & FieldName & "#NewByOld", True)
+144:                                                rsField.Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oUserLinks, "GDocument#" & FieldName & "#NewByOld", True)
 145:                                            Else
-146:                                                rsField.Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oISD, "GDocument#" & FieldName & "#NewByOld", True)
+146:                                                rsField.Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oUserFields, "GDocument#" & FieldName & "#NewByOld", True)
 147:                                            End If
 148:                                            rsField.Attributes(ISAFFieldAttributeEnum.fiaCalc) = True
 
@@ -267,7 +267,7 @@ Partial Public Class SAFSQLObjImpl
 166:                                                        .Name = "ID"
 167:                                                        .Value = FieldName
 168:                                                    End With
-169:                                                    .Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oIGD, "GDocument#" & FieldName & "#NewByOld", True)
+169:                                                    .Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oUserLinks, "GDocument#" & FieldName & "#NewByOld", True)
 170:                                                End With
 171:                                                _fields.Add(rsField)
 172:                                            End If
@@ -276,7 +276,7 @@ Partial Public Class SAFSQLObjImpl
 175:                                    .MoveNext()
 176:                                End While
 177:                            End With
-178:                            CloseRecordset(rsII)
+178:                            CloseRecordset(rsFieldInfo)
 179:                            CloseRecordset(rsIndex)
 180:                        End If
 181:                        _fields.Attributes(ISAFFieldsAttributeEnum.fiaVirtual) = False
@@ -298,9 +298,9 @@ Partial Public Class SAFSQLObjImpl
 
 187:                        If _fields(FName) Is Nothing Then
 188:                            If (Left(FName, 2) = "U_" OrElse Left(FName, 2) = "I_" OrElse FName Like "*_???" OrElse _safType = "ISAFObject") Then
-189:                                If oIGD Is Nothing Then
-190:                                    oIGD = (NewRecordset("SELECT Name, OptValue FROM dbo.SAFOption WHERE Category = N'UserLinks' AND IDSAFUser is null", 0)).GetKeyValues()
-191:                                    oISD = (NewRecordset("SELECT Name, OptValue FROM dbo.SAFOption WHERE Category = N'UserFields' AND IDSAFUser is null", 0)).GetKeyValues()
+189:                                If oUserLinks Is Nothing Then
+190:                                    oUserLinks = (NewRecordset("SELECT Name, OptValue FROM dbo.SAFOption WHERE Category = N'UserLinks' AND IDSAFUser is null", 0)).GetKeyValues()
+191:                                    oUserFields = (NewRecordset("SELECT Name, OptValue FROM dbo.SAFOption WHERE Category = N'UserFields' AND IDSAFUser is null", 0)).GetKeyValues()
 192:                                End If
 193:                                strLink = ""
 
@@ -323,11 +323,11 @@ Partial Public Class SAFSQLObjImpl
 209:                                    Else
 210:                                        strType = _realTableName
 211:                                    End If
-212:                                    strLink = Convert.ToString(GetDictionaryItem(oIGD, strType & "#" & FName, ""))
+212:                                    strLink = Convert.ToString(GetDictionaryItem(oUserLinks, strType & "#" & FName, ""))
 213:                                End If
-214:                                _fields(FName).Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oISD, _tableName & "#" & FName & "#NewByOld", True)
+214:                                _fields(FName).Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oUserFields, _tableName & "#" & FName & "#NewByOld", True)
 215:                                If (Left(FName, 2) = "I_" AndAlso Len(strLink) > 0) Then
-216:                                    _fields(FName).Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oIGD, strType & "#" & FName & "#NewByOld", True)
+216:                                    _fields(FName).Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oUserLinks, strType & "#" & FName & "#NewByOld", True)
 217:                                    rsField = New SAFSQLField
 218:                                    With rsField
 219:                                        .Name = "Link_" & FName
@@ -339,7 +339,7 @@ Partial Public Class SAFSQLObjImpl
 225:                                            .Name = "ID"
 226:                                            .Value = FName
 227:                                        End With
-228:                                        .Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oIGD, strType & "#" & FName & "#NewByOld", True)
+228:                                        .Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oUserLinks, strType & "#" & FName & "#NewByOld", True)
 229:                                    End With
 230:                                    _fields.Add(rsField)
 231:                                End If
