@@ -2,7 +2,7 @@ Option Compare Text
 
 Imports Mellaria.SAF
 Imports Mellaria.SAF.SAFTypeLibNET
-Imports Mellaria.SAF.SAFServFunctions
+Imports Mellaria.SAF.ServFunctions
 Imports Mellaria.SAF.SAFSQLClient
 
 Partial Public Class SAFSQLObjImpl

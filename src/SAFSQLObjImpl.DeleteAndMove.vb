@@ -1,7 +1,7 @@
 Option Compare Text
 Imports System.Runtime.InteropServices
-Imports Mellaria.SAF.SAFParamLib
-Imports Mellaria.SAF.SAFServFunctionLib
+Imports Mellaria.SAF.SAFParamsTypeLib
+Imports Mellaria.SAF.ServFunctions
 Imports Mellaria.SAF.SAFSQLClient
 Imports Mellaria.SAF.SAFSQLServer.SAFSQLUtil
 Imports Mellaria.SAF.SAFTypeLibNET

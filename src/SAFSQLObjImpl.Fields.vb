@@ -1,7 +1,7 @@
 Option Compare Text
 
-Imports Mellaria.SAF.SAFServerFunctions.Functions
-Imports Mellaria.SAF.SAFShared.Shared
+Imports Mellaria.SAF.ServFunctions.SAFServFunctions
+Imports Mellaria.SAF.SAFShared
 Imports Mellaria.SAF.SAFSQLClient
 Imports Mellaria.SAF.SAFTypeLibNET
 

@@ -1,7 +1,7 @@
 Option Compare Text
 
 Imports System.Collections.Generic
-Imports Mellaria.SAF.SAFServFunctions
+Imports Mellaria.SAF.ServFunctions
 
 Imports Mellaria.SAF.SAFSQLClient
 Imports Mellaria.SAF.SAFParamsTypeLib

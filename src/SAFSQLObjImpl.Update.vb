@@ -1,6 +1,6 @@
 Option Compare Text
 Imports Mellaria.SAF.SAFTypeLibNET
-Imports Mellaria.SAF.SAFParamsNET
+Imports Mellaria.SAF.SAFParamsTypeLib
 Imports Mellaria.SAF.SAFSQLClient
 Imports System.Text.RegularExpressions
 
