@@ -409,7 +409,7 @@ SKIP_INDEXES:
                                     CloseRecordset(rec)
                                     Return Nothing
                                 Else
-                                    i = CInt(rec.Id)
+                                    i = rec.Id
                                     Field(fld.LinkProperty.Value) = i
                                     CloseRecordset(rec)
                                 End If

@@ -107,7 +107,7 @@ nextStep:
                     lID = GetID()
 
                     ' Repositioning is skipped when the cursor already sits on this record's ID.
-                    If Not (.BOF OrElse .EOF) AndAlso CInt(.Id) = lID Then
+                    If Not (.BOF OrElse .EOF) AndAlso .Id = lID Then
                         'this is current record
                     Else
                         .MoveFirst()
@@ -464,14 +464,14 @@ SkipCheck:
 
 
 286:                                If Not recid Is Nothing AndAlso Not recid.EOF Then
-287:                                    If CInt(recid.Id) = CInt(actvalue) Then
+287:                                    If recid.Id = CInt(actvalue) Then
 288:                                        oldcode = recid.StrField(1)
 289:                                    Else
 290:                                        newcode = recid.StrField(1)
 291:                                    End If
 292:                                    recid.MoveNext()
 293:                                    If Not recid.EOF Then
-294:                                        If CInt(recid.Id) = CInt(actvalue) Then
+294:                                        If recid.Id = CInt(actvalue) Then
 295:                                            oldcode = recid.StrField(1)
 296:                                        Else
 297:                                            newcode = recid.StrField(1)

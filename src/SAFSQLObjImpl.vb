@@ -364,7 +364,7 @@ Err_Init:
                         ' or already sits on the row with this ID. Otherwise it is searched from
                         ' the top, and a failed Find leaves EOF, so the join columns stay Nothing
                         ' rather than 0.
-                        If .BOF AndAlso .EOF OrElse Not .EOF AndAlso Not .BOF AndAlso CInt(.Id) = liSource Then
+                        If .BOF AndAlso .EOF OrElse Not .EOF AndAlso Not .BOF AndAlso .Id = liSource Then
                             '' Do not position
                         Else
                             .MoveFirst()
