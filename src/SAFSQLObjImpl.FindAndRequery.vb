@@ -344,7 +344,7 @@ errorhandler:
         Dim oCol As SAFSQLFields
         Dim x As Integer
         Dim VC As Dictionary(Of String, ISAFField).ValueCollection
-        Dim isab As ISAFObject
+        Dim subObj As ISAFObject
         Dim sPropVal As String
 
         On Error GoTo errorhandler
@@ -422,10 +422,10 @@ restartfields:
                     ' An error while requerying a sub-object jumps to fieldHasNoISAFObject instead
                     ' of the shared handler.
                     On Error GoTo fieldHasNoISAFObject
-54:                 isab = rF.ISAFObject
+54:                 subObj = rF.ISAFObject
 55:                 If Me._rec.BOF OrElse Me._rec.EOF Then
-56:                     isab.LinkProperty.Value = If(rF.LinkProperty.FType = SAFDataType.StringType, "", "0")
-57:                     isab.Requery(pDeep, pDeep, True)
+56:                     subObj.LinkProperty.Value = If(rF.LinkProperty.FType = SAFDataType.StringType, "", "0")
+57:                     subObj.Requery(pDeep, pDeep, True)
 58:                 Else
 59:                     sPropVal = GetPropertyValue(rF.LinkProperty)
                         ' True only when the link requery is not forced, the sub-object has a
@@ -436,23 +436,23 @@ restartfields:
                         Dim bareRequery As Boolean
 60:                     If _forceLinkRequery Then
 61:                         bareRequery = False
-62:                     ElseIf isab.BOF OrElse isab.EOF Then
+62:                     ElseIf subObj.BOF OrElse subObj.EOF Then
 63:                         bareRequery = False
 64:                     Else
 65:                         bareRequery = True
-66:                         If Not isab.LinkProperty.Value = sPropVal Then
+66:                         If Not subObj.LinkProperty.Value = sPropVal Then
 67:                             bareRequery = False
 68:                         End If
 69:                     End If
 
 70:                     If Not bareRequery Then
-71:                         isab.LinkProperty.Value = If(Len(sPropVal) = 0, If(rF.LinkProperty.FType = SAFDataType.StringType, "", "0"), sPropVal)
+71:                         subObj.LinkProperty.Value = If(Len(sPropVal) = 0, If(rF.LinkProperty.FType = SAFDataType.StringType, "", "0"), sPropVal)
 72:                     End If
 
 73:                     If bareRequery Then
-74:                         isab.Requery(pDeep, pDeep)
+74:                         subObj.Requery(pDeep, pDeep)
 75:                     Else
-76:                         isab.Requery(pDeep, pDeep, True)
+76:                         subObj.Requery(pDeep, pDeep, True)
 77:                     End If
 78:                 End If
                     On Error GoTo errorhandler
