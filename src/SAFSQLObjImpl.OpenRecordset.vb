@@ -13,7 +13,7 @@ Partial Public Class SAFSQLObjImpl
 
     Private Sub OpenRSet()
 
-        Dim s1 As Integer
+        Dim i As Integer
         Dim sTmp As String
         Dim iPos As Integer
         Dim iFieldPos As Integer
@@ -36,15 +36,15 @@ Partial Public Class SAFSQLObjImpl
         _updateGDocument = Nothing
         _updates = Nothing
 
-        ' On Error Resume Next keeps s1 at -1 when _fieldsColl was never allocated, so the loop is
+        ' On Error Resume Next keeps i at -1 when _fieldsColl was never allocated, so the loop is
         ' skipped. Each non-ID, non-link field is then marked as a join.
         If _isCacheRec Then
             On Error Resume Next
-            s1 = -1
-            s1 = UBound(_fieldsColl)
-            If s1 <> -1 Then
-                For s1 = 0 To UBound(_fieldsColl) 'parcours tous les champs
-                    With _fieldsColl(s1)
+            i = -1
+            i = UBound(_fieldsColl)
+            If i <> -1 Then
+                For i = 0 To UBound(_fieldsColl) 'parcours tous les champs
+                    With _fieldsColl(i)
                         If .OrigName <> _idField Then
                             If Not .IsLink Then
                                 CloseRecordset(_joinRec)
@@ -53,7 +53,7 @@ Partial Public Class SAFSQLObjImpl
                             End If
                         End If
                     End With
-                Next s1
+                Next i
             End If
         End If
 
@@ -71,13 +71,13 @@ Partial Public Class SAFSQLObjImpl
         If InStr(1, _activeFilter, "<?>", CompareMethod.Binary) <> 0 Then
 
             iPos = 1
-            s1 = 1
+            i = 1
 			
             Do While InStr(iPos, _activeFilter, "<?>", CompareMethod.Binary) > 0
                 iPosFrom = InStr(iPos, _activeFilter, "<?>", CompareMethod.Binary)
                 sTmp = sTmp & Mid(_activeFilter, iPos, (iPosFrom - iPos)) & Convert.ToString(If(IsNumeric(_linkProperty.Value), _linkProperty.Value, "'" & Replace(CStr(_linkProperty.Value), "'", "''") & "'"))
                 iPos = iPosFrom + 3
-                s1 = s1 + 1
+                i = i + 1
             Loop
 
             _activeFilter = sTmp & Mid(_activeFilter, iPos)
@@ -129,15 +129,15 @@ Partial Public Class SAFSQLObjImpl
             If UseQuickRead Then
                 CloseRecordset(_joinRec)
                 _joinRec = Nothing
-                s1 = FieldIndex(sTmpIdField)
-                With _fieldsColl(s1)
+                i = FieldIndex(sTmpIdField)
+                With _fieldsColl(i)
                     ' The InStr test keeps repeated opens from adding the same FFFF alias to
                     ' _joinList twice.
-                    If Not InStr(_joinList, ",A." & sTmpIdField & " AS FFFF" & CStr(s1), CompareMethod.Text) > 0 Then
-                        _joinList = _joinList & ",A." & sTmpIdField & " AS FFFF" & CStr(s1)
+                    If Not InStr(_joinList, ",A." & sTmpIdField & " AS FFFF" & CStr(i), CompareMethod.Text) > 0 Then
+                        _joinList = _joinList & ",A." & sTmpIdField & " AS FFFF" & CStr(i)
                     End If
                     .Link1Part = sTmpIdField
-                    .NewName = "FFFF" & CStr(s1)
+                    .NewName = "FFFF" & CStr(i)
                     .IsJoin = True
                 End With
             End If
@@ -174,7 +174,7 @@ ErrorHandler:
     ' Make The Query For Data Access
     Private Function MakeQuery() As String
 
-        Dim s1 As Integer
+        Dim i As Integer
         Dim sTmpQuery As String
         Dim sFrom As String = ""
         Dim sTmp As String = ""
@@ -198,18 +198,18 @@ ErrorHandler:
                     ' LEFT JOIN Items B ON ..." with NoLock this gives "SELECT A.ID FROM
                     ' <_tableName> A WITH (NOLOCK) LEFT JOIN Items B WITH (NOLOCK) ON ...". A
                     ' letter after a ")" gets no hint.
-                    For s1 = 4 To UBound(p_sSplit)
-                        sFrom = sFrom & " " & p_sSplit(s1)
+                    For i = 4 To UBound(p_sSplit)
+                        sFrom = sFrom & " " & p_sSplit(i)
                         If _useNoLock Then
-                            If Len(Trim(p_sSplit(s1))) = 1 Then
-                                If (AscW(Trim(p_sSplit(s1))) >= 97 AndAlso AscW(Trim(p_sSplit(s1))) <= 122) OrElse (AscW(Trim(p_sSplit(s1))) >= 65 AndAlso AscW(Trim(p_sSplit(s1))) <= 90) Then
-                                    If Trim(p_sSplit(s1)) <> "*" AndAlso InStr(1, p_sSplit(s1 - 1), ")", CompareMethod.Binary) = 0 Then
+                            If Len(Trim(p_sSplit(i))) = 1 Then
+                                If (AscW(Trim(p_sSplit(i))) >= 97 AndAlso AscW(Trim(p_sSplit(i))) <= 122) OrElse (AscW(Trim(p_sSplit(i))) >= 65 AndAlso AscW(Trim(p_sSplit(i))) <= 90) Then
+                                    If Trim(p_sSplit(i)) <> "*" AndAlso InStr(1, p_sSplit(i - 1), ")", CompareMethod.Binary) = 0 Then
                                         sFrom = sFrom & " WITH (NOLOCK) "
                                     End If
                                 End If
                             End If
                         End If
-                    Next s1
+                    Next i
                     _query = "SELECT A.ID FROM " & _tableName & sFrom
                 ElseIf _realTableName = _tableName AndAlso Len(_inheritQuery) > 0 AndAlso _isDocument Then
                     Dim p_sSplit() As String = Split(_inheritQuery, " ")
@@ -247,12 +247,12 @@ ErrorHandler:
             Dim s_Tmp As String = ""
             Dim l_iPos As Integer = 1
             Dim l_iPos2 As Integer
-            s1 = 1
+            i = 1
             Do While InStr(l_iPos, sTmpQuery, "<?>", CompareMethod.Binary) > 0
                 l_iPos2 = InStr(l_iPos, sTmpQuery, "<?>", CompareMethod.Binary)
                 s_Tmp = s_Tmp & Mid(sTmpQuery, l_iPos, (l_iPos2 - l_iPos)) & If(IsNumeric(_linkProperty.Value), _linkProperty.Value, "'" & Replace(CStr(_linkProperty.Value), "'", "''") & "'")
                 l_iPos = l_iPos2 + 3
-                s1 = s1 + 1
+                i = i + 1
             Loop
             sQueryToReturn = String.Concat(s_Tmp, Mid(sTmpQuery, l_iPos))
         Else
