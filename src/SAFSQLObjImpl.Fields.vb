@@ -48,7 +48,7 @@ Partial Public Class SAFSQLObjImpl
             Dim rsIndex As IRecordset
             ' New fields are set up through the ISAFField interface; myField refers to the
             ' same object typed as SAFSQLField.
-            Dim rsField As ISAFField
+            Dim newField As ISAFField
             Dim StrArr() As String
             ' The link target type from the UserLinks options, reset to empty for every
             ' column. Only I_ columns with a non-empty target become links. Each such link
@@ -131,20 +131,20 @@ Partial Public Class SAFSQLObjImpl
 44:                                             strLink = Convert.ToString(GetDictionaryItem(oUserLinks, strType & "#" & FieldName, ""))
 45:                                         End If
 46:                                         myField = New SAFSQLField
-47:                                         rsField = myField
-48:                                         rsField.Name = FieldName
-49:                                         rsField.Attributes(ISAFFieldAttributeEnum.fialtType) = .StrField("DATA_TYPE")
+47:                                         newField = myField
+48:                                         newField.Name = FieldName
+49:                                         newField.Attributes(ISAFFieldAttributeEnum.fialtType) = .StrField("DATA_TYPE")
 
 50:                                         If (Left(FieldName, 2) = "I_" AndAlso Len(strLink) > 0) Then
-51:                                             rsField.Attributes(ISAFFieldAttributeEnum.fiaLink) = True
-52:                                             rsField.Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oUserLinks, strType & "#" & FieldName & "#NewByOld", True)
+51:                                             newField.Attributes(ISAFFieldAttributeEnum.fiaLink) = True
+52:                                             newField.Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oUserLinks, strType & "#" & FieldName & "#NewByOld", True)
 53:                                         Else
-54:                                             rsField.Attributes(ISAFFieldAttributeEnum.fialtStored) = True
-55:                                             rsField.Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oUserFields, _tableName & "#" & FieldName & "#NewByOld", True)
+54:                                             newField.Attributes(ISAFFieldAttributeEnum.fialtStored) = True
+55:                                             newField.Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oUserFields, _tableName & "#" & FieldName & "#NewByOld", True)
 56:                                         End If
 
 57:                                         If InStr(.StrField("DATA_TYPE"), "char", CompareMethod.Text) Then
-58:                                             rsField.Size = CInt(.FieldValue("DATA_LEN"))
+58:                                             newField.Size = CInt(.FieldValue("DATA_LEN"))
 59:                                         End If
 
 60:                                         If .IsNull("COLUMN_DEFAULT") = False Then
@@ -156,25 +156,25 @@ Partial Public Class SAFSQLObjImpl
                                                     AndAlso StrComp(FieldDefault, "('1899-12-30 00:00:00.000')", CompareMethod.Text) _
                                                     AndAlso InStr(FieldDefault, ")-(", CompareMethod.Text) = 0) Then
 63:                                                 If (Left(FieldDefault, 2) = "('" AndAlso Len(FieldDefault) > 4) Then
-64:                                                     rsField.DefaultValue = Mid(FieldDefault, 3, Len(FieldDefault) - 4)
+64:                                                     newField.DefaultValue = Mid(FieldDefault, 3, Len(FieldDefault) - 4)
 65:                                                 ElseIf (Left(FieldDefault, 2) = "((" AndAlso Len(FieldDefault) > 4) Then
-66:                                                     rsField.DefaultValue = Mid(FieldDefault, 3, Len(FieldDefault) - 4)
+66:                                                     newField.DefaultValue = Mid(FieldDefault, 3, Len(FieldDefault) - 4)
 67:                                                 ElseIf (Left(FieldDefault, 1) = "(" AndAlso Len(FieldDefault) > 2) Then
-68:                                                     rsField.DefaultValue = Mid(FieldDefault, 2, Len(FieldDefault) - 2)
+68:                                                     newField.DefaultValue = Mid(FieldDefault, 2, Len(FieldDefault) - 2)
 69:                                                 End If
 70:                                             End If
 71:                                         End If
-72:                                         If rsField.IndexType = IndexTypeEnum.itNoIndex AndAlso rsIndex IsNot Nothing Then
+72:                                         If newField.IndexType = IndexTypeEnum.itNoIndex AndAlso rsIndex IsNot Nothing Then
 73:                                             rsIndex.MoveFirst()
-74:                                             rsIndex.Find("index_keys = '" & rsField.Name & "'")
+74:                                             rsIndex.Find("index_keys = '" & newField.Name & "'")
 75:                                             If rsIndex.EOF = False Then
-76:                                                 rsField.IndexType = IndexTypeEnum.itUnique
+76:                                                 newField.IndexType = IndexTypeEnum.itUnique
 77:                                             End If
 78:                                         End If
-79:                                         _fields.Add(rsField)
+79:                                         _fields.Add(newField)
 80:                                         If (Left(FieldName, 2) = "I_" AndAlso Len(strLink) > 0) Then
-81:                                             rsField = New SAFSQLField
-82:                                             With rsField
+81:                                             newField = New SAFSQLField
+82:                                             With newField
 83:                                                 .Name = "Link_" & FieldName
 84:                                                 .FType = SAFDataType.ftLink
 85:                                                 .LinkObject = strLink
@@ -186,7 +186,7 @@ Partial Public Class SAFSQLObjImpl
 91:                                                 End With
 92:                                                 .Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oUserLinks, strType & "#" & FieldName & "#NewByOld", True)
 93:                                             End With
-94:                                             _fields.Add(rsField)
+94:                                             _fields.Add(newField)
 95:                                         End If
 96:                                     End If
 97:                                 Else
@@ -226,38 +226,38 @@ Partial Public Class SAFSQLObjImpl
 129:                                                strLink = Convert.ToString(GetDictionaryItem(oUserLinks, "GDocument#" & FieldName, ""))
 130:                                            End If
 131:                                            myField = New SAFSQLField
-132:                                            rsField = myField
-133:                                            rsField.Name = FieldName
-134:                                            rsField.Attributes(ISAFFieldAttributeEnum.fialtType) = .StrField("DATA_TYPE")
+132:                                            newField = myField
+133:                                            newField.Name = FieldName
+134:                                            newField.Attributes(ISAFFieldAttributeEnum.fialtType) = .StrField("DATA_TYPE")
 
 135:                                            If InStr(.StrField("DATA_TYPE"), "char", CompareMethod.Text) Then
-136:                                                rsField.Size = CInt(.FieldValue("DATA_LEN"))
+136:                                                newField.Size = CInt(.FieldValue("DATA_LEN"))
 137:                                            End If
 
 138:                                            If (Left(FieldName, 2) = "I_" AndAlso Len(strLink) > 0) Then
-139:                                                rsField.Attributes(ISAFFieldAttributeEnum.fiaLink) = True
+139:                                                newField.Attributes(ISAFFieldAttributeEnum.fiaLink) = True
 140:                                            Else
-141:                                                rsField.Attributes(ISAFFieldAttributeEnum.fialtStored) = True
+141:                                                newField.Attributes(ISAFFieldAttributeEnum.fialtStored) = True
 142:                                            End If
 
 143:                                            If (Left(FieldName, 2) = "I_" AndAlso Len(strLink) > 0) Then
-144:                                                rsField.Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oUserLinks, "GDocument#" & FieldName & "#NewByOld", True)
+144:                                                newField.Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oUserLinks, "GDocument#" & FieldName & "#NewByOld", True)
 145:                                            Else
-146:                                                rsField.Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oUserFields, "GDocument#" & FieldName & "#NewByOld", True)
+146:                                                newField.Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oUserFields, "GDocument#" & FieldName & "#NewByOld", True)
 147:                                            End If
-148:                                            rsField.Attributes(ISAFFieldAttributeEnum.fiaCalc) = True
+148:                                            newField.Attributes(ISAFFieldAttributeEnum.fiaCalc) = True
 
-149:                                            If rsField.IndexType = IndexTypeEnum.itNoIndex Then
+149:                                            If newField.IndexType = IndexTypeEnum.itNoIndex Then
 150:                                                rsIndex.MoveFirst()
-151:                                                rsIndex.Find("index_keys = '" & rsField.Name & "'")
+151:                                                rsIndex.Find("index_keys = '" & newField.Name & "'")
 152:                                                If rsIndex.EOF = False Then
-153:                                                    rsField.IndexType = IndexTypeEnum.itUnique
+153:                                                    newField.IndexType = IndexTypeEnum.itUnique
 154:                                                End If
 155:                                            End If
-156:                                            _fields.Add(rsField)
+156:                                            _fields.Add(newField)
 157:                                            If (Left(FieldName, 2) = "I_" AndAlso Len(strLink) > 0) Then
-158:                                                rsField = New SAFSQLField
-159:                                                With rsField
+158:                                                newField = New SAFSQLField
+159:                                                With newField
 160:                                                    .Name = "Link_" & FieldName
 161:                                                    .FType = SAFDataType.ftLink
 162:                                                    .LinkObject = strLink
@@ -269,7 +269,7 @@ Partial Public Class SAFSQLObjImpl
 168:                                                    End With
 169:                                                    .Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oUserLinks, "GDocument#" & FieldName & "#NewByOld", True)
 170:                                                End With
-171:                                                _fields.Add(rsField)
+171:                                                _fields.Add(newField)
 172:                                            End If
 173:                                        End If
 174:                                    End If
@@ -328,8 +328,8 @@ Partial Public Class SAFSQLObjImpl
 214:                                _fields(FName).Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oUserFields, _tableName & "#" & FName & "#NewByOld", True)
 215:                                If (Left(FName, 2) = "I_" AndAlso Len(strLink) > 0) Then
 216:                                    _fields(FName).Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oUserLinks, strType & "#" & FName & "#NewByOld", True)
-217:                                    rsField = New SAFSQLField
-218:                                    With rsField
+217:                                    newField = New SAFSQLField
+218:                                    With newField
 219:                                        .Name = "Link_" & FName
 220:                                        .FType = SAFDataType.ftLink
 221:                                        .LinkObject = strLink
@@ -341,7 +341,7 @@ Partial Public Class SAFSQLObjImpl
 227:                                        End With
 228:                                        .Attributes(ISAFFieldAttributeEnum.fialtNewByOld) = GetDictionaryItem(oUserLinks, strType & "#" & FName & "#NewByOld", True)
 229:                                    End With
-230:                                    _fields.Add(rsField)
+230:                                    _fields.Add(newField)
 231:                                End If
 232:                            End If
 233:                        End If
@@ -362,8 +362,8 @@ Partial Public Class SAFSQLObjImpl
 247:                    For Each strUserLinkName As String In dict.Keys
 248:                        If CStr(dict(strUserLinkName)) = strType And Left(strUserLinkName, 19) = "Global@0@UserLinks@" Then
 249:                            strUserLinkName = Mid(strUserLinkName, InStrRev(strUserLinkName, "@") + 1)
-250:                            rsField = New SAFSQLField
-251:                            With rsField
+250:                            newField = New SAFSQLField
+251:                            With newField
 252:                                .Name = "Link_" & Left(strUserLinkName, InStr(1, strUserLinkName, "#") - 1) & "_" & Mid(strUserLinkName, InStr(1, strUserLinkName, "#") + 1)
 253:                                .FType = SAFDataType.ftLink
 254:                                .LinkObject = Left(strUserLinkName, InStr(1, strUserLinkName, "#") - 1)
@@ -377,7 +377,7 @@ Partial Public Class SAFSQLObjImpl
 262:                                    .Value = "ID"
 263:                                End With
 264:                            End With
-265:                            _fields.Add(rsField)
+265:                            _fields.Add(newField)
 266:                        End If
 
 267:                    Next
