@@ -203,17 +203,17 @@ errcatch:
 
 116:  If _safSQLConn.LogActive AndAlso _logEnabled Then
 117:    If _isDocument Then
-118:      _safConnect.WriteLog(LogActionEnum.SAFLog_Delete, _safType, GetID(), _tableName & " (SourceDocNo '" & CStr(Field("SourceDocNo")) & "') deleted" & LogFieldValues() & Chr(13) & Chr(10), CStr(Field("SourceDocNo")), CInt(DateDiff(DateInterval.Day, New DateTime(1899, 12, 30), CDate(Field("DocDate")))))
+118:      _safConnect.WriteLog(LogActionEnum.SAFLog_Delete, _safType, GetID(), _tableName & " (SourceDocNo '" & CStr(Field("SourceDocNo")) & "') deleted" & LogFieldValues() & vbCrLf, CStr(Field("SourceDocNo")), CInt(DateDiff(DateInterval.Day, New DateTime(1899, 12, 30), CDate(Field("DocDate")))))
 119:    ElseIf _isRegister Then
-120:      _safConnect.WriteLog(LogActionEnum.SAFLog_Delete, _safType, GetID(), _tableName & " (Code '" & CStr(Field("Code")) & "') deleted" & LogFieldValues() & Chr(13) & Chr(10), CStr(Field("Code")), 0)
+120:      _safConnect.WriteLog(LogActionEnum.SAFLog_Delete, _safType, GetID(), _tableName & " (Code '" & CStr(Field("Code")) & "') deleted" & LogFieldValues() & vbCrLf, CStr(Field("Code")), 0)
 121:    ElseIf _safType = "GRComment" AndAlso CBool(Field("GRCommentType.IsFile")) Then
-122:      _safConnect.WriteLog(LogActionEnum.SAFLog_Delete, _safType, GetID(), _tableName & " (SAFFile.Name '" & CStr(Field("SAFFile.Name")) & "') deleted" & LogFieldValues() & Chr(13) & Chr(10), CStr(Field("Code")), 0)
+122:      _safConnect.WriteLog(LogActionEnum.SAFLog_Delete, _safType, GetID(), _tableName & " (SAFFile.Name '" & CStr(Field("SAFFile.Name")) & "') deleted" & LogFieldValues() & vbCrLf, CStr(Field("Code")), 0)
 123:    ElseIf _safType = "GDocument" Then
-124:      _safConnect.WriteLog(LogActionEnum.SAFLog_Delete, CStr(Field("RefType")), GetID(), _tableName & " (SourceDocNo '" & CStr(Field("SourceDocNo")) & "') deleted" & LogFieldValues() & Chr(13) & Chr(10), CStr(Field("SourceDocNo")), CInt(DateDiff(DateInterval.Day, New DateTime(1899, 12, 30), CDate(Field("DocDate")))))
+124:      _safConnect.WriteLog(LogActionEnum.SAFLog_Delete, CStr(Field("RefType")), GetID(), _tableName & " (SourceDocNo '" & CStr(Field("SourceDocNo")) & "') deleted" & LogFieldValues() & vbCrLf, CStr(Field("SourceDocNo")), CInt(DateDiff(DateInterval.Day, New DateTime(1899, 12, 30), CDate(Field("DocDate")))))
 125:    ElseIf _safType Like "*Row" AndAlso Not _safType Like "?P*" AndAlso _safType <> "GRTermPaymentRow" AndAlso Not _safType Like "WR*" AndAlso Not _safType Like "CA*" AndAlso Not _safType Like "WQ*" AndAlso Not _safType Like "BQ*" AndAlso Not _safType Like "F*" AndAlso _safType <> "GROBJECTCATROW" AndAlso _safType <> "SAFMacroRow" Then
-126:      _safConnect.WriteLog(LogActionEnum.SAFLog_Delete, _safType, GetID(), _tableName & " (GRArticle.Code '" & CStr(Field("GRArticle.Code")) & "') deleted" & LogFieldValues() & Chr(13) & Chr(10), CStr(Field("GRArticle.Code")), 0)
+126:      _safConnect.WriteLog(LogActionEnum.SAFLog_Delete, _safType, GetID(), _tableName & " (GRArticle.Code '" & CStr(Field("GRArticle.Code")) & "') deleted" & LogFieldValues() & vbCrLf, CStr(Field("GRArticle.Code")), 0)
 127:    Else
-128:      _safConnect.WriteLog(LogActionEnum.SAFLog_Delete, _safType, GetID(), _tableName & " deleted" & LogFieldValues() & Chr(13) & Chr(10), "", 0)
+128:      _safConnect.WriteLog(LogActionEnum.SAFLog_Delete, _safType, GetID(), _tableName & " deleted" & LogFieldValues() & vbCrLf, "", 0)
 129:    End If
 130:  End If
 
