@@ -113,7 +113,7 @@ Partial Public Class SAFSQLObjImpl
     Private Function CheckRegisterUsage(pID As Integer, pTableName As String, pRowTable As String) As Boolean
         Dim s As String
         Dim aRowObj As ISAFObject
-        Dim pRecApps As IRecordset
+        Dim recApps As IRecordset
         Dim aTestParams As ISAFParams
 
         ' Returns True when a row of pTableName lists pID in Argument and its Field links to
@@ -123,12 +123,12 @@ Partial Public Class SAFSQLObjImpl
         aRowObj = _safConnect.Parent.NewObject(pRowTable)
         ' The four LIKE patterns match pID as a whole item of a comma list: middle, first, last or
         ' sole. For pID 7, "3,7,9", "7,9", "3,7" and "7" match, but "17,3" does not.
-        pRecApps = NewRecordset("SELECT Field, Argument FROM " & pTableName _
+        recApps = NewRecordset("SELECT Field, Argument FROM " & pTableName _
                                 & " WHERE (Field Like '%.Code' OR Field Like '%.DXCode')" _
                                 & " AND Condition In ('=', '<>', 'In', 'Not In') AND (Argument LIKE '%," & pID & ",%'" _
                                 & " OR Argument LIKE '" & pID & ",%' OR Argument LIKE '%," & pID & "'" _
                                 & " OR Argument LIKE '" & pID & "')", 0)
-        With pRecApps
+        With recApps
             Do While Not .EOF
                 ' Errors in building the parameters or resolving the linked table are ignored for
                 ' this row.
@@ -141,13 +141,13 @@ Partial Public Class SAFSQLObjImpl
                 ' Option Compare Text makes this comparison case-insensitive.
                 If s = _safType Then
                     CheckRegisterUsage = True
-                    CloseRecordset(pRecApps)
+                    CloseRecordset(recApps)
                     Exit Function
                 End If
                 .MoveNext()
             Loop
         End With
-        CloseRecordset(pRecApps)
+        CloseRecordset(recApps)
         Exit Function
 Ex:
         CheckRegisterUsage = False

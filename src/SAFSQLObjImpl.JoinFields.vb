@@ -447,10 +447,10 @@ StoreField:
 			Exit Sub
 		End If
 
-		Dim pTableName As String = _tableName
+		Dim joinTable As String = _tableName
 		' The key is always selected as ID, and the WHERE ends in "=0", which FillJoinRec replaces
 		' with the batch's IN list.
-		Dim pIDField As String = "ID"
+		Dim joinKey As String = "ID"
 
 		' GFolder fields come from GDocument, and the rest come from the real table keyed by
 		' IDREF. When both kinds are used, the query stays on the table name.
@@ -471,22 +471,22 @@ StoreField:
 				End If
 			Next
 			If getGDoc AndAlso Not getTable Then
-				pTableName = "GDocument"
+				joinTable = "GDocument"
 			ElseIf Not getGDoc Then
 				If getTable Then
-					pTableName = _realTableName
-					pIDField = "IDREF"
+					joinTable = _realTableName
+					joinKey = "IDREF"
 				End If
 			End If
 		End If
 
 		' Either get the data from the GDocument or _realTableName.
-		_joinQuerySQL = "Select A." & pIDField & " As ID" &
+		_joinQuerySQL = "Select A." & joinKey & " As ID" &
 		_joinList &
-		" FROM " & pTableName & " A " &
+		" FROM " & joinTable & " A " &
 		If(_useNoLock, "With (NOLOCK) ", "") &
 		_joinFrom &
-		" WHERE A." & pIDField & "=0"
+		" WHERE A." & joinKey & "=0"
 	End Sub
 
 	Friend Sub CommitTrans()
