@@ -11,11 +11,10 @@ Imports Mellaria.SAF.SAFParamsTypeLib
 Partial Public Class SAFSQLObjImpl
     Implements ISAFObject
     Implements IDisposable
-    Private Shared v As Boolean
+    Private Shared _loggedAt65 As Boolean
 
-    Private Shared x As Boolean
+    Private Shared _loggedAt200 As Boolean
 
-    ''___________________________________________________
     Private Shared Function InAggrStr(pString As String, Optional pStart As Integer = 1) As Integer
 
         ' Returns the earliest position of any listed function name from pStart, or 0 when none
@@ -87,7 +86,6 @@ Partial Public Class SAFSQLObjImpl
         Return Pos
     End Function
 
-    ''___________________________________________________
     Private Shared Sub CloseRecordset(pRec As IRecordset)
         ' Errors while deregistering or closing are swallowed, so closing never throws.
         On Error Resume Next
@@ -101,7 +99,6 @@ Partial Public Class SAFSQLObjImpl
         End If
     End Sub
 
-    ''___________________________________________________
     Private ReadOnly Property JoinRec As SAFSQLClient.IRecordset
         Get
             ' Filled on first access. If FillJoinRec leaves it Nothing, the next access tries
@@ -113,11 +110,10 @@ Partial Public Class SAFSQLObjImpl
         End Get
     End Property
 
-    '''''''_________________________________________________________________________________
     Private Function CheckRegisterUsage(pID As Integer, pTableName As String, pRowTable As String) As Boolean
         Dim s As String
         Dim aRowObj As ISAFObject
-        Dim pRecApps As IRecordset
+        Dim recApps As IRecordset
         Dim aTestParams As ISAFParams
 
         ' Returns True when a row of pTableName lists pID in Argument and its Field links to
@@ -127,12 +123,12 @@ Partial Public Class SAFSQLObjImpl
         aRowObj = _safConnect.Parent.NewObject(pRowTable)
         ' The four LIKE patterns match pID as a whole item of a comma list: middle, first, last or
         ' sole. For pID 7, "3,7,9", "7,9", "3,7" and "7" match, but "17,3" does not.
-        pRecApps = NewRecordset("SELECT Field, Argument FROM " & pTableName _
+        recApps = NewRecordset("SELECT Field, Argument FROM " & pTableName _
                                 & " WHERE (Field Like '%.Code' OR Field Like '%.DXCode')" _
                                 & " AND Condition In ('=', '<>', 'In', 'Not In') AND (Argument LIKE '%," & pID & ",%'" _
                                 & " OR Argument LIKE '" & pID & ",%' OR Argument LIKE '%," & pID & "'" _
                                 & " OR Argument LIKE '" & pID & "')", 0)
-        With pRecApps
+        With recApps
             Do While Not .EOF
                 ' Errors in building the parameters or resolving the linked table are ignored for
                 ' this row.
@@ -145,13 +141,13 @@ Partial Public Class SAFSQLObjImpl
                 ' Option Compare Text makes this comparison case-insensitive.
                 If s = _safType Then
                     CheckRegisterUsage = True
-                    CloseRecordset(pRecApps)
+                    CloseRecordset(recApps)
                     Exit Function
                 End If
                 .MoveNext()
             Loop
         End With
-        CloseRecordset(pRecApps)
+        CloseRecordset(recApps)
         Exit Function
 Ex:
         CheckRegisterUsage = False
@@ -162,7 +158,6 @@ Ex:
         ' match, or 0 when no "(" is there or none matches. Example: "f(a(b)c)" with start 2 gives
         ' 8. Quotes are not considered.
         If str(start - 1) = "(" Then
-            ' This local x hides the shared flag x for the rest of the function.
             Dim x As Integer = start
             ' x is a 0-based index. A nested call returns the 1-based position of its closing
             ' bracket, which is the 0-based index just past it.
@@ -299,24 +294,24 @@ Ex:
             l = 6
             Dim count As Integer = OpenObjects.Count
             l = 7
-            ' Each threshold is dumped at most once per process: v marks 65 and x marks 200, and
-            ' neither is reset here. The count must equal the threshold when a recordset is
-            ' registered.
+            ' Each threshold is dumped at most once per process: _loggedAt65 marks 65 and _loggedAt200
+            ' marks 200, and neither is reset here. The count must equal the threshold when a
+            ' recordset is registered.
             If count = 65 OrElse count = 200 Then
                 l = 8
-                If count = 65 AndAlso Not v Then
+                If count = 65 AndAlso Not _loggedAt65 Then
                     l = 9
                     Log = True
                     l = 10
-                    v = True
+                    _loggedAt65 = True
                     l = 11
                 End If
                 l = 12
-                If count = 200 AndAlso Not x Then
+                If count = 200 AndAlso Not _loggedAt200 Then
                     l = 13
                     Log = True
                     l = 14
-                    x = True
+                    _loggedAt200 = True
                     l = 15
                 End If
                 l = 16
@@ -348,7 +343,6 @@ Ex:
         End If
     End Sub
 
-    ''___________________________________________________
     Private Function CheckTableInfos(table As String, condition As String) As Boolean
         ' Names containing a space are never looked up and give False.
         If InStr(table, " ", CompareMethod.Text) = 0 Then
@@ -360,7 +354,6 @@ Ex:
         CheckTableInfos = False
     End Function
 
-    ''___________________________________________________
     Private Function NewRecordset(s As String, Optional l As Integer = 0) As IRecordset
         NewRecordset = _safSQLConn.NewRecordset(s, l, "")
         ' Every recordset made here is tracked. Close it through CloseRecordset so its entry is
@@ -368,17 +361,14 @@ Ex:
         RegisterRecordset(NewRecordset)
     End Function
 
-    ''___________________________________________________
     Private Sub SQLExecute(s As String)
         SQLFunctions.Execute(_safSQLConn.connStr, s)
     End Sub
 
-    ''___________________________________________________
     Private Function SQLGetInt(s As String) As Integer
         Return SQLFunctions.GetInt(_safSQLConn.connStr, s)
     End Function
 
-    ''___________________________________________________
     Private Structure FieldInfoType
         Dim OrigName As String
         Dim NewName As String

@@ -1,7 +1,7 @@
 Option Compare Text
 Imports System.Runtime.InteropServices
-Imports Mellaria.SAF.SAFParamLib
-Imports Mellaria.SAF.SAFServFunctionLib
+Imports Mellaria.SAF.SAFParamsTypeLib
+Imports Mellaria.SAF.ServFunctions
 Imports Mellaria.SAF.SAFSQLClient
 Imports Mellaria.SAF.SAFSQLServer.SAFSQLUtil
 Imports Mellaria.SAF.SAFTypeLibNET
@@ -9,12 +9,6 @@ Imports Mellaria.SAF.SAFTypeLibNET
 Partial Public Class SAFSQLObjImpl
   Implements ISAFObject
   Implements IDisposable
-#Region "private vars"
-  ' *************************************************************************************************
-  ' DECLARES
-  ' *************************************************************************************************
-#End Region
-
   ' *************************************************************************************************
   ' CANCELUPDATE
   ' *************************************************************************************************
@@ -87,9 +81,9 @@ errcatch:
 20:   _isValid = True
 
     ' Each UserLinks Name must hold "table#column". For example, "L_Items#GRArticle" gives rname
-    ' "L_Items" and recid "GRArticle". A Name without "#" makes Left get length -1, which raises
+    ' "L_Items" and fieldName "GRArticle". A Name without "#" makes Left get length -1, which raises
     ' into errcatch. A matching UserLinks_NoDeleteCheck row skips the check for that Name.
-    Dim recid, rname As String
+    Dim fieldName, rname As String
 
     ' Walks the rows of the links array. Column 0 is the table, column 1 is the referring
     ' column, and only rows whose column 2 is True are queried. A Nothing array skips the loop.
@@ -122,10 +116,10 @@ errcatch:
 42:         Dim r1 As IRecordset = NewRecordset("SELECT TOP 1 ID FROM SAFOption WHERE Category = 'UserLinks_NoDeleteCheck' AND OptValue = '" & Replace(_tableName, "'", "''") & "' AND Name = '" & Replace(.StrField("Name"), "'", "''") & "'", 0)
 43:         If r1.EOF Then
 44:           CloseRecordset(r1)
-45:           recid = Mid(.StrField("Name"), InStr(1, .StrField("Name"), "#", CompareMethod.Binary) + 1)
+45:           fieldName = Mid(.StrField("Name"), InStr(1, .StrField("Name"), "#", CompareMethod.Binary) + 1)
 46:           rname = Left(.StrField("Name"), InStr(1, .StrField("Name"), "#", CompareMethod.Binary) - 1)
             'Se é lista nao é necassariametne ID chave local
-47:           r1 = NewRecordset("SELECT TOP 1 " & If(Left(rname, 2) = "L_", "IDREF", "ID") & " FROM " & rname & If(_useNoLock, " WITH (NOLOCK) ", "") & " WHERE " & recid & " = " & GetID(), 0)
+47:           r1 = NewRecordset("SELECT TOP 1 " & If(Left(rname, 2) = "L_", "IDREF", "ID") & " FROM " & rname & If(_useNoLock, " WITH (NOLOCK) ", "") & " WHERE " & fieldName & " = " & GetID(), 0)
 48:           If Not r1.EOF Then
 49:             CloseRecordset(r1)
 50:             CloseRecordset(r)
@@ -209,17 +203,17 @@ errcatch:
 
 116:  If _safSQLConn.LogActive AndAlso _logEnabled Then
 117:    If _isDocument Then
-118:      _safConnect.WriteLog(LogActionEnum.SAFLog_Delete, _safType, GetID(), _tableName & " (SourceDocNo '" & CStr(Field("SourceDocNo")) & "') deleted" & LogFieldValues() & Chr(13) & Chr(10), CStr(Field("SourceDocNo")), CInt(DateDiff(DateInterval.Day, New DateTime(1899, 12, 30), CDate(Field("DocDate")))))
+118:      _safConnect.WriteLog(LogActionEnum.SAFLog_Delete, _safType, GetID(), _tableName & " (SourceDocNo '" & CStr(Field("SourceDocNo")) & "') deleted" & LogFieldValues() & vbCrLf, CStr(Field("SourceDocNo")), CInt(DateDiff(DateInterval.Day, New DateTime(1899, 12, 30), CDate(Field("DocDate")))))
 119:    ElseIf _isRegister Then
-120:      _safConnect.WriteLog(LogActionEnum.SAFLog_Delete, _safType, GetID(), _tableName & " (Code '" & CStr(Field("Code")) & "') deleted" & LogFieldValues() & Chr(13) & Chr(10), CStr(Field("Code")), 0)
+120:      _safConnect.WriteLog(LogActionEnum.SAFLog_Delete, _safType, GetID(), _tableName & " (Code '" & CStr(Field("Code")) & "') deleted" & LogFieldValues() & vbCrLf, CStr(Field("Code")), 0)
 121:    ElseIf _safType = "GRComment" AndAlso CBool(Field("GRCommentType.IsFile")) Then
-122:      _safConnect.WriteLog(LogActionEnum.SAFLog_Delete, _safType, GetID(), _tableName & " (SAFFile.Name '" & CStr(Field("SAFFile.Name")) & "') deleted" & LogFieldValues() & Chr(13) & Chr(10), CStr(Field("Code")), 0)
+122:      _safConnect.WriteLog(LogActionEnum.SAFLog_Delete, _safType, GetID(), _tableName & " (SAFFile.Name '" & CStr(Field("SAFFile.Name")) & "') deleted" & LogFieldValues() & vbCrLf, CStr(Field("Code")), 0)
 123:    ElseIf _safType = "GDocument" Then
-124:      _safConnect.WriteLog(LogActionEnum.SAFLog_Delete, CStr(Field("RefType")), GetID(), _tableName & " (SourceDocNo '" & CStr(Field("SourceDocNo")) & "') deleted" & LogFieldValues() & Chr(13) & Chr(10), CStr(Field("SourceDocNo")), CInt(DateDiff(DateInterval.Day, New DateTime(1899, 12, 30), CDate(Field("DocDate")))))
+124:      _safConnect.WriteLog(LogActionEnum.SAFLog_Delete, CStr(Field("RefType")), GetID(), _tableName & " (SourceDocNo '" & CStr(Field("SourceDocNo")) & "') deleted" & LogFieldValues() & vbCrLf, CStr(Field("SourceDocNo")), CInt(DateDiff(DateInterval.Day, New DateTime(1899, 12, 30), CDate(Field("DocDate")))))
 125:    ElseIf _safType Like "*Row" AndAlso Not _safType Like "?P*" AndAlso _safType <> "GRTermPaymentRow" AndAlso Not _safType Like "WR*" AndAlso Not _safType Like "CA*" AndAlso Not _safType Like "WQ*" AndAlso Not _safType Like "BQ*" AndAlso Not _safType Like "F*" AndAlso _safType <> "GROBJECTCATROW" AndAlso _safType <> "SAFMacroRow" Then
-126:      _safConnect.WriteLog(LogActionEnum.SAFLog_Delete, _safType, GetID(), _tableName & " (GRArticle.Code '" & CStr(Field("GRArticle.Code")) & "') deleted" & LogFieldValues() & Chr(13) & Chr(10), CStr(Field("GRArticle.Code")), 0)
+126:      _safConnect.WriteLog(LogActionEnum.SAFLog_Delete, _safType, GetID(), _tableName & " (GRArticle.Code '" & CStr(Field("GRArticle.Code")) & "') deleted" & LogFieldValues() & vbCrLf, CStr(Field("GRArticle.Code")), 0)
 127:    Else
-128:      _safConnect.WriteLog(LogActionEnum.SAFLog_Delete, _safType, GetID(), _tableName & " deleted" & LogFieldValues() & Chr(13) & Chr(10), "", 0)
+128:      _safConnect.WriteLog(LogActionEnum.SAFLog_Delete, _safType, GetID(), _tableName & " deleted" & LogFieldValues() & vbCrLf, "", 0)
 129:    End If
 130:  End If
 
@@ -254,7 +248,6 @@ errcatch:
 143:  End Select
 144:  Return False
   End Function
-  ' ===================================================================================================
   Public Function Move(pOff As Integer, Optional pStart As Object = Nothing) As Boolean Implements ISAFObject.Move
     ' Pending updates are dropped before moving, even if the move then fails. With no start, or
     ' a Missing start, the move is relative to the current row, and an offset of 0 does nothing.
